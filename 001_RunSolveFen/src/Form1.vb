@@ -11,18 +11,18 @@ Public Class Form1
 
     Private Sub lnkSetupWizard_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkSetupWizard.LinkClicked
         
-        Dim appdir As String = System.Windows.Forms.Application.ExecutablePath
+        Dim appdir As String = System.Windows.Forms.Application.ExecutablePath.Replace("/", "\")
         appdir = Mid(appdir, 1, appdir.LastIndexOf("\"))
         If Not IO.File.Exists(appdir & "\SetupWizard.exe") Then
             MsgBox("File not found: " & appdir & "\SetupWizard.exe")
         Else
-            Process.Start(appdir & "\SetupWizard.exe")
+            Process.Start((appdir & "\SetupWizard.exe").Replace("\", "/"))
         End If
     End Sub
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
-        Dim appdir As String = System.Windows.Forms.Application.ExecutablePath
+        Dim appdir As String = System.Windows.Forms.Application.ExecutablePath.Replace("/", "\")
         ' Mid is 1-based and LastIndexOf 0-based, so the folder keeps no trailing backslash:
         ' "C:\App\Run.exe" gives index 6 and "C:\App".
         appdir = Mid(appdir, 1, appdir.LastIndexOf("\"))
@@ -35,14 +35,14 @@ Public Class Form1
             If Not IO.File.Exists(appdir & "\SetupWizard.exe") Then
                 MsgBox("File not found: " & appdir & "\SetupWizard.exe")
             Else
-                Process.Start(appdir & "\SetupWizard.exe")
+                Process.Start((appdir & "\SetupWizard.exe").Replace("\", "/"))
             End If
         End If
     End Sub
 
     Private Sub btnRunSolveFen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRunSolveFen.Click
         Dim comp As String = SystemInformation.ComputerName
-        Process.Start("http://" & comp & "/solvefen6/default.htm")
+        Process.Start("xdg-open", "http://" & comp & "/solvefen6/default.htm")
         ' Closing the main form ends the application.
         Me.Close()
     End Sub

@@ -29,7 +29,7 @@ Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArg
         If installed <> 1 Then
             'gracefully exit
             MsgBox("the 'ASP.NET' IIS feature is not enabled. Refer to the following help page to ensure that all required IIS options are enabled.")
-            Process.Start("http://www.docs.example/product%206/default.aspx?pageid=installing_iis")
+            Process.Start("xdg-open", "http://www.docs.example/product%206/default.aspx?pageid=installing_iis")
             Me.Close()
             Exit Sub
         End If
@@ -43,7 +43,7 @@ Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArg
         sComputerName = System.Windows.Forms.SystemInformation.ComputerName
 
         'get install folder
-        sInstallFolder = Application.ExecutablePath
+        sInstallFolder = Application.ExecutablePath.Replace("/", "\")
         ' Mid is 1-based and LastIndexOf is 0-based, so this keeps the text before the last
         ' backslash: "C:\App\Setup.exe" gives 6, which keeps "C:\App".
         sInstallFolder = Mid(sInstallFolder, 1, sInstallFolder.LastIndexOf("\"))
@@ -66,7 +66,7 @@ Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArg
             'gracefully exit
             textfile.WriteLine("IIS is not installed or running.")
             MsgBox("IIS is not installed, or the 'World Wide Web Publishing' service is not running.")
-            Process.Start("http://www.docs.example/product%206/default.aspx?pageid=installing_iis")
+            Process.Start("xdg-open", "http://www.docs.example/product%206/default.aspx?pageid=installing_iis")
             ' This is the only early exit that happens after the log is opened, so it must close
             ' the log.
             textfile.Close()
@@ -414,7 +414,7 @@ err_proc:
         Dim startfolder As String
 
         startfolder = Environment.CurrentDirectory
-        System.Diagnostics.Process.Start(startfolder & "\SetupResults.txt")
+        System.Diagnostics.Process.Start("xdg-open", """" & (startfolder & "\SetupResults.txt").Replace("\", "/") & """")
 
     End Sub
 
