@@ -37,9 +37,11 @@ Public Class InstallCopy
         Return If(File.Exists(BrowserLog), File.ReadAllLines(BrowserLog), New String() {})
     End Function
 
-    Public Function Start(ByVal exe As String) As Process
+    ''' <summary>Starts a program; with emptyRegistry, Mono's registry is a new, empty one.</summary>
+    Public Function Start(ByVal exe As String, Optional ByVal emptyRegistry As Boolean = False) As Process
         Dim info As New ProcessStartInfo("mono", FilePath(exe)) With {.UseShellExecute = False, .WorkingDirectory = Folder}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
+        If emptyRegistry Then info.EnvironmentVariables("MONO_REGISTRY_PATH") = browserFolder
         info.EnvironmentVariables("PATH") = browserFolder & ":" & Environment.GetEnvironmentVariable("PATH")
         Return Process.Start(info)
     End Function

@@ -11,6 +11,18 @@ Public Class RunSolveFenTests
     End Sub
 
     <Fact>
+    Public Sub R1_FirstRunWithoutTheWizardSaysSo()
+        Using app As New InstallCopy
+            File.Delete(app.FilePath("SetupWizard.exe"))
+            Dim launcher = app.Start("RunSolveFen.exe")
+            ' "File not found: ..." in a message box, and the launcher still runs.
+            InstallCopy.PressEnter(InstallCopy.WaitForWindow("RunSolveFen"))
+            InstallCopy.WaitForWindow("SolveFen Startup")
+            Assert.False(launcher.HasExited)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub R2_RunSolveFenOpensTheWebAppInTheBrowserAndCloses()
         Using app As New InstallCopy
             File.WriteAllText(app.FilePath("SetupResults.txt"), "")

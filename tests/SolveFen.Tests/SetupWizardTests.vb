@@ -14,6 +14,17 @@ Public Class SetupWizardTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub S1_WithoutTheASPNETFeatureSetupStopsBeforeItsLog()
+        Using app As New InstallCopy
+            Dim wizard = app.Start("SetupWizard.exe", emptyRegistry:=True)
+            InstallCopy.PressEnter(InstallCopy.WaitForWindow("SetupWizard"))
+            Assert.True(wizard.WaitForExit(20000))
+            Assert.False(File.Exists(app.FilePath("SetupResults.txt")))
+            Assert.Equal({"http://www.docs.example/product%206/default.aspx?pageid=installing_iis"}, app.BrowserCalls())
+        End Using
+    End Sub
+
     ' On this machine the wizard's load ends at its IIS check, so these buttons are pressed on a
     ' form whose load has not run.
     Private Shared Sub Press(ByVal form As Form, ByVal button As String)
