@@ -7,4 +7,15 @@ mkdir -p "$OUT"
 for proj in 001_RunSolveFen/src/RunSolveFen.vbproj 002_SetupWizard/src/SetupWizard.vbproj; do
     dotnet build "$proj" -c Release -nologo -v q -o "$OUT"
 done
-rm -f "$OUT"/*.pdb
+# The stand-ins that the web app loads.
+for proj in stubs/System.Data.SqlServerCe/System.Data.SqlServerCe.vbproj; do
+    dotnet build "$proj" -c Release -nologo -v q -o "$OUT/bin"
+done
+rm -f "$OUT"/*.pdb "$OUT"/bin/*.pdb
+# The engine's resources and the template projects; their databases are built from SQL text.
+cp -r 003_SolveFen/src/_engine 003_SolveFen/src/template_* "$OUT"/
+for sql in "$OUT"/_engine/config/*.sql "$OUT"/template_*/data/*.sql; do
+    rm -f "${sql%.sql}.sdf"
+    sqlite3 "${sql%.sql}.sdf" < "$sql" > /dev/null
+    rm "$sql"
+done
