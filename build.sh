@@ -8,7 +8,8 @@ for proj in 001_RunSolveFen/src/RunSolveFen.vbproj 002_SetupWizard/src/SetupWiza
     dotnet build "$proj" -c Release -nologo -v q -o "$OUT"
 done
 # The stand-ins that the web app loads.
-for proj in stubs/System.Data.SqlServerCe/System.Data.SqlServerCe.vbproj stubs/EvoPdf/EvoPdf.vbproj; do
+for proj in stubs/System.Data.SqlServerCe/System.Data.SqlServerCe.vbproj stubs/EvoPdf/EvoPdf.vbproj \
+        stubs/Telerik.Web.UI/Telerik.Web.UI.vbproj; do
     dotnet build "$proj" -c Release -nologo -v q -o "$OUT/bin"
 done
 rm -f "$OUT"/*.pdb "$OUT"/bin/*.pdb
