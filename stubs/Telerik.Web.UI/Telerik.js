@@ -1,4 +1,4 @@
-/* Client script of the Telerik.Web.UI stand-in: dialogs (radopen), grid selection, the editable tree, the editor ($find(id).pasteHtml) and upload. */
+/* Client script of the Telerik.Web.UI stand-in: dialogs (radopen, GetRadWindow), grid selection, the editable tree, the editor ($find(id).pasteHtml) and upload. */
 var Telerik = window.Telerik || {};
 (function (T) {
     var found = {}, configs = {}, open = {}, zIndex = 3000;
@@ -34,6 +34,11 @@ var Telerik = window.Telerik || {};
 
     window.radopen = function (url, name) {
         return openWindow(configs[name] || { name: name || '', width: 400, height: 300, close: true }, url || (configs[name] || {}).url);
+    };
+
+    // The dialog that holds this page, when radopen opened it.
+    window.GetRadWindow = window.getRadWindow = function () {
+        return window.radWindow || (window.frameElement && window.frameElement.radWindow) || null;
     };
 
     function openWindow(c, url) {
