@@ -7,14 +7,13 @@ mkdir -p "$OUT"
 for proj in 001_RunSolveFen/src/RunSolveFen.vbproj 002_SetupWizard/src/SetupWizard.vbproj; do
     dotnet build "$proj" -c Release -nologo -v q -o "$OUT"
 done
-# The stand-ins that the web app loads.
-for proj in stubs/System.Data.SqlServerCe/System.Data.SqlServerCe.vbproj stubs/EvoPdf/EvoPdf.vbproj \
-        stubs/Telerik.Web.UI/Telerik.Web.UI.vbproj; do
-    dotnet build "$proj" -c Release -nologo -v q -o "$OUT/bin"
-done
+# The web app, with the stand-ins and packages it loads.
+dotnet build 003_SolveFen/src/SolveFen.vbproj -c Release -nologo -v q -o "$OUT/bin"
 rm -f "$OUT"/*.pdb "$OUT"/bin/*.pdb
 # The engine's resources and the template projects; their databases are built from SQL text.
 cp -r 003_SolveFen/src/_engine 003_SolveFen/src/template_* "$OUT"/
+cp 003_SolveFen/src/web.config 003_SolveFen/src/default.htm "$OUT"/
+cp 003_SolveFen/src/*.aspx "$OUT"/_engine/
 for sql in "$OUT"/_engine/config/*.sql "$OUT"/template_*/data/*.sql; do
     rm -f "${sql%.sql}.sdf"
     sqlite3 "${sql%.sql}.sdf" < "$sql" > /dev/null

@@ -3,7 +3,7 @@
 # the IIS ASP.NET feature in Mono's registry as IIS's installer does on Windows.
 # Quiet when everything is already there.
 set -e
-PACKAGES="mono-complete mono-fastcgi-server4 nginx-light xvfb xauth xdotool procps sqlite3"
+PACKAGES="mono-complete mono-fastcgi-server4 nginx-light xvfb xauth xdotool procps sqlite3 python3"
 missing=""
 for p in $PACKAGES; do
     dpkg-query -W -f='${Status}' "$p" 2>/dev/null | grep -q "ok installed" || missing="$missing $p"

@@ -32,7 +32,7 @@ Module _Misc
         ' The request must be for a page directly inside the "_engine" folder. For example,
         ' "C:\site\_engine\tools.aspx" becomes "C:\site\_engine\", and stripping the 8 characters
         ' of "_engine\" gives "C:\site\".
-        Dim sProjectPhysicalPath As String = request.PhysicalPath.Substring(0, request.PhysicalPath.LastIndexOf("\") + 1)
+        Dim sProjectPhysicalPath As String = request.PhysicalPath.Replace("/", "\").Substring(0, request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         Dim sProjectsPath As String = Left(sProjectPhysicalPath, Len(sProjectPhysicalPath) - Len("_engine\"))
 
         Return sProjectsPath
@@ -304,7 +304,7 @@ Module _Misc
 
         Dim bIncludeFolder As Boolean
 
-        For Each dir In System.IO.Directory.GetDirectories(dirPath)
+        For Each dir As String In System.IO.Directory.GetDirectories(dirPath)
 
             Dim sFolderName() As String = dir.Split("\")
             Dim s As String = sFolderName(sFolderName.Length - 1)

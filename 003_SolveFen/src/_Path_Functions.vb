@@ -3,7 +3,7 @@ Module _Path_Functions
     ''' Returns the folder of the request's physical path, including the trailing backslash
     ''' </summary>
     Public Function ProjPath(ByVal request As System.Web.HttpRequest) As String
-        Return request.PhysicalPath.Substring(0, request.PhysicalPath.LastIndexOf("\") + 1)
+        Return request.PhysicalPath.Replace("/", "\").Substring(0, request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
     End Function
     Public Function ProjName(ByVal sProjectPath As String) As String
         ' Drops the trailing backslash that ProjPath keeps.

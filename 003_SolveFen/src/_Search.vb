@@ -276,7 +276,7 @@ Module _Search
 
     Public Function BuildFilterList(ByVal sProjectPath As String, ByVal sContentsXML As String, ByVal sSearchFilter As String, ByRef cn As SqlServerCe.SqlCeConnection) As String
 
-        Dim objReader As Xml.XmlTextReader
+        Dim objReader As System.Xml.XmlTextReader
         Dim sFilterList As String = ""
         Dim sText, sValue, sChecked As String
         Dim sAllSections As String
@@ -285,7 +285,7 @@ Module _Search
 
 
         Dim strReader As New System.IO.StringReader(sContentsXML)
-        objReader = New Xml.XmlTextReader(strReader)
+        objReader = New System.Xml.XmlTextReader(strReader)
 
 
         sFilterList = "<select id=""lstSearchFilter"" >"

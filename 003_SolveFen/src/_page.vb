@@ -291,7 +291,7 @@ Module _Page
         'If the current logged in user is not admin user, then remove any EDIT permissions on fields in the detail datasets that have the [fieldlocked] tag in the value
         '--------------------------------------
         If UCase(sCurrentUsername) <> "ADMIN" Then
-            If InStr(sHTML, "fieldlocked", 1) > 0 Then DisableDetailFields(sHTML, sCurrentUsername)
+            If InStr(sHTML, "fieldlocked", CompareMethod.Text) > 0 Then DisableDetailFields(sHTML, sCurrentUsername)
         End If
 
 
@@ -547,7 +547,7 @@ Done:
         Dim iCursor, iStart, iEnd As Integer
 
         GetInnerHTML = ""
-        iCursor = InStr(sHTML, "<" & sTagName, 1)
+        iCursor = InStr(sHTML, "<" & sTagName, CompareMethod.Text)
 
         Do While iCursor <> 0
             'Find start of tag with this name

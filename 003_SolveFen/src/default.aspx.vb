@@ -30,7 +30,7 @@ Partial Public Class _default
             'Check if the database file path exists
             Dim objDb As SqlCeConnection = Nothing
 
-            Dim sEnginePath As String = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+            Dim sEnginePath As String = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
 
             Dim strProjectsPath As String = GetProjectsPath(Request)
 
@@ -89,7 +89,7 @@ Partial Public Class _default
     Public Sub LoadStartupForm()
 
         Dim sExpiredProjects As Integer
-        Dim sEnginePath As String = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        Dim sEnginePath As String = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         Dim sAccountExpiry As String
         Dim sAccountMessage As String, sAccountEdit As String
         Dim strProjectsPath As String = GetProjectsPath(Request)
@@ -341,7 +341,7 @@ Partial Public Class _default
         Dim sDescription As String
 
 
-        sEnginePath = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        sEnginePath = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         strProjectsPath = GetProjectsPath(Request)
 
         Dim di As DirectoryInfo = New DirectoryInfo(strProjectsPath)
@@ -478,7 +478,7 @@ Partial Public Class _default
         sSourceTemplate = ""
         objDb = Nothing
 
-        sEnginePath = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        sEnginePath = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         strProjectsPath = GetProjectsPath(Request)
 
         If UCase(Application("AppName")) = "SOLVEFEN.COM" Then
@@ -757,7 +757,7 @@ Partial Public Class _default
 
         Dim sPath As String
 
-        Dim sEnginePath As String = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        Dim sEnginePath As String = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         Dim sRootPath As String = Microsoft.VisualBasic.Left(sEnginePath, Len(sEnginePath) - Len("_engine\"))
 
         Dim sProjectArchive As String = e.File.FileName
@@ -856,7 +856,7 @@ Partial Public Class _default
     Public Sub RenameProject(ByVal sProject_From As String, ByVal sProject_To As String)
         Dim sErr As String
 
-        Dim sEnginePath As String = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        Dim sEnginePath As String = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         Dim sRootPath As String = Microsoft.VisualBasic.Left(sEnginePath, Len(sEnginePath) - Len("_engine\"))
 
         sErr = ValidateProjectName(sProject_To, sRootPath & sProject_To)
@@ -901,7 +901,7 @@ Partial Public Class _default
     Public Sub CreateProject(ByVal sProject_From As String, ByVal sProject_To As String, ByVal bNew As Boolean)
         Dim sErr As String
 
-        Dim sEnginePath As String = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        Dim sEnginePath As String = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
 
         Dim sRootPath As String = Microsoft.VisualBasic.Left(sEnginePath, Len(sEnginePath) - Len("_engine\"))
 
@@ -965,7 +965,7 @@ Partial Public Class _default
     End Sub
     Public Function CheckHostedProjectLimit() As String
         Dim iLimit As Integer
-        Dim sEnginePath As String = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        Dim sEnginePath As String = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         Dim iExpiredProjects As Integer
         Dim sAccountExpiry As String
         Dim sAccountEdit As String
@@ -1013,7 +1013,7 @@ Partial Public Class _default
     End Sub
     Private Sub btnCopyProject_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnCopyProject.Click
 
-        Dim sEnginePath As String = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        Dim sEnginePath As String = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         Dim strProjectsPath As String = GetProjectsPath(Request)
 
         Dim sCopy_From As String = grid_projects.SelectedItems.Item(0).Cells(3).Text
@@ -1132,7 +1132,7 @@ Partial Public Class _default
     Public Sub AssignAppPassword(ByVal sPassword As String)
         Dim objDb As SqlCeConnection = Nothing, strSql As String, objCommand As SqlCeCommand
 
-        Dim sEnginePath As String = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        Dim sEnginePath As String = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
 
         If txtAssignPassword.Text <> txtAssignPassword_confirm.Text Then
             divMessage.InnerHtml = "<img src=""images/error.png"">&nbsp;<span style=""color:white;"">The passwords do not match</span>"
@@ -1180,7 +1180,7 @@ Partial Public Class _default
             Exit Sub
         End If
 
-        Dim sEnginePath As String = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        Dim sEnginePath As String = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
 
         objDb = New SqlCeConnection("Data Source = " & sEnginePath & "config\Application.sdf")
 
@@ -1255,7 +1255,7 @@ Partial Public Class _default
         Dim objDb As SqlCeConnection = Nothing, strSql As String, objCommand As SqlCeCommand, objTable As SqlCeDataReader
         Dim strPassword, strEmail, strName, strCompany, sErr As String
 
-        Dim sEnginePath As String = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        Dim sEnginePath As String = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
 
         If Trim(txtSignupEmail.Text) = "" Then
             sErr = "The username cannot be blank."
@@ -1488,7 +1488,7 @@ L0:
             sHostedProjectStatus = "<span title=""PayPal Code:" & sProjectCode & """>" & sEdition & "</span>"
         Else
 
-            iDaysLeft = 15 - DateDiff(DateInterval.Day, dtStart, Now(), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
+            iDaysLeft = 15 - DateDiff(DateInterval.Day, dtStart, Now(), vbSunday, vbFirstJan1)
 
             If iDaysLeft > 15 Then
                 iDaysLeft = 15
@@ -1585,7 +1585,7 @@ L0:
         If strPayPal <> "" Then
             Return False
         Else
-            iDaysLeft = 15 - DateDiff(DateInterval.Day, dtStart, Now(), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
+            iDaysLeft = 15 - DateDiff(DateInterval.Day, dtStart, Now(), vbSunday, vbFirstJan1)
 
             If iDaysLeft < -5 Then
                 Return True
@@ -1609,7 +1609,7 @@ L0:
         iCount = 0
         sRemoveError = ""
 
-        sEnginePath = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        sEnginePath = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         Dim strProjectsPath As String = GetProjectsPath(Request)
 
         Dim di As DirectoryInfo = New DirectoryInfo(strProjectsPath)
@@ -1650,7 +1650,7 @@ L0:
     Public Sub CreateBackup(ByVal sProjectName As String)
         Dim sEnginePath, sProjectPath, sBackupFolder, sDownloadLink, sBackupFileName As String
         Dim arrProjectFiles(0) As String
-        sEnginePath = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        sEnginePath = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
 
         Dim sRootPath As String = Microsoft.VisualBasic.Left(sEnginePath, Len(sEnginePath) - Len("_engine\"))
 

@@ -15,7 +15,7 @@ Imports Telerik.Web.UI
 
 
 Public Class default_project
-    Inherits Page
+    Inherits System.Web.UI.Page
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 

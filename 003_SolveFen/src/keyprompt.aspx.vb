@@ -70,7 +70,7 @@ Partial Public Class keyprompt
         Session("appedition") = lstEvalEdition.Value
 
         'check when the evaluation started
-        sPhysPath = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        sPhysPath = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         If Not IsDate(Application("Eval_Start")) Then 'Date has not been registered, 
             'write the registersationdate to the application properties file.
             cn = Nothing
@@ -105,7 +105,7 @@ Partial Public Class keyprompt
 
     Sub Activate()
         Dim s, sLicense As String, sPhysPath As String
-        sPhysPath = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        sPhysPath = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         Dim sMsg As String, sKeyType As String
         Dim bSuccess As Boolean
         Dim sev As String
@@ -180,7 +180,7 @@ Partial Public Class keyprompt
         Dim sPhysPath As String
 
         'write the key to config file
-        sPhysPath = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        sPhysPath = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         cn = New SqlCeConnection("Data Source = " & sPhysPath & "config\Application.sdf")
         cn.Open()
         'clear the old value
