@@ -8,6 +8,7 @@ cd "$(dirname "$0")"
 PORT=${1:-80}
 ROOT=$(realpath "${2:-out/solvefen6}")
 RUN=$(mktemp -d)
+chmod 755 "$RUN"   # nginx workers write request bodies under it
 FCGI_PORT=$(python3 -c 'import socket; s = socket.socket(); s.bind(("127.0.0.1", 0)); print(s.getsockname()[1])')
 mkdir -p "$RUN/logs"
 cat > "$RUN/nginx.conf" <<CONF

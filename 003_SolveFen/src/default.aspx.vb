@@ -564,7 +564,7 @@ Partial Public Class _default
 
                 bExists = System.IO.File.Exists(strProjectsPath & dir.Name & "\data\locked.txt")
 
-                If System.IO.File.Exists(strProjectsPath & strProject & "\images\projecticon.png") Then
+                If System.IO.File.Exists(strProjectsPath & strProject & "\images\ProjectIcon.png") Then
                     sIcon = "<img src=""../" & strProject & "/images/ProjectIcon.png"" style=""width:32px;height:32px"" />"
                 Else
                     sIcon = "<img src=""images/ProjectIcon.png"" style=""width:32px;height:32px"" />"

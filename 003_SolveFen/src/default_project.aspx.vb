@@ -57,7 +57,7 @@ Public Class default_project
         sProjectsPath = Left(sProjectPath, Len(sProjectPath) - Len(sProjectName) - 1)
         sEnginePath = sProjectsPath & "_engine\"
 
-        If Not File.Exists(sProjectPath & "\data\SolveFen6.txt") Then
+        If Not File.Exists(sProjectPath & "\data\solvefen6.txt") Then
             Response.Redirect("../_engine/UpgradeProject.aspx?projectname=" & sProjectName)
             Exit Sub
         End If

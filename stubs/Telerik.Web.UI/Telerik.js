@@ -283,7 +283,7 @@ var Telerik = window.Telerik || {};
             if (image) el('img', 'vertical-align:middle;margin-right:3px', row).src = image;
             var text = el(n._a.NavigateUrl ? 'a' : 'span', 'cursor:pointer', row);
             if (n._a.NavigateUrl) { text.href = n._a.NavigateUrl; if (n._a.Target) text.target = n._a.Target; }
-            text.textContent = n.get_text();
+            text.innerHTML = n.get_text(); // node text may hold markup, such as a link
             text.onclick = function (e) {
                 var a = Args({ node: n, domEvent: e });
                 fire(o.clicking, t, a);

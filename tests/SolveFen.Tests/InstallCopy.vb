@@ -21,7 +21,7 @@ Public Class InstallCopy
     End Sub
 
     ''' <summary>out/solvefen6, found upward from the test assembly.</summary>
-    Private Shared Function InstallFolder() As String
+    Friend Shared Function InstallFolder() As String
         Dim dir = AppDomain.CurrentDomain.BaseDirectory
         Do Until Directory.Exists(Path.Combine(dir, "out", "solvefen6"))
             dir = Path.GetDirectoryName(dir.TrimEnd("/"c))
@@ -86,7 +86,7 @@ Public Class InstallCopy
         Run("xdotool", "key --window " & window & " Return")
     End Sub
 
-    Private Shared Function Run(ByVal exe As String, ByVal args As String) As String
+    Friend Shared Function Run(ByVal exe As String, ByVal args As String) As String
         Dim info As New ProcessStartInfo(exe, args) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         Using p = Process.Start(info)
             Dim output = p.StandardOutput.ReadToEnd()

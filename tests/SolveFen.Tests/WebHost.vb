@@ -1,0 +1,114 @@
+
+''' <summary>
+''' The web host's start script serving a fresh copy of the install folder on a free loopback port,
+''' shared by the web tests; each test browses in its own session.
+''' </summary>
+Public Class WebHost
+    Implements IDisposable
+
+    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "solvefen-web-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly port As Integer
+    Private ReadOnly host As Process
+
+    Public Sub New()
+        Dim install = InstallCopy.InstallFolder()
+        InstallCopy.Run("cp", "-r """ & install & """ """ & Folder & """")
+        Dim listener As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+        Dim script = Path.Combine(Path.GetDirectoryName(Path.GetDirectoryName(install)), "start-web.sh")
+        host = Process.Start(New ProcessStartInfo("bash", """" & script & """ " & port & " """ & Folder & """") With {.UseShellExecute = False})
+        ' The first request waits for Mono to start the application and compile the page.
+        Assert.True(InstallCopy.WaitUntil(Function() Reachable(), 120))
+    End Sub
+
+    Private Function Reachable() As Boolean
+        Try
+            Return New Browser(Me).Get("_engine/keyprompt.aspx").Contains("btnEvaluate")
+        Catch ex As WebException
+            Return False
+        End Try
+    End Function
+
+    Public Function Url(ByVal relative As String) As String
+        Return "http://127.0.0.1:" & port & "/solvefen6/" & relative
+    End Function
+
+    Public Function FilePath(ByVal relative As String) As String
+        Return Path.Combine(Folder, relative)
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        InstallCopy.Run("kill", "-TERM " & host.Id)
+        host.WaitForExit(20000)
+        Directory.Delete(Folder, True)
+    End Sub
+
+End Class
+
+<CollectionDefinition("web host")>
+Public Class WebHostCollection
+    Implements ICollectionFixture(Of WebHost)
+End Class
+
+''' <summary>A browser session: gets pages and posts their forms back with their hidden fields.</summary>
+Public Class Browser
+
+    Private ReadOnly site As WebHost
+    Private ReadOnly cookies As New CookieContainer
+    Public Address As String
+    Public Html As String
+
+    Public Sub New(ByVal site As WebHost)
+        Me.site = site
+    End Sub
+
+    Public Function [Get](ByVal relative As String) As String
+        Return Send(site.Url(relative), Nothing)
+    End Function
+
+    ''' <summary>Posts the last page's form: its hidden fields, then the given "name=value" fields.</summary>
+    Public Function Post(ParamArray ByVal fields() As String) As String
+        Dim values As New Dictionary(Of String, String)
+        For Each input As Match In Regex.Matches(Html, "<input[^>]*type=""hidden""[^>]*>")
+            values(Attribute(input.Value, "name")) = Attribute(input.Value, "value")
+        Next
+        For Each field In fields
+            values(field.Substring(0, field.IndexOf("="))) = field.Substring(field.IndexOf("=") + 1)
+        Next
+        Dim action = Attribute(Regex.Match(Html, "<form[^>]*>").Value, "action")
+        Return Send(New Uri(New Uri(Address), action).ToString(),
+                    String.Join("&", values.Select(Function(v) Uri.EscapeDataString(v.Key) & "=" & Uri.EscapeDataString(v.Value))))
+    End Function
+
+    Private Shared Function Attribute(ByVal tag As String, ByVal name As String) As String
+        Return WebUtility.HtmlDecode(Regex.Match(tag, "\s" & name & "=""([^""]*)""").Groups(1).Value)
+    End Function
+
+    Private Function Send(ByVal url As String, ByVal form As String) As String
+        Dim request = CType(WebRequest.Create(url), HttpWebRequest)
+        request.CookieContainer = cookies
+        request.Timeout = 120000
+        If form IsNot Nothing Then
+            request.Method = "POST"
+            request.ContentType = "application/x-www-form-urlencoded"
+            Using writer As New StreamWriter(request.GetRequestStream())
+                writer.Write(form)
+            End Using
+        End If
+        Dim response As WebResponse
+        Try
+            response = request.GetResponse()
+        Catch ex As WebException When ex.Response IsNot Nothing
+            response = ex.Response ' an error page, as a browser shows it
+        End Try
+        Using reader As New StreamReader(response.GetResponseStream())
+            Address = response.ResponseUri.ToString()
+            Html = reader.ReadToEnd()
+        End Using
+        response.Close()
+        Return Html
+    End Function
+
+End Class
