@@ -1,4 +1,3 @@
-
 ''' <summary>
 ''' The web host's start script serving a fresh copy of the install folder on a free loopback port,
 ''' shared by the web tests; each test browses in its own session.
