@@ -8,24 +8,6 @@ Public Class WebAppTests
         Me.site = site
     End Sub
 
-    ''' <summary>A new session in which the key prompt's Evaluate has started the evaluation.</summary>
-    Private Function EvaluatingBrowser() As Browser
-        Dim browser As New Browser(site)
-        browser.Get("_engine/keyprompt.aspx")
-        browser.Post("__EVENTTARGET=btnEvaluate", "lstEvalEdition=Enterprise Edition")
-        Return browser
-    End Function
-
-    ''' <summary>"Create project" on the manage page's New tab, from the Help System template.</summary>
-    Private Shared Function CreateProject(ByVal browser As Browser, ByVal name As String) As String
-        browser.Get("_engine/default.aspx")
-        Return browser.Post("txtTemplate=template_help system", "txtCreateProjectName=" & name, "btnCreateProject=Create")
-    End Function
-
-    Private Function ApplicationProperty(ByVal name As String) As String
-        Return InstallCopy.Run("sqlite3", """" & site.FilePath("_engine/config/Application.sdf") & """ ""SELECT value FROM _ApplicationProperties WHERE name = '" & name & "'""").Trim()
-    End Function
-
     <Fact>
     Public Sub M1_DefaultHtmLeadsToTheManagePageWhichListsTheProjects()
         InstallCopy.Run("cp", "-r """ & site.FilePath("template_help system") & """ """ & site.FilePath("Listed") & """")
@@ -53,7 +35,7 @@ Public Class WebAppTests
         Assert.Contains("keyprompt.aspx", browser.Get("_engine/default.aspx"))
         browser.Get("_engine/keyprompt.aspx")
         Assert.Contains("parent.window.location.href=""default.aspx""", browser.Post("__EVENTTARGET=btnEvaluate", "lstEvalEdition=Enterprise Edition"))
-        Assert.True(IsDate(ApplicationProperty("eval start")))
+        Assert.True(IsDate(site.ApplicationProperty("eval start")))
         Assert.DoesNotContain("keyprompt.aspx", browser.Get("_engine/default.aspx"))
     End Sub
 
@@ -62,14 +44,14 @@ Public Class WebAppTests
         Dim browser As New Browser(site)
         browser.Get("_engine/keyprompt.aspx")
         Assert.Contains("The key entered is not valid", browser.Post("__EVENTTARGET=btnActivateNow", "txtActivationKey=123456789012"))
-        Assert.Equal("", ApplicationProperty("Product Key"))
+        Assert.Equal("", site.ApplicationProperty("Product Key"))
         Assert.Contains("keyprompt.aspx", browser.Get("_engine/default.aspx"))
     End Sub
 
     <Fact>
     Public Sub M4_AProjectCreatedFromTheTemplateOpens()
-        Dim browser = EvaluatingBrowser()
-        Assert.Contains("window.open(""../Created/default.aspx?username=admin"", ""_top"")", CreateProject(browser, "Created"))
+        Dim browser = site.EvaluatingBrowser()
+        Assert.Contains("window.open(""../Created/default.aspx?username=admin"", ""_top"")", site.CreateProject(browser, "Created"))
         Dim page = browser.Get("Created/default.aspx?username=admin")
         Assert.Contains("page.aspx?pageid=welcome", page)
         Assert.Contains("ShowTools('Created')", page)
@@ -77,13 +59,13 @@ Public Class WebAppTests
 
     <Fact>
     Public Sub V1_AProjectShowsItsStartPageInFramesAndInFlatFormat()
-        Dim browser = EvaluatingBrowser()
-        CreateProject(browser, "Viewed")
+        Dim browser = site.EvaluatingBrowser()
+        site.CreateProject(browser, "Viewed")
         Dim frames = browser.Get("Viewed/default.aspx?username=admin")
         Assert.Contains("id=""frame_page""", frames)
         Assert.Contains("<Node Text=""Welcome"" Value=""welcome""", WebUtility.UrlDecode(frames)) ' the contents tree
         Assert.Contains("This is the start page", browser.Get("Viewed/page.aspx?pageid=welcome"))
-        InstallCopy.Run("sqlite3", """" & site.FilePath("Viewed/data/project.sdf") & """ ""UPDATE _Properties SET value = 'FLAT' WHERE property = 'Help Format'""")
+        site.Sql("Viewed/data/project.sdf", "UPDATE _Properties SET value = 'FLAT' WHERE property = 'Help Format'")
         Dim flat = browser.Get("Viewed/default.aspx?username=public")
         Assert.Contains("This is the start page", flat)
         Assert.DoesNotContain("id=""frame_page""", flat)
@@ -91,7 +73,7 @@ Public Class WebAppTests
 
     <Fact>
     Public Sub V10_AProjectPageWithoutAnEditionShowsTheKeyPrompt()
-        CreateProject(EvaluatingBrowser(), "Prompted")
+        site.CreateProject(site.EvaluatingBrowser(), "Prompted")
         Dim page = New Browser(site).Get("Prompted/default.aspx")
         Assert.Contains("keyprompt.aspx?projectname=Prompted", page)
         Assert.Contains("id=""frame_page""", page)

@@ -38,6 +38,29 @@ Public Class WebHost
         Return Path.Combine(Folder, relative)
     End Function
 
+    ''' <summary>A new session in which the key prompt's Evaluate has started the evaluation.</summary>
+    Public Function EvaluatingBrowser(Optional ByVal edition As String = "Enterprise Edition") As Browser
+        Dim browser As New Browser(Me)
+        browser.Get("_engine/keyprompt.aspx")
+        browser.Post("__EVENTTARGET=btnEvaluate", "lstEvalEdition=" & edition)
+        Return browser
+    End Function
+
+    ''' <summary>"Create project" on the manage page's New tab, from the Help System template.</summary>
+    Public Function CreateProject(ByVal browser As Browser, ByVal name As String) As String
+        browser.Get("_engine/default.aspx")
+        Return browser.Post("txtTemplate=template_help system", "txtCreateProjectName=" & name, "btnCreateProject=Create")
+    End Function
+
+    ''' <summary>Runs SQL with sqlite3 on a database of the served folder; returns what it prints.</summary>
+    Public Function Sql(ByVal database As String, ByVal statement As String) As String
+        Return InstallCopy.Run("sqlite3", """" & FilePath(database) & """ """ & statement.Replace("""", "\""") & """").Trim()
+    End Function
+
+    Public Function ApplicationProperty(ByVal name As String) As String
+        Return Sql("_engine/config/Application.sdf", "SELECT value FROM _ApplicationProperties WHERE name = '" & name & "'")
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         InstallCopy.Run("kill", "-TERM " & host.Id)
         host.WaitForExit(20000)
