@@ -94,15 +94,15 @@
                 <table id="tblbuttons" runat="server" align="right" cellpadding="3">
                     <tr><td><telerik:RadButton ID="btnOpen" runat="server" Text="Open" AutoPostBack="false" OnClientClicked="OpenProject" /></td></tr>
                     <tr><td><input id="btnProjectInfo" runat="server" type="button" value="Project Info" onclick="ShowProjectInfo()" style="display:NONE;" /></td></tr>
-                    <tr><td><asp:Button ID="btnBackup" runat="server" Text="Backup" /></td></tr>
+                    <tr><td><asp:Button ID="btnBackup" runat="server" Text="Backup" OnClientClick="return SelectedProject() != '';" /></td></tr>
                     <tr><td id="tdUploadButton" runat="server">
                         <input id="btnUpload" runat="server" type="submit" value="Upload" onclick="document.getElementById('AsyncUpload1').click(); return false;" />
                         <telerik:RadAsyncUpload ID="AsyncUpload1" runat="server" OnClientFileUploaded="UploadFileSelected" style="display:NONE;" />
                         <asp:Button ID="btnUploadTrigger" runat="server" Text="Upload" style="display:NONE;" />
                     </td></tr>
                     <tr><td><asp:Button ID="btnDeleteProject" runat="server" Text="Delete" OnClientClick="return ConfirmDelete();" /></td></tr>
-                    <tr><td><asp:TextBox ID="txtRenameTo" runat="server" Width="110" /> <asp:Button ID="btnRenameProject" runat="server" Text="Rename" /></td></tr>
-                    <tr><td><asp:TextBox ID="txtCopyTo" runat="server" Width="110" /> <asp:Button ID="btnCopyProject" runat="server" Text="Copy" /></td></tr>
+                    <tr><td><asp:TextBox ID="txtRenameTo" runat="server" style="display:NONE;" /><asp:Button ID="btnRenameProject" runat="server" Text="Rename" OnClientClick="return PromptProjectName('txtRenameTo', 'Rename');" /></td></tr>
+                    <tr><td><asp:TextBox ID="txtCopyTo" runat="server" style="display:NONE;" /><asp:Button ID="btnCopyProject" runat="server" Text="Copy" OnClientClick="return PromptProjectName('txtCopyTo', 'Copy');" /></td></tr>
                 </table>
             </div>
             <telerik:RadGrid ID="grid_projects" runat="server" AllowSorting="true">

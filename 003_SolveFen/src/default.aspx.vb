@@ -931,7 +931,7 @@ Partial Public Class _default
             'Copy the page.aspx file to the new project
             System.IO.File.Copy(sEnginePath & "page.aspx", sRootPath & sProject_To & "\page.aspx", True)
 
-            System.IO.File.SetLastAccessTime(sRootPath & sProject_To & "\data\project.sdf", DateTime.Now)
+            System.IO.File.SetLastWriteTime(sRootPath & sProject_To & "\data\project.sdf", DateTime.Now)
 
             If UCase(Application("AppName")) = "SOLVEFEN.COM" Then
                 RecordProjectEmail(sRootPath & sProject_To & "\", Session("hosted_account"))

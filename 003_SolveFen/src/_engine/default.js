@@ -54,3 +54,13 @@ function ShowProjectInfo() {
 function UploadFileSelected(sender, args) {
     document.getElementById('btnUploadTrigger').click();
 }
+
+// btnCopyProject / btnRenameProject: asks for the new name of the selected project and puts it in the text box the button posts.
+function PromptProjectName(textBoxId, action) {
+    var name = SelectedProject();
+    if (!name) return false;
+    var to = prompt(action + " the project '" + name + "' to:", name);
+    if (!to) return false;
+    document.getElementById(textBoxId).value = to;
+    return true;
+}
