@@ -133,4 +133,40 @@ Public Class Browser
         Return Html
     End Function
 
+    ''' <summary>Posts the last page's form as multipart/form-data, as its upload control makes it, with a file when fileField is given; returns the response's bytes (a page is kept in Html).</summary>
+    Public Function PostMultipart(ByVal fileField As String, ByVal fileName As String, ByVal content As Byte(), ParamArray ByVal fields() As String) As Byte()
+        Dim values As New Dictionary(Of String, String)
+        For Each input As Match In Regex.Matches(Html, "<input[^>]*type=""hidden""[^>]*>")
+            values(Attribute(input.Value, "name")) = Attribute(input.Value, "value")
+        Next
+        For Each field In fields
+            values(field.Substring(0, field.IndexOf("="))) = field.Substring(field.IndexOf("=") + 1)
+        Next
+        Dim boundary = Guid.NewGuid().ToString("N"), body As New MemoryStream
+        Dim write = Sub(s As String) body.Write(Text.Encoding.UTF8.GetBytes(s), 0, Text.Encoding.UTF8.GetByteCount(s))
+        For Each v In values
+            write("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""" & v.Key & """" & vbCrLf & vbCrLf & v.Value & vbCrLf)
+        Next
+        If fileField IsNot Nothing Then
+            write("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""" & fileField & """; filename=""" & fileName & """" & vbCrLf & vbCrLf)
+            body.Write(content, 0, content.Length)
+            write(vbCrLf)
+        End If
+        write("--" & boundary & "--" & vbCrLf)
+        Dim request = CType(WebRequest.Create(New Uri(New Uri(Address), Attribute(Regex.Match(Html, "<form[^>]*>").Value, "action"))), HttpWebRequest)
+        request.CookieContainer = cookies
+        request.Timeout = 120000
+        request.Method = "POST"
+        request.ContentType = "multipart/form-data; boundary=" & boundary
+        Using stream = request.GetRequestStream()
+            body.WriteTo(stream)
+        End Using
+        Dim bytes As New MemoryStream
+        Using response = request.GetResponse()
+            response.GetResponseStream().CopyTo(bytes)
+            If response.ContentType.StartsWith("text/html") Then Html = Text.Encoding.UTF8.GetString(bytes.ToArray())
+        End Using
+        Return bytes.ToArray()
+    End Function
+
 End Class
