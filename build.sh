@@ -12,6 +12,8 @@ dotnet build 003_SolveFen/src/SolveFen.vbproj -c Release -nologo -v q -o "$OUT/b
 rm -f "$OUT"/*.pdb "$OUT"/bin/*.pdb
 # The engine's resources and the template projects; their databases are built from SQL text.
 cp -r 003_SolveFen/src/_engine 003_SolveFen/src/template_* "$OUT"/
+cp stubs/ftiens4/*.js "$OUT"/_engine/config/static/   # the tree script's stand-in
+mkdir -p "$OUT"/_engine/reports   # the report list reads it, also when it holds no report
 cp 003_SolveFen/src/web.config 003_SolveFen/src/default.htm "$OUT"/
 cp 003_SolveFen/src/*.aspx "$OUT"/_engine/
 for sql in "$OUT"/_engine/config/*.sql "$OUT"/template_*/data/*.sql; do

@@ -845,7 +845,7 @@ Err:
 
         For Each d In Directory.GetDirectories(dirPath)
 
-            Dim sFolderName() As String = d.Split("\")
+            Dim sFolderName() As String = d.Replace("/", "\").Split("\")
             Dim s As String = sFolderName(sFolderName.Length - 1)
 
             GetFolderFiles(sFileArray, d, False, sProjectName)
@@ -854,7 +854,7 @@ Err:
 
         For Each f In Directory.GetFiles(dirPath)
 
-            Dim sFileName() As String = f.Split("\")
+            Dim sFileName() As String = f.Replace("/", "\").Split("\")
             Dim sShortFileName As String = sFileName(sFileName.Length - 1)
             Dim fi As New FileInfo(f)
 

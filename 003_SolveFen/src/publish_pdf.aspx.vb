@@ -73,7 +73,7 @@ Public Class publish_pdf
 
         sProjectsPath = _Misc.GetProjectsPath(Request)
         sProjectPath = sProjectsPath & sProjectName & "\"
-        sPublishPath = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        sPublishPath = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         sSkin = Session(sProjectName & "_skin")
         sType = Request.QueryString("type")
         If sType = "" Then sType = "pdf"
@@ -135,7 +135,7 @@ Public Class publish_pdf
             Next
             File.Copy(sProjectPath & "pagestyles.css", sProjectPath & sFile & "\pagestyles.css", True)
             File.Copy(sProjectPath & "style_" & sSkin & ".css", sProjectPath & sFile & "\style_" & sSkin & ".css", True)
-            File.Copy(sPublishPath & "AppStyles.css", sProjectPath & sFile & "\AppStyles.css", True)
+            File.Copy(sPublishPath & "appstyles.css", sProjectPath & sFile & "\AppStyles.css", True)
             File.Copy(sPublishPath & "TableLayoutCss.css", sProjectPath & sFile & "\TableLayoutCss.css", True)
 
             ReDim sZipFileArray(0)
@@ -223,7 +223,7 @@ Public Class publish_pdf
             Dim fileName As String
             For Each sFilePath In files
                 allfiles = sFilePath
-                Dim newVName() As String = allfiles.Split("\"c)
+                Dim newVName() As String = allfiles.Replace("/", "\").Split("\"c)
                 fileName = newVName(newVName.Length - 1)
                 fi = New FileInfo(sFilePath)
                 iCount = UBound(sFileArray) + 1
@@ -249,7 +249,7 @@ Public Class publish_pdf
             Dim fileName As String
             For Each sFilePath In files
                 allfiles = sFilePath
-                Dim newVName() As String = allfiles.Split("\"c)
+                Dim newVName() As String = allfiles.Replace("/", "\").Split("\"c)
                 fileName = newVName(newVName.Length - 1)
                 fi = New FileInfo(sFilePath)
                 bExists = False
@@ -934,7 +934,7 @@ cmdButton_Error:
             sHTMLWord &= "<link href=""pagestyles.css"" type=""text/css"" rel=""stylesheet""/>"
             sHTMLWord &= "<link href=""style_" & sSkin & ".css"" type=""text/css"" rel=""stylesheet""/>"
         Else
-            sHTMLWord &= "<link href=""../_engine/AppStyles.css"" type=""text/css"" rel=""stylesheet""/>"
+            sHTMLWord &= "<link href=""../_engine/appstyles.css"" type=""text/css"" rel=""stylesheet""/>"
             sHTMLWord &= "<link href=""../_engine/TableLayoutCss.css"" type=""text/css"" rel=""stylesheet""/>"
             sHTMLWord &= "<link href=""pagestyles.css"" type=""text/css"" rel=""stylesheet""/>"
             sHTMLWord &= "<link href=""style_" & sSkin & ".css"" type=""text/css"" rel=""stylesheet""/>"
@@ -1006,13 +1006,13 @@ cmdButton_Error:
         sProjectPath = sProjectsPath & sProjectName & "\"
 
         'Add Styles Sheets inline
-        sr = New StreamReader(sProjectsPath & "_engine\AppStyles.css")
+        sr = New StreamReader(sProjectsPath & "_engine\appstyles.css")
         sPageStyles = sPageStyles & sr.ReadToEnd()
         sr.Close()
         sr = New StreamReader(sProjectsPath & "_engine\TableLayoutCss.css")
         sPageStyles = sPageStyles & sr.ReadToEnd()
         sr.Close()
-        sr = New StreamReader(sProjectPath & "PageStyles.css")
+        sr = New StreamReader(sProjectPath & "pagestyles.css")
         sPageStyles = sPageStyles & sr.ReadToEnd()
         sr.Close()
         sr = New StreamReader(sProjectPath & "style_" & sSkin & ".css")

@@ -39,7 +39,7 @@ Public Class publish_static
         sProjectName = Request.QueryString("projectname")
         sProjectPath = sProjectsPath & sProjectName & "\"
 
-        sWorkingFolder = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        sWorkingFolder = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
 
         If sProjectName = "" OrElse Not IsInsideFolder(sProjectsPath, sProjectPath) Then
             Response.Write("You do not have permission to view this form.")
@@ -145,7 +145,7 @@ Public Class publish_static
         System.IO.File.Copy(sProjectsPath & sProjectName & "\pagestyles.css", sProjectsPath & sProjectName & "\" & sPublishFolder & "\pagestyles.css", True)
 
         System.IO.File.Copy(sProjectsPath & sProjectName & "\style_" & sSkin & ".css", sProjectsPath & sProjectName & "\" & sPublishFolder & "\style_" & sSkin & ".css", True)
-        System.IO.File.Copy(sWorkingFolder & "AppStyles.css", sProjectsPath & sProjectName & "\" & sPublishFolder & "\AppStyles.css", True)
+        System.IO.File.Copy(sWorkingFolder & "appstyles.css", sProjectsPath & sProjectName & "\" & sPublishFolder & "\AppStyles.css", True)
         System.IO.File.Copy(sWorkingFolder & "TableLayoutCss.css", sProjectsPath & sProjectName & "\" & sPublishFolder & "\TableLayoutCss.css", True)
 
         CreateStaticContents(sProjectsPath & sProjectName & "\", sProjectName, sPublishFolder, sSkin, sFormat)
@@ -816,7 +816,7 @@ StripEnd:
         Dim sNewFolder As String
 
         '--Get the working folder
-        sWorkingFolder = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        sWorkingFolder = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
 
         'Get the Skin file
         sSkinFilename = sProjectPath & "skin_" & sSkin & ".htm"
@@ -942,7 +942,7 @@ StripEnd:
         Dim sStyleFilename As String
 
         'Get the working folder
-        sWorkingFolder = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        sWorkingFolder = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
 
         'Get the Skin file
         sSkinFilename = sProjectPath & "skin_" & sSkin & ".htm"
