@@ -4,6 +4,7 @@
 <head id="Head1" runat="server">
     <title>Publish</title>
     <link href="appstyles.css" rel="stylesheet" type="text/css" />
+    <script type="text/javascript" src="engine.js"></script>
     <script type="text/javascript" src="project.js"></script>
 </head>
 <body>

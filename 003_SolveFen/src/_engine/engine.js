@@ -4,3 +4,12 @@
 function openNewWindow(url, width, height) {
     return window.open(url, "_blank", "width=" + width + ",height=" + height + ",resizable=yes,scrollbars=yes");
 }
+
+// Publish dialog: deletes a published folder of the project (ajax DELETEPUBLISHFOLDER), then shows the dialog again.
+function DeletePublishFolder(project, folder) {
+    var x = new XMLHttpRequest();
+    x.open('POST', '../_engine/ajaxaction.aspx', true);
+    x.setRequestHeader('Content-Type', 'application/x-www-form-urlencoded');
+    x.onload = function () { location.reload(); };
+    x.send('action=DELETEPUBLISHFOLDER&projectname=' + encodeURIComponent(project) + '&foldername=' + encodeURIComponent(folder));
+}
