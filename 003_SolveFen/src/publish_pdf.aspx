@@ -7,7 +7,7 @@
 </head>
 <body>
     <form id="form1" runat="server">
-    <table id="tblwrapper" runat="server" cellpadding="6" style="margin-top:130px">
+    <table id="tblwrapper" runat="server" cellpadding="6" style="margin-top:130px;">
         <tr><td><input type="button" id="btnOpenPDF" runat="server" value="Open" /></td></tr>
         <tr><td id="tdmessage" runat="server"></td></tr>
     </table>

@@ -158,7 +158,7 @@ Public Class publish_pdf
                 File.Delete(sProjectPath & "WordManual.doc")
             End If
             If File.Exists(sProjectPath & "Index.doc") Then
-                File.Delete(sProjectPath & "WordManual_Index.doc")
+                File.Delete(sProjectPath & "Index.doc")
             End If
         End If
 
@@ -979,7 +979,7 @@ cmdButton_Error:
         Dim sBase As String = Path.GetFullPath(sProjectPath)
         If Not sBase.EndsWith(Path.DirectorySeparatorChar.ToString()) Then sBase &= Path.DirectorySeparatorChar
         Dim sTarget As String = Path.GetFullPath(sProjectPath & sFolder & "\")
-        If Not sTarget.StartsWith(sBase, StringComparison.OrdinalIgnoreCase) Then
+        If Not sTarget.StartsWith(sBase, StringComparison.OrdinalIgnoreCase) OrElse sTarget.Length <= sBase.Length Then
             Throw New ArgumentException("The publish folder must be inside the project folder.")
         End If
         Return sFolder

@@ -125,10 +125,13 @@ Public Class PublishTests
     End Sub
 
     <Fact>
-    Public Sub AnInvalidPublishFolderNameIsRefused()
+    Public Sub AnInvalidPublishFolderIsRefused()
         Dim browser = ProjectWithPages("I18Invalid")
         Assert.Contains("The Publish folder is not valid", browser.Post("btnPublishStatic=Publish", "txtPublishFolder=a:b", "lstHelpFormat=Frames"))
         Assert.False(Directory.Exists(site.FilePath("I18Invalid/a:b")))
+        ' a single HTML file is written into a folder inside the project, never into the project's own folder
+        Assert.Contains("The publish folder must be inside the project folder.", browser.Get("_engine/publish_pdf.aspx?projectname=I18Invalid&type=SingleHTMLFile&publishfolder="))
+        Assert.True(File.Exists(site.FilePath("I18Invalid/data/project.sdf")))
     End Sub
 
 End Class
