@@ -306,7 +306,7 @@ Module _Misc
 
         For Each dir As String In System.IO.Directory.GetDirectories(dirPath)
 
-            Dim sFolderName() As String = dir.Split("\")
+            Dim sFolderName() As String = dir.Replace("/", "\").Split("\")
             Dim s As String = sFolderName(sFolderName.Length - 1)
             bIncludeFolder = True
             ' The images, docs and published-output exclusions apply only to folders directly
@@ -332,7 +332,7 @@ Module _Misc
 
         For Each f In Directory.GetFiles(dirPath)
 
-            Dim sFileName() As String = f.Split("\")
+            Dim sFileName() As String = f.Replace("/", "\").Split("\")
             Dim sShortFileName As String = sFileName(sFileName.Length - 1)
             Dim fi As New FileInfo(f)
 
@@ -382,7 +382,7 @@ Module _Misc
             Dim fullPath As String = sFileArray(i)
             ' Only the first occurrence of the folder prefix is removed, and the match ignores
             ' case. For example, "C:\p\img\a.png" with folder "C:\p" becomes "img\a.png".
-            Dim file_path As String = Replace(fullPath, sFoldertoZip & "\", "", 1, , vbTextCompare)
+            Dim file_path As String = Replace(fullPath.Replace("/", "\"), sFoldertoZip & "\", "", 1, , vbTextCompare)
 
             pkg.Add(fullPath, file_path)
 
@@ -488,7 +488,7 @@ Err:
                 Dim buffer(fs.Length - 1) As Byte
                 fs.Read(buffer, 0, buffer.Length)
 
-                Dim file_path As String = Replace(file, sFoldertoZip & "\", "", 1, , vbTextCompare)
+                Dim file_path As String = Replace(file.Replace("/", "\"), sFoldertoZip & "\", "", 1, , vbTextCompare)
                 Dim entry As New ZipEntry(file_path)
                 entry.DateTime = DateTime.Now
                 entry.Size = fs.Length
@@ -556,7 +556,7 @@ Err:
 
                 fFileName = file
                 For k = 0 To UBound(sMergeArray)
-                    fFileName = Replace(fFileName, sProjectsPath & sMergeArray(k) & "\", "", 1, , vbTextCompare)
+                    fFileName = Replace(fFileName.Replace("/", "\"), sProjectsPath & sMergeArray(k) & "\", "", 1, , vbTextCompare)
                 Next
 
                 entry = New ZipEntry(fFileName)

@@ -70,7 +70,7 @@ Public Class tools_about
         Dim key As String
 
         Dim projectname As String = Request.QueryString("projectname")
-        Dim phypath As String = Request.PhysicalPath
+        Dim phypath As String = Request.PhysicalPath.Replace("/", "\")
         phypath = phypath.Substring(0, phypath.LastIndexOf("\") + 1)
 
         If ValidateKey(key, keytext, Session) = False Then
@@ -85,7 +85,8 @@ Public Class tools_about
                 keytype = "Product Key"
             End If
 
-            Application("key") = keytext
+            ' Set_App_Variables below reads the product key back from Application.sdf; a RESET or another key type leaves none there.
+            Application.Remove("key")
 
 
             SqlceConnection = New System.Data.SqlServerCe.SqlCeConnection("Data Source = " & phypath & "config\Application.sdf")

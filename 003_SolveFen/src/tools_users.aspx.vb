@@ -175,9 +175,9 @@ Public Class tools_users
         queryCommand.ExecuteNonQuery()
         queryCommand.Dispose()
 
-        ' if the project uses a security table then delete from it as well
+        ' if the project uses a security table then delete from it as well (the properties page saves " " for none)
         Dim sSecurityTable As String = Session(sProjectName & "_prop_usersdataset")
-        If sSecurityTable <> "" Then
+        If Trim(sSecurityTable) <> "" Then
             sQuery = "Delete from [" & sSecurityTable & "] where [username] = @username"
             queryCommand = New SqlCeCommand(sQuery, cnCE)
             queryCommand.Parameters.AddWithValue("@username", If(sUserName, ""))

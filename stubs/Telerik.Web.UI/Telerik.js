@@ -65,6 +65,12 @@ var Telerik = window.Telerik || {};
             add_close: function (h) { handlers.push(h); },
             remove_close: function (h) { handlers = handlers.filter(function (x) { return x !== h; }); },
             setUrl: function (u) { frame.src = u; },
+            setSize: function (w, h) {
+                box.style.width = w + 'px';
+                box.style.height = h + 'px';
+                box.style.marginLeft = -w / 2 + 'px';
+                box.style.marginTop = -h / 2 + 'px';
+            },
             get_contentFrame: function () { return frame; },
             get_name: function () { return c.name; },
             isVisible: function () { return !!box.parentNode; }

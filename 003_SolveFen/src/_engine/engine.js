@@ -4,3 +4,8 @@
 function openNewWindow(url, width, height) {
     return window.open(url, "_blank", "width=" + width + ",height=" + height + ",resizable=yes,scrollbars=yes");
 }
+
+// Project properties (tools_Properties.aspx): a click in the contents tree makes that page the start page.
+function SelectStartPage(sender, args) {
+    document.getElementById('txtStartPage').value = args.get_node().get_value();
+}

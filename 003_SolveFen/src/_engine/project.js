@@ -159,7 +159,7 @@ function changeskin(current) {
     else if (skin !== '' && skin !== current) location.href = 'default.aspx?skin=' + encodeURIComponent(skin);
 }
 function ShowTools(project) {
-    radopen('../_engine/tools.aspx?projectname=' + encodeURIComponent(project), 'Tools');
+    radopen('../_engine/tools.aspx?projectname=' + encodeURIComponent(project), 'Tools').setSize(600, 560);
 }
 function ShowPublish(project) {
     radopen('../_engine/publish.aspx?projectname=' + encodeURIComponent(project), 'Publish');
