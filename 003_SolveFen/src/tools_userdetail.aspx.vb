@@ -170,6 +170,7 @@ Partial Class tools_userdetail
             If (InternalAuthorCount > CInt(Session("MaxAuthors"))) Then
                 spanMessage.InnerHtml = "<img src=""images/error.png"" align=""middle""/>&nbsp;" & _
                     "Cannot Save. Max Authors Exceeded. Your Author license allows you to add up to " & CInt(Session("MaxAuthors")) & " authors."
+                con.Close()
                 Exit Sub
             End If
         Else
@@ -177,6 +178,7 @@ Partial Class tools_userdetail
             If (InternalReaderCount > CInt(Session("MaxNamedUsers"))) Then
                 spanMessage.InnerHtml = "<img src=""images/error.png"" align=""middle""/>&nbsp;" & _
                     "Cannot Save. Max Named Users Exceeded. Your Named Users license allows you to add up to " & CInt(Session("MaxNamedUsers")) & " named users."
+                con.Close()
                 Exit Sub
             End If
         End If

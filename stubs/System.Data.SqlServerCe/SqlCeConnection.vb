@@ -25,7 +25,7 @@ Public Class SqlCeConnection
         Catch ex As UnauthorizedAccessException
             Throw New InvalidOperationException("Access to the database file is not allowed. [ File name = " & sPath & " ]", ex)
         End Try
-        Inner = New SqliteConnection("Data Source=" & sPath & ";Journal Mode=WAL") ' Mono.Data.Sqlite would set DELETE
+        Inner = New SqliteConnection("Data Source=" & sPath)
         Inner.Open()
     End Sub
 
