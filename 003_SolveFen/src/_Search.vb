@@ -59,6 +59,7 @@ Module _Search
 
         If UCase(sSearchFilter) <> "SEARCHALL" And sSearchFilter <> "" Then
             sContentsXML = GetXML_applyFilter(sContentsXML, sSearchFilter)
+            If sContentsXML = "error" Then sContentsXML = "<Tree></Tree>"
         End If
 
         If UCase(session(sProjectName & "_perm_editpages")) = "TRUE" Then

@@ -63,6 +63,7 @@ function showContentsPanel(n) {
 }
 function DisplayContents() {
     showContentsPanel(0);
+    showContentsTab('contents');
 }
 
 // Shows a page: in the page frame (FRAMES) or as the whole project page (FLAT); url is a page's external URL.
@@ -166,4 +167,190 @@ function ShowPublish(project) {
 }
 function SetHostedEdition() {
     ajaxaction({ action: 'CHANGEHOSTEDEDITION', edition: document.getElementById('lstHostedEdition').value }, function () { location.reload(); });
+}
+
+// Reading a project: login, search, index, contents tabs, comments and ratings.
+
+// The inner HTML of the body that ajaxaction.aspx returns.
+function ajaxbodyhtml(text) {
+    return text.replace(/^[\s\S]*?<body[^>]*>|<\/body>[\s\S]*$/gi, '');
+}
+
+// The project page (default.aspx), seen from itself or from the page frame.
+function projectwindow() {
+    if (!document.getElementById('tblmain') && parent !== window && parent.document.getElementById('tblmain')) return parent;
+    return window;
+}
+
+// Login link: the engine's login box in a dialog; it reloads the project when the user is known.
+function Login() {
+    var w = projectwindow();
+    if (w !== window) return w.Login();
+    radopen('../_engine/login.aspx?projectname=' + encodeURIComponent(ProjectName()), 'Login');
+}
+
+function project_logout() {
+    var w = projectwindow();
+    ajaxaction({ action: 'LOGOUT' }, function () { w.location.href = 'default.aspx'; });
+}
+
+// Search box: Enter searches.
+function SearchKeyPress(text, e) {
+    if ((e.keyCode || e.which) !== 13) return true;
+    DisplaySearch(text, '', '');
+    return false;
+}
+
+// Suggests the contents' page names that hold the typed text; prefix 'parent.' means the box is in the page frame.
+function SearchSuggest(text, prefix) {
+    var doc = prefix ? document.getElementById('frame_page').contentWindow.document : document;
+    var box = doc.getElementById('divSuggest'), tree = window.$find ? $find('RadTreeView1') : null, seen = {};
+    if (!box) return;
+    box.innerHTML = '';
+    text = text.trim().toLowerCase();
+    if (text && tree) tree.get_allNodes().forEach(function (n) {
+        var div = document.createElement('div');
+        div.innerHTML = n.get_text();
+        var name = div.textContent;
+        if (seen[name] || name.toLowerCase().indexOf(text) < 0 || box.childNodes.length >= 10) return;
+        seen[name] = true;
+        var item = doc.createElement('div');
+        item.textContent = name;
+        item.onmousedown = function () { DisplaySearch(name, '', ''); };
+        box.appendChild(item);
+    });
+    box.style.display = box.firstChild ? '' : 'none';
+}
+
+// Shows the results of page.aspx?pageid=_search_ in the page frame (FRAMES) or as the project page (FLAT);
+// the next page opened from them highlights the searched text.
+var searchHighlight = null;
+function DisplaySearch(text, condition, filter) {
+    var w = projectwindow();
+    if (w !== window) return w.DisplaySearch(text, condition, filter);
+    var query = 'pageid=_search_&searchtext=' + encodeURIComponent(text) + '&filter=' + encodeURIComponent(filter || '') + '&condition=' + encodeURIComponent(condition || '');
+    var frame = document.getElementById('frame_page');
+    if (!frame) {
+        location.href = 'default.aspx?' + query;
+        return;
+    }
+    document.getElementById('tdtransparency').innerHTML = 'Searching...';
+    document.getElementById('tbltransparency').style.display = '';
+    searchHighlight = { text: text, exact: condition === 'exactphrase' };
+    frame.onload = function () {
+        var page = frame.contentWindow;
+        document.getElementById('tbltransparency').style.display = 'none';
+        if (!searchHighlight || /pageid=_search_/i.test(page.location.search)) return;
+        if (page.highlightSearchTerms) page.highlightSearchTerms(searchHighlight.text, searchHighlight.exact);
+        searchHighlight = null;
+    };
+    frame.src = 'page.aspx?' + query;
+}
+
+// Marks the searched words (or the exact phrase) in the page's text.
+function highlightSearchTerms(text, exact) {
+    var terms = (exact ? [text.trim()] : text.split(/\s+/)).filter(function (t) { return t; });
+    if (!terms.length) return;
+    var pattern = new RegExp('(' + terms.map(function (t) { return t.replace(/[.*+?^${}()|[\]\\]/g, '\\$&'); }).join('|') + ')', 'i');
+    var walker = document.createTreeWalker(document.body, NodeFilter.SHOW_TEXT, null, false), nodes = [];
+    while (walker.nextNode()) {
+        if (!/^(SCRIPT|STYLE|TEXTAREA|OPTION)$/.test(walker.currentNode.parentNode.nodeName)) nodes.push(walker.currentNode);
+    }
+    nodes.forEach(function (node) {
+        var parts = node.nodeValue.split(pattern);
+        if (parts.length < 2) return;
+        var list = document.createDocumentFragment();
+        parts.forEach(function (part, i) {
+            if (i % 2 === 0) { list.appendChild(document.createTextNode(part)); return; }
+            var mark = document.createElement('span');
+            mark.className = 'SearchResultsHighlight';
+            mark.textContent = part;
+            list.appendChild(mark);
+        });
+        node.parentNode.replaceChild(list, node);
+    });
+}
+
+// Contents tabs ([contents tabs]): the selected tab shows its "down" cell.
+function showContentsTab(name) {
+    ['contents', 'index', 'search'].forEach(function (tab) {
+        var up = document.getElementById('tab_' + tab + '_up'), down = document.getElementById('tab_' + tab + '_down');
+        if (up) up.style.display = tab === name ? 'none' : '';
+        if (down) down.style.display = tab === name ? '' : 'none';
+    });
+}
+
+function DisplaySearchTab() {
+    var w = projectwindow();
+    if (w !== window) return w.DisplaySearchTab();
+    showContentsPanel(2);
+    showContentsTab('search');
+}
+
+// The keyword index (ajax INDEX) in the contents area.
+function DisplayIndex() {
+    var w = projectwindow();
+    if (w !== window) return w.DisplayIndex();
+    var index = document.getElementById('divindex');
+    showContentsPanel(1);
+    showContentsTab('index');
+    ajaxaction({ action: 'INDEX' }, function (text) { index.innerHTML = ajaxbodyhtml(text); });
+}
+
+// Expands or collapses every folder of the contents.
+function ExpandContents() {
+    setContentsExpanded(true);
+}
+function CollapseContents() {
+    setContentsExpanded(false);
+}
+function setContentsExpanded(on) {
+    var w = projectwindow(), tree = w.$find ? w.$find('RadTreeView1') : null;
+    if (tree) tree.get_allNodes().forEach(function (n) { if (n.get_nodes().get_count()) n.set_expanded(on); });
+}
+
+// Page comments ([comments]): a stored comment shows when the page is loaded again.
+function ShowCommentBox() {
+    document.getElementById('tblCommentWindow').style.display = '';
+    document.getElementById('txtPageCommentBox').focus();
+}
+function AddPageComment(pageid, approve) {
+    var text = document.getElementById('txtPageCommentBox').value;
+    if (!text.trim()) return;
+    ajaxaction({ action: 'ADDCOMMENT', pageid: pageid, comment: text }, function () {
+        if (approve !== 'true') return location.reload();
+        document.getElementById('tblCommentWindow').style.display = 'none';
+        document.getElementById('trCommentThankyouMessage').style.display = '';
+    });
+}
+function ChangeCommentStatus(id) {
+    ajaxaction({ action: 'CHANGECOMMENTSTATUS', commentid: id, status: document.getElementById('lstcommentstatus' + id).value });
+}
+function DeleteComment(id) {
+    if (!confirm('Delete this comment?')) return;
+    ajaxaction({ action: 'DELETECOMMENT', commentid: id }, function () {
+        var row = document.getElementById('trComment' + id);
+        if (row) row.parentNode.removeChild(row);
+    });
+}
+
+// Was this helpful ([was this helpful]): the answer and its reason are stored as a hidden comment.
+function AddHelpfulComment(pageid, helpful, text) {
+    var user = projectwindow().document.getElementById('txtactiveusername');
+    ajaxaction({ action: 'ADDHELPFULCOMMENT', pageid: pageid, helpful: helpful, comment: text, username: user ? user.value : '' }, function () {
+        document.getElementById('tblWasHelpfulComment').style.display = 'none';
+        document.getElementById('tblNotHelpfulComment').style.display = 'none';
+        document.getElementById('spanhelpfulmessage').style.display = '';
+    });
+}
+
+// Rating ([rate page]): the red stars follow the mouse; a click stores the rating and shows the new average.
+function ShowStarSelection(width) {
+    document.getElementById('divredstars').style.width = width + 'px';
+}
+function HideStarSelection() {
+    document.getElementById('divredstars').style.width = '1px';
+}
+function ProcessStarSelection(pageid, stars) {
+    ajaxaction({ action: 'RATEPAGE', pageid: pageid, stars: stars }, function () { location.reload(); });
 }
