@@ -770,7 +770,7 @@ Module _Search
         Else
             ' This page contains conditional content
             ' USE THE CURRENT USER AND SKIN VARIABLES
-            sProjectName = request.Form("projectname")
+            sProjectName = ProjName(ProjPath(request))
             sSkin = session(sProjectName & "_skin")
             sUsername = session(sProjectName & "_username")
 

@@ -67,8 +67,8 @@ Public Class ReadingTests
     End Sub
 
     <Fact>
-    Public Sub V3_ASearchThatFindsNothingOrLooksInAnUnknownSectionShowsNoResultsAndASectionNarrowsIt()
-        Project("I12aFilter")
+    Public Sub V3_ASearchThatFindsNothingOrLooksInAnUnknownSectionShowsNoResultsAndASectionOrAConditionNarrowsIt()
+        Dim admin = Project("I12aFilter", "<span class=""conditional_start"">IF USER admin</span>Authors only<span class=""conditional_end"">end if</span>")
         site.Sql("I12aFilter/data/project.sdf",
                  "UPDATE _contents SET [contents xml] = replace([contents xml], '<Node Text=""Welcome"" Value=""welcome"" />', " &
                  "'<Node Text=""Welcome"" Value=""welcome"" /><Node Text=""Guide"" Value=""guide""><Node Text=""Setup"" Value=""setup"" /></Node>'); " &
@@ -81,6 +81,8 @@ Public Class ReadingTests
         Assert.Contains("Found 1 results", section)
         Assert.Contains("parent.loadpage('setup')", section)
         Assert.Contains("Found 2 results", browser.Get(search & "start&filter=searchall"))
+        Assert.Contains("Found 0 results", browser.Get(search & "authors"))
+        Assert.Contains("Found 1 results", admin.Get(search & "authors"))
     End Sub
 
     <Fact>
