@@ -59,6 +59,7 @@ Module _Search
 
         If UCase(sSearchFilter) <> "SEARCHALL" And sSearchFilter <> "" Then
             sContentsXML = GetXML_applyFilter(sContentsXML, sSearchFilter)
+            If sContentsXML = "error" Then sContentsXML = "<Tree></Tree>"
         End If
 
         If UCase(session(sProjectName & "_perm_editpages")) = "TRUE" Then
@@ -769,7 +770,7 @@ Module _Search
         Else
             ' This page contains conditional content
             ' USE THE CURRENT USER AND SKIN VARIABLES
-            sProjectName = request.Form("projectname")
+            sProjectName = ProjName(ProjPath(request))
             sSkin = session(sProjectName & "_skin")
             sUsername = session(sProjectName & "_username")
 
