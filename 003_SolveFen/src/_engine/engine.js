@@ -12,6 +12,8 @@ function DeletePublishFolder(project, folder) {
     x.setRequestHeader('Content-Type', 'application/x-www-form-urlencoded');
     x.onload = function () { location.reload(); };
     x.send('action=DELETEPUBLISHFOLDER&projectname=' + encodeURIComponent(project) + '&foldername=' + encodeURIComponent(folder));
+}
+
 // Project properties (tools_Properties.aspx): a click in the contents tree makes that page the start page.
 function SelectStartPage(sender, args) {
     document.getElementById('txtStartPage').value = args.get_node().get_value();
