@@ -14,6 +14,7 @@ rm -f "$OUT"/*.pdb "$OUT"/bin/*.pdb
 cp -r 003_SolveFen/src/_engine 003_SolveFen/src/template_* "$OUT"/
 cp 003_SolveFen/src/web.config 003_SolveFen/src/default.htm "$OUT"/
 cp 003_SolveFen/src/*.aspx "$OUT"/_engine/
+mv "$OUT"/_engine/broken_links.aspx "$OUT"/_engine/reports/   # linked as a report
 for sql in "$OUT"/_engine/config/*.sql "$OUT"/template_*/data/*.sql; do
     rm -f "${sql%.sql}.sdf"
     sqlite3 "${sql%.sql}.sdf" < "$sql" > /dev/null

@@ -88,7 +88,7 @@ Public Class Broken_Links
         '2011-05-27
         Dim sContentsXML As String = _Contents_Functions.GetContentsXML(cn)
 
-        Response.Write("<link href=""Images/Reports.css"" type=""text/css"" rel=""stylesheet""/>")
+        Response.Write("<link href=""images/Reports.css"" type=""text/css"" rel=""stylesheet""/>")
         Response.Flush()
 
         Dim iPos As Integer = InStr(sHTML, "<A", CompareMethod.Text)

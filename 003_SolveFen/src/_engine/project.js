@@ -156,7 +156,7 @@ function DeleteSelectedPage() {
 function changeskin(current) {
     var skin = document.getElementById('LstSkins').value;
     if (skin === 'More Skins...') radopen('../_engine/tools_skins.aspx?projectname=' + encodeURIComponent(ProjectName()), 'Tools');
-    else if (skin !== '' && skin !== current) location.href = 'default.aspx?skin=' + encodeURIComponent(skin);
+    else if (skin !== '' && skin !== current) ajaxaction({ action: 'CHANGESKIN', skin: skin }, function () { location.href = 'default.aspx'; });
 }
 function ShowTools(project) {
     radopen('../_engine/tools.aspx?projectname=' + encodeURIComponent(project), 'Tools');

@@ -114,6 +114,7 @@ INSERT INTO [_contents] ([name], [contents xml]) VALUES ('help contents',
 '<Node Text="Cover Page" Value="word_cover_page" />' ||
 '<Node Text="(Help Pages)" Value="(help_pages)" /></Node>' ||
 '<Node Text="Reports" Value="admin__reports" ImageUrl="../_engine/images/pageicon_piechart.png" ExpandedImageUrl="../_engine/images/pageicon_piechart.png"></Node>' ||
+'<Node Text="Report List" Value="reports" ImageUrl="../_engine/images/pageicon_piechart.png" ExpandedImageUrl="../_engine/images/pageicon_piechart.png" />' ||
 '</Node></Tree>');
 
 INSERT INTO [_HelpPages] ([ID], [PageName], [html], [type], [created by], [created date], [modified by], [modified date]) VALUES
@@ -125,3 +126,7 @@ INSERT INTO [_HelpPages] ([ID], [PageName], [html], [type], [created by], [creat
     ('pdf_index', 'Index', '<h2>Index</h2>', 'admin', 'admin', datetime('now', 'localtime'), 'admin', datetime('now', 'localtime')),
     ('word_cover_page', 'Cover Page', '<p><img src="images/word_coverpage.jpg" /></p><h1>[project name]</h1>', 'admin', 'admin', datetime('now', 'localtime'), 'admin', datetime('now', 'localtime')),
     ('admin__reports', 'Reports', '<h1>Reports</h1>[Report List]', 'admin', 'admin', datetime('now', 'localtime'), 'admin', datetime('now', 'localtime'));
+
+-- The page that page.aspx?pageid=reports shows: the report list, and a report of _engine\reports\ with &sys=.
+INSERT INTO [_HelpPages] ([ID], [PageName], [html], [type], [created by], [created date], [modified by], [modified date]) VALUES
+    ('reports', 'Report List', '<h1>Reports</h1>[Report List]', 'admin', 'admin', datetime('now', 'localtime'), 'admin', datetime('now', 'localtime'));
