@@ -67,6 +67,7 @@ function DisplayContents() {
 
 // Shows a page: in the page frame (FRAMES) or as the whole project page (FLAT); url is a page's external URL.
 function loadpage(id, url) {
+    if (url) url = url.replace(/\[project name\]/gi, encodeURIComponent(ProjectName())); // system reports' links
     var frame = document.getElementById('frame_page');
     if (frame) frame.src = url || 'page.aspx?pageid=' + encodeURIComponent(id);
     else location.href = url || 'default.aspx?pageid=' + encodeURIComponent(id);
