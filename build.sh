@@ -16,6 +16,7 @@ cp stubs/ftiens4/*.js "$OUT"/_engine/config/static/   # the tree script's stand-
 mkdir -p "$OUT"/_engine/reports   # the report list reads it, also when it holds no report
 cp 003_SolveFen/src/web.config 003_SolveFen/src/default.htm "$OUT"/
 cp 003_SolveFen/src/*.aspx "$OUT"/_engine/
+mv "$OUT"/_engine/broken_links.aspx "$OUT"/_engine/reports/   # linked as a report
 for sql in "$OUT"/_engine/config/*.sql "$OUT"/template_*/data/*.sql; do
     rm -f "${sql%.sql}.sdf"
     sqlite3 "${sql%.sql}.sdf" < "$sql" > /dev/null

@@ -68,6 +68,7 @@ function DisplayContents() {
 
 // Shows a page: in the page frame (FRAMES) or as the whole project page (FLAT); url is a page's external URL.
 function loadpage(id, url) {
+    if (url) url = url.replace(/\[project name\]/gi, encodeURIComponent(ProjectName())); // system reports' links
     var frame = document.getElementById('frame_page');
     if (frame) frame.src = url || 'page.aspx?pageid=' + encodeURIComponent(id);
     else location.href = url || 'default.aspx?pageid=' + encodeURIComponent(id);
@@ -157,7 +158,7 @@ function DeleteSelectedPage() {
 function changeskin(current) {
     var skin = document.getElementById('LstSkins').value;
     if (skin === 'More Skins...') radopen('../_engine/tools_skins.aspx?projectname=' + encodeURIComponent(ProjectName()), 'Tools');
-    else if (skin !== '' && skin !== current) location.href = 'default.aspx?skin=' + encodeURIComponent(skin);
+    else if (skin !== '' && skin !== current) ajaxaction({ action: 'CHANGESKIN', skin: skin }, function () { location.href = 'default.aspx'; });
 }
 function ShowTools(project) {
     radopen('../_engine/tools.aspx?projectname=' + encodeURIComponent(project), 'Tools').setSize(600, 560);
