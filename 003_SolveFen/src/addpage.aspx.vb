@@ -187,7 +187,7 @@ Public Class AddPage
         'Do not allow certain characters & system page names
         sErr = _Misc.ValidatePageName(sPageName)
         If sErr <> "" Then
-            tdMessage.InnerHtml = "<img src=""images/Warning_icon.png"" align=""center""/>&nbsp;<span style=""color:Red"">" & sErr & "</span>"
+            tdMessage.InnerHtml = "<img src=""images/warning_icon.png"" align=""center""/>&nbsp;<span style=""color:Red"">" & sErr & "</span>"
             Exit Sub
         End If
 

@@ -119,7 +119,7 @@ Public Sub GetContentsStatus()
     Dim sProjectsPath As String = GetProjectsPath(Request)
     Dim sProjectName As String = Request.Form("projectname")
 
-    If _Contents_Functions.IsContentsLocked = True Then
+    If _Contents_Functions.IsContentsLocked(sProjectName, Session, Application) <> "" Then
         sStatus = "_locked_"
     Else
         If ContentsNeedsUpdate(sProjectName, sProjectsPath) = True Then

@@ -64,8 +64,8 @@
                         <td id="tdpageleft" runat="server"></td>
                         <td id="tdpage" runat="server">
                             <div id="divEditPageButton" runat="server" class="EditPageButton" style="display:none" onclick="EditPage()">Edit</div>
-                            <div id="divPublishPageButton" runat="server" class="EditPageButton" style="display:none"><span id="spanPublishPage" runat="server" onclick="PublishPage()">Publish</span></div>
-                            <div id="divDeleteDraft" runat="server" class="EditPageButton" style="display:none" onclick="DeleteDraft()">Delete Draft</div>
+                            <div id="divPublishPageButton" runat="server" class="EditPageButton" style="display:none"><span id="spanPublishPage" runat="server" onclick="PublishPage()">Publish</span>
+                                <span onclick="CompareDraft()">Compare</span> <span id="divDeleteDraft" runat="server" onclick="DeleteDraft()">Delete Draft</span></div>
                             <div id="divEditPageHeaderButton" runat="server" class="EditPageButton" style="display:none" onclick="EditPage()">Edit</div>
                             <table id="tblFixedTable" runat="server" class="FixedTable" cellpadding="0" cellspacing="0">
                                 <tr><td>

@@ -462,7 +462,7 @@ Public Class default_project
         sText = sText & "<!DOCTYPE html PUBLIC ""-//W3C//DTD XHTML 1.0 Transitional//EN"" ""http://www.w3.org/TR/xhtml1/DTD/xhtml1-transitional.dtd"">"
         sText = sText & "<html>"
         sText = sText & "<head>"
-        sText = sText & "<link href=""../_engine/AppStyles.css"" type=""text/css"" rel=""stylesheet""/>"
+        sText = sText & "<link href=""../_engine/appstyles.css"" type=""text/css"" rel=""stylesheet""/>"
         sText = sText & "<link href=""pagestyles.css"" type=""text/css"" rel=""stylesheet""/>"
         sText = sText & "<link href=""../_engine/EditorStyles.css"" type=""text/css"" rel=""stylesheet""/>"
         sText = sText & "<link href=""style_" & sSkin & ".css"" type=""text/css"" rel=""stylesheet""/>"
@@ -1666,6 +1666,7 @@ Public Class default_project
         cn.Open()
         LoadContents(cn)
         cn.Close()
+        imgLockedContents.Style("display") = "none"
 
     End Sub
 
@@ -1713,6 +1714,7 @@ Public Class default_project
 
         destNode.Expanded = True
         sourceNode.TreeView.UnselectAllNodes()
+        divSaveContents.Style("display") = ""
 
 
     End Sub

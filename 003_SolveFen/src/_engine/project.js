@@ -17,14 +17,6 @@ function ajaxaction(fields, done) {
     x.send(body);
 }
 
-// The session has ended: the project's default.aspx starts it again, then url is loaded.
-function ReloadSessionandPage(project, url) {
-    var x = new XMLHttpRequest();
-    x.open('GET', '../' + encodeURIComponent(project) + '/default.aspx', true);
-    x.onload = function () { location.replace(url); };
-    x.send();
-}
-
 // FRAMES format: the page frame and the contents take the height left in the window, then the layout shows.
 function window_resize() {
     var main = document.getElementById('tblmain');
@@ -37,6 +29,42 @@ function window_resize() {
 
 // Started on load for authors (Enterprise edition); the authoring jobs' periodic checks belong here.
 function Timer() {
+    var id = CurrentPageID();
+    if (id !== ServerPageID) {
+        ServerPageID = id;
+        ajaxaction({ action: 'SETSERVERPAGEID', pageid: id, pageurl: CurrentPageURL() });
+    }
+    if (EditingPageID) ajaxaction({ action: 'REPORTACTIVEPAGE', activepageid: EditingPageID });
+    else if (document.getElementById('divSaveContents').style.display === '') ajaxaction({ action: 'REPORTACTIVEPAGE', activecontents: 'true' });
+    else ajaxaction({ action: 'GETCONTENTSSTATUS' }, function (r) {
+        var locked = document.getElementById('imgLockedContents').style.display === '';
+        if (r.indexOf('_locked_') >= 0) { if (!locked) document.getElementById('btnLockContents').click(); }
+        else if (locked || r.indexOf('_need update_') >= 0) document.getElementById('btnReloadContents').click();
+    });
+    setTimeout(Timer, 15000);
+}
+var ServerPageID = '', EditingPageID = '';
+
+// The page shown: the selected node of the contents, and its external URL.
+function CurrentPageID() {
+    var node = $find('RadTreeView1') && $find('RadTreeView1').get_selectedNode();
+    return node ? node.get_value() : '';
+}
+function CurrentPageURL() {
+    var node = $find('RadTreeView1') && $find('RadTreeView1').get_selectedNode();
+    return node && node.get_attributes().getAttribute('externalURL') || '';
+}
+
+// The text that the engine's ajax page put in its body.
+function AjaxBody(text) {
+    return new DOMParser().parseFromString(text, 'text/html').body.innerHTML;
+}
+
+// Shows the lock message in an ajax answer; true when there is one.
+function LockMessage(text) {
+    var m = /<lock_message>([\s\S]*)<\/lock_message>/.exec(text);
+    if (m) alert(m[1]);
+    return !!m;
 }
 
 // A window is dragged by its title bar: BeginMove on mousedown, then the body's mouse handlers.
@@ -92,7 +120,12 @@ function onNodeClicking(sender, args) {
     loadpage(node.get_value(), node.get_attributes().getAttribute('externalURL'));
 }
 
+// A drop posts back to the server (RadTreeView1_HandleDrop), unless another user holds the contents.
 function onNodeDropping(sender, args) {
+    if (document.getElementById('imgLockedContents').style.display === '') {
+        alert('The contents is being edited by another user.');
+        args.set_cancel(true);
+    }
 }
 
 // A renamed node keeps its first name for the server's save.
@@ -124,13 +157,81 @@ function MoveNode(dir) {
 }
 
 function ShowSaveContents() {
-    document.getElementById('divSaveContents').style.display = '';
+    var save = document.getElementById('divSaveContents');
+    if (save.style.display === '') return;
+    save.style.display = '';
+    ajaxaction({ action: 'CONTENTSLOCKSTATUS', prop: 'EDITCONTENTS' }, function (r) {
+        if (LockMessage(r) || r.indexOf('_need update_') >= 0) document.getElementById('btnReloadContents').click();
+    });
 }
 
 // Page properties window (_engine/system_PageProperties.htm in divproperties).
+// The fields show the selected node's values; Set_Property puts a changed value on the node for Save Contents.
 function ShowPageProperties(name) {
+    var node = $find('RadTreeView1').get_selectedNode();
+    if (!node) { alert('Select a page in the contents first.'); return; }
+    var a = node.get_attributes(), field = function (id) { return document.getElementById(id); };
+    field('lstPageStatus').value = a.getAttribute('NewStatus') || node.get_cssClass().replace(/^TreeNode_status_/i, '');
+    field('lstPageType').value = a.getAttribute('pagetype') || '';
+    field('lstPageIcon').value = node.get_imageUrl().replace(/^images\//, '') || '[Auto]';
+    if (field('lstPageIcon').selectedIndex < 0) field('lstPageIcon').selectedIndex = 0;
+    field('lstLargeIcon').value = a.getAttribute('LargeIcon') || '[Auto]';
+    field('txtPageKeywords').value = a.getAttribute('keywords') || '';
+    ['skinhide', 'skinlock'].forEach(function (box) {
+        var skins = ',' + (a.getAttribute(box === 'skinhide' ? 'HiddenSkins' : 'LockedSkins') || '') + ',';
+        [].forEach.call(document.getElementsByName(box), function (c) { c.checked = skins.indexOf(',' + c.value + ',') >= 0; });
+    });
     document.getElementById('divPagePropertiesTitle').innerHTML = name;
     document.getElementById('divPageProperties').style.display = '';
+}
+function Set_Property(prop) {
+    var node = $find('RadTreeView1').get_selectedNode(), a = node.get_attributes(), value = '';
+    if (prop === 'status') {
+        value = document.getElementById('lstPageStatus').value;
+        a.setAttribute('NewStatus', value || 'none');
+        node.set_cssClass(value ? 'TreeNode_status_' + value : '');
+    } else if (prop === 'type') {
+        var list = document.getElementById('lstPageType');
+        if (list.value === '(Edit List)') {
+            list.selectedIndex = list.data || 0;
+            radopen('../_engine/editlist.aspx?projectname=' + encodeURIComponent(ProjectName()) + '&dataset=_PageType&fieldname=_PageType', 'EditList');
+            return;
+        }
+        list.data = list.selectedIndex;
+        a.setAttribute('pagetype', list.value);
+        a.setAttribute('NewPageType', list.value || 'none');
+    } else if (prop === 'keywords') {
+        value = document.getElementById('txtPageKeywords').value;
+        a.setAttribute('keywords', value);
+        a.setAttribute('NewKeywords', value || 'none');
+    } else if (prop === 'pageicon') {
+        value = document.getElementById('lstPageIcon').value;
+        node.set_imageUrl(value === '[Auto]' ? '' : 'images/' + value);
+        if (value === '[Auto]') a.removeAttribute('ExpandedImageUrl'); else a.setAttribute('ExpandedImageUrl', 'images/' + value);
+    } else if (prop === 'largeicon') {
+        value = document.getElementById('lstLargeIcon').value;
+        if (value === '[Auto]') a.removeAttribute('LargeIcon'); else a.setAttribute('LargeIcon', value);
+    } else {
+        value = [].filter.call(document.getElementsByName(prop), function (c) { return c.checked; }).map(function (c) { return c.value; }).join(',');
+        a.setAttribute(prop === 'skinhide' ? 'HiddenSkins' : 'LockedSkins', value);
+    }
+    ShowSaveContents();
+}
+// The column headings check or clear every skin's box.
+function ToggleHideCheckboxes() {
+    ToggleCheckboxes('skinhide');
+}
+function ToggleLockCheckboxes() {
+    ToggleCheckboxes('skinlock');
+}
+function ToggleCheckboxes(name) {
+    var boxes = document.getElementsByName(name), on = ![].every.call(boxes, function (c) { return c.checked; });
+    [].forEach.call(boxes, function (c) { c.checked = on; });
+    Set_Property(name);
+}
+// The page and large icon lists (EditIconList.aspx: upload, delete).
+function EditIcons(type) {
+    radopen('../_engine/EditIconList.aspx?projectname=' + encodeURIComponent(ProjectName()) + '&type=' + type, 'EditIconList');
 }
 function ClosePageProperties() {
     document.getElementById('divPageProperties').style.display = 'none';
@@ -140,16 +241,72 @@ function ShowAddForm() {
     radopen('../_engine/addpage.aspx?projectname=' + encodeURIComponent(ProjectName()), 'AddPage');
 }
 
-// Authoring: page editing, saving, publishing and deleting are filled in by their jobs.
+// Authoring: the page opens in the editor unless another user edits it; Save writes it (a draft in draft mode).
 function EditPage() {
+    var id = CurrentPageID();
+    if (!id) return;
+    ajaxaction({ action: 'LOCKSTATUS', pageid: id }, function (r) {
+        if (LockMessage(r)) return;
+        ajaxaction({ action: 'GETEDITORHTML', pageid: id }, function (html) {
+            EditingPageID = id;
+            $find('editor1').set_html(AjaxBody(html));
+            ShowEditor(true);
+        });
+    });
+}
+function ShowEditor(on) {
+    ['divEditPageButton', 'divEditPageHeaderButton', 'divpage'].forEach(function (id) { document.getElementById(id).style.display = on ? 'none' : ''; });
+    document.getElementById('diveditor').style.display = on ? '' : 'none';
 }
 function Save(mode) {
+    var id = EditingPageID;
+    ajaxaction({ action: 'SAVEPAGE', pageid: id, pagehtml: $find('editor1').get_html() }, function () {
+        EditingPageID = '';
+        ShowEditor(false);
+        loadpage(id);
+    });
 }
 function PublishPage() {
+    ajaxaction({ action: 'PUBLISHPAGE', pageid: CurrentPageID() }, function () { loadpage(CurrentPageID()); });
 }
 function DeleteDraft() {
+    if (confirm('Delete the draft of this page?')) ajaxaction({ action: 'DELETEDRAFTPAGE', pageid: CurrentPageID() }, function () { loadpage(CurrentPageID()); });
 }
+// The draft and the live page side by side, in a new window.
+function CompareDraft() {
+    ajaxaction({ action: 'GETCOMPAREHTML', pageid: CurrentPageID() }, function (r) {
+        var m = /<drafthtml>([\s\S]*)<\/drafthtml><livehtml>([\s\S]*)<\/livehtml>/.exec(r) || ['', '', ''];
+        var w = openNewWindow('', 1000, 600);
+        w.document.write('<html><head><link href="pagestyles.css" rel="stylesheet" type="text/css"/></head><body><table style="width:100%"><tr><th>Draft</th><th>Live</th></tr><tr><td style="vertical-align:top;width:50%">' + m[1] + '</td><td style="vertical-align:top">' + m[2] + '</td></tr></table></body></html>');
+        w.document.close();
+    });
+}
+// Deletes the selected page and its subtree from the database, then from the contents, which are saved.
 function DeleteSelectedPage() {
+    var node = $find('RadTreeView1').get_selectedNode();
+    if (!node || !confirm('Delete the page "' + node.get_text() + '" and the pages under it?')) return;
+    ajaxaction({ action: 'CONTENTSLOCKSTATUS', prop: 'DELETEPAGE' }, function (r) {
+        if (LockMessage(r)) return;
+        ajaxaction({ action: 'DELETEPAGE', pageid: node.get_value() }, function () {
+            node.get_parent().get_nodes().remove(node);
+            document.getElementById('btnSaveContents').click();
+        });
+    });
+}
+// addpage.aspx made the page: it goes into the contents after the selected node and opens; Save Contents keeps it.
+function AddPage(id, name, extpath, draftaction) {
+    var tree = $find('RadTreeView1'), selected = tree.get_selectedNode(), node = new Telerik.Web.UI.RadTreeNode();
+    node.set_text(name);
+    node.set_value(id);
+    if (extpath) node.get_attributes().setAttribute('externalURL', extpath);
+    if (draftaction) node.set_cssClass('TreeNode_status_' + draftaction);
+    if (selected && selected.get_parent()) selected.get_parent().get_nodes().insert(selected.get_index() + 1, node);
+    else tree.get_nodes().add(node);
+    node.select();
+    ShowSaveContents();
+    loadpage(id, extpath);
+    var w = document.getElementsByName('AddPage')[0];
+    if (w && w.radWindow) w.radWindow.close();
 }
 
 // Admin toolbar.
