@@ -1666,7 +1666,7 @@ Public Class default_project
         cn.Open()
         LoadContents(cn)
         cn.Close()
-        imgLockedContents.Style("display") = "none"
+        imgLockedContents.Attributes("style") = "display:none"
 
     End Sub
 
@@ -1714,7 +1714,7 @@ Public Class default_project
 
         destNode.Expanded = True
         sourceNode.TreeView.UnselectAllNodes()
-        divSaveContents.Style("display") = ""
+        ScriptManager.RegisterStartupScript(Me.Page, Page.GetType(), "dropScript", "ShowSaveContents()", True)
 
 
     End Sub

@@ -30,7 +30,7 @@ function window_resize() {
 // Started on load for authors (Enterprise edition); the authoring jobs' periodic checks belong here.
 function Timer() {
     var id = CurrentPageID();
-    if (id !== ServerPageID) {
+    if (id && id !== ServerPageID) {
         ServerPageID = id;
         ajaxaction({ action: 'SETSERVERPAGEID', pageid: id, pageurl: CurrentPageURL() });
     }
