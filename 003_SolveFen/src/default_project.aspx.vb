@@ -1714,7 +1714,7 @@ Public Class default_project
 
         destNode.Expanded = True
         sourceNode.TreeView.UnselectAllNodes()
-        ScriptManager.RegisterStartupScript(Me.Page, Page.GetType(), "dropScript", "ShowSaveContents()", True)
+        ClientScript.RegisterStartupScript(GetType(String), "dropScript", "ShowSaveContents();", True)
 
 
     End Sub
