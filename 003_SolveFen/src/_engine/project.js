@@ -27,7 +27,8 @@ function window_resize() {
     main.style.visibility = 'visible';
 }
 
-// Started on load for authors (Enterprise edition); the authoring jobs' periodic checks belong here.
+// Started on load for authors (Enterprise edition), then every 15 seconds: tells the server the page shown, keeps
+// this user's page or contents lock, and locks or reloads the contents when another user holds or changed them.
 function Timer() {
     var id = CurrentPageID();
     if (id && id !== ServerPageID) {
@@ -161,7 +162,9 @@ function ShowSaveContents() {
     if (save.style.display === '') return;
     save.style.display = '';
     ajaxaction({ action: 'CONTENTSLOCKSTATUS', prop: 'EDITCONTENTS' }, function (r) {
-        if (LockMessage(r) || r.indexOf('_need update_') >= 0) document.getElementById('btnReloadContents').click();
+        var update = r.indexOf('_need update_') >= 0;
+        if (update) alert('Another user changed the contents: they are reloaded.');
+        if (LockMessage(r) || update) document.getElementById('btnReloadContents').click();
     });
 }
 
@@ -173,6 +176,7 @@ function ShowPageProperties(name) {
     var a = node.get_attributes(), field = function (id) { return document.getElementById(id); };
     field('lstPageStatus').value = a.getAttribute('NewStatus') || node.get_cssClass().replace(/^TreeNode_status_/i, '');
     field('lstPageType').value = a.getAttribute('pagetype') || '';
+    field('lstPageType').data = field('lstPageType').selectedIndex;
     field('lstPageIcon').value = node.get_imageUrl().replace(/^images\//, '') || '[Auto]';
     if (field('lstPageIcon').selectedIndex < 0) field('lstPageIcon').selectedIndex = 0;
     field('lstLargeIcon').value = a.getAttribute('LargeIcon') || '[Auto]';
@@ -238,7 +242,9 @@ function ClosePageProperties() {
 }
 
 function ShowAddForm() {
-    radopen('../_engine/addpage.aspx?projectname=' + encodeURIComponent(ProjectName()), 'AddPage');
+    ajaxaction({ action: 'CONTENTSLOCKSTATUS', prop: 'SHOWADDPAGEFORM' }, function (r) {
+        if (!LockMessage(r)) radopen('../_engine/addpage.aspx?projectname=' + encodeURIComponent(ProjectName()), 'AddPage');
+    });
 }
 
 // Authoring: the page opens in the editor unless another user edits it; Save writes it (a draft in draft mode).
