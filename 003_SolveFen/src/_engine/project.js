@@ -273,10 +273,18 @@ function Save(mode) {
     });
 }
 function PublishPage() {
-    ajaxaction({ action: 'PUBLISHPAGE', pageid: CurrentPageID() }, function () { loadpage(CurrentPageID()); });
+    ajaxaction({ action: 'PUBLISHPAGE', pageid: CurrentPageID() }, DraftDone);
 }
 function DeleteDraft() {
-    if (confirm('Delete the draft of this page?')) ajaxaction({ action: 'DELETEDRAFTPAGE', pageid: CurrentPageID() }, function () { loadpage(CurrentPageID()); });
+    if (confirm('Delete the draft of this page?')) ajaxaction({ action: 'DELETEDRAFTPAGE', pageid: CurrentPageID() }, DraftDone);
+}
+// The page has no draft now: its node loses the draft status, which the saved contents would keep from readers.
+function DraftDone() {
+    var node = $find('RadTreeView1').get_selectedNode();
+    if (node && /^TreeNode_status_(New|Edit)Draft$/i.test(node.get_cssClass())) {
+        node.set_cssClass('');
+        document.getElementById('btnSaveContents').click();
+    } else loadpage(CurrentPageID());
 }
 // The draft and the live page side by side, in a new window.
 function CompareDraft() {
