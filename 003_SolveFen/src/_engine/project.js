@@ -319,6 +319,8 @@ function AddPage(id, name, extpath, draftaction) {
     node.select();
     ShowSaveContents();
     loadpage(id, extpath);
+    ServerPageID = id;
+    ajaxaction({ action: 'SETSERVERPAGEID', pageid: id, pageurl: extpath });
     var w = document.getElementsByName('AddPage')[0];
     if (w && w.radWindow) w.radWindow.close();
 }
