@@ -1,6 +1,5 @@
 ' Stand-in for SQL Server Compact's connection (System.Data.SqlServerCe), which runs only on Windows.
-' A .sdf file here is a SQLite database (journal mode WAL, so that readers left open do not block
-' writers, as in SQL Server Compact), opened through Mono.Data.Sqlite; T-SQL's LIKE replaces SQLite's.
+' A .sdf file here is a SQLite database, opened through Mono.Data.Sqlite; T-SQL's LIKE replaces SQLite's.
 Public Class SqlCeConnection
     Implements IDisposable
 
@@ -20,11 +19,11 @@ Public Class SqlCeConnection
         If Not IO.File.Exists(sPath) Then
             Throw New InvalidOperationException("The database file cannot be found. Check the path to the database. [ Data Source = " & sPath & " ]")
         End If
-        Try
-            IO.File.Open(sPath, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite).Close()
-        Catch ex As UnauthorizedAccessException
-            Throw New InvalidOperationException("Access to the database file is not allowed. [ File name = " & sPath & " ]", ex)
-        End Try
+        ' Asked of the file's attributes: opening and closing the file here would drop the SQLite locks
+        ' that other connections of this process hold on it.
+        If New IO.FileInfo(sPath).IsReadOnly Then
+            Throw New InvalidOperationException("Access to the database file is not allowed. [ File name = " & sPath & " ]")
+        End If
         Inner = New SqliteConnection("Data Source=" & sPath)
         Inner.Open()
     End Sub

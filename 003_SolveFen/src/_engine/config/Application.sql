@@ -1,5 +1,4 @@
 -- The engine's database (config\Application.sdf), built from this text by build.sh.
-PRAGMA journal_mode = WAL;
 
 CREATE TABLE [_ApplicationProperties] (
     [name] nvarchar(255) COLLATE NOCASE,

@@ -1,6 +1,5 @@
 -- The template project's database (data\project.sdf), built from this text by build.sh. A new
 -- project starts as a copy of it.
-PRAGMA journal_mode = WAL;
 
 CREATE TABLE [_Properties] (
     [property] nvarchar(255) COLLATE NOCASE,
