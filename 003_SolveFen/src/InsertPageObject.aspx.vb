@@ -70,10 +70,12 @@ Partial Public Class InsertPageObject
                 End If
             End If
 
+            ' the source goes into a JavaScript string too: its line breaks and quotes escaped there
+            Dim sScriptSource As String = Server.HtmlEncode(HttpUtility.JavaScriptStringEncode(sSource))
             sSource = Server.HtmlEncode(sSource)
 
             sConfigItem += "<tr>"
-            sConfigItem += "<td class=""InsertItemName"" onclick=""insertObject('" & sSource & "')"">"
+            sConfigItem += "<td class=""InsertItemName"" onclick=""insertObject('" & sScriptSource & "')"">"
             sConfigItem += "<input type=""hidden"" value=""" & sSource & """/>"
             sConfigItem += sPageObjectName
             sConfigItem += "</td>"

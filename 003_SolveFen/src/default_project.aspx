@@ -73,7 +73,16 @@
                                     <div id="diveditor" runat="server" style="display:none">
                                         <img id="imgSavePage" runat="server" src="../_engine/images/save.png" alt="Save" title="Save" onclick="Save('live')" />
                                         <span id="spanQuickImageUpload" runat="server"></span>
-                                        <telerik:RadEditor ID="editor1" runat="server" />
+                                        <telerik:RadEditor ID="editor1" runat="server" OnClientPasteHtml="PasteImages">
+                                            <Tools>
+                                                <telerik:EditorToolGroup>
+                                                    <telerik:EditorTool Name="linkpage" Text="Insert Link" />
+                                                    <telerik:EditorTool Name="InsertVariable" Text="Insert Variable" />
+                                                    <telerik:EditorTool Name="InsertCondition" Text="Insert Condition" />
+                                                    <telerik:EditorTool Name="InsertPageObject" Text="Insert Page Object" />
+                                                </telerik:EditorToolGroup>
+                                            </Tools>
+                                        </telerik:RadEditor>
                                     </div>
                                 </td></tr>
                             </table>

@@ -1,4 +1,4 @@
-' Stand-in for Telerik.Web.UI's RadEditor: an editable frame (and an HTML source view) whose HTML posts back.
+' Stand-in for Telerik.Web.UI's RadEditor: an editable frame (and an HTML source view) whose HTML posts back, with a toolbar of the declared tools and a paste event.
 Namespace FileExplorer
     Public Class FileExplorerConfiguration
         Public Property UploadPaths As String() = {}
@@ -20,7 +20,15 @@ End Enum
 
 Public Class EditorTool
     Public Property Name As String = ""
+    Public Property Text As String = ""
     Public Property Enabled As Boolean = True
+End Class
+
+' A group of the toolbar's tools, as declared in the editor's <Tools>; a click on a tool runs Telerik.Web.UI.Editor.CommandList[Name].
+<ParseChildren(True, "Tools")>
+Public Class EditorToolGroup
+    <PersistenceMode(PersistenceMode.InnerDefaultProperty)>
+    Public ReadOnly Property Tools As New List(Of EditorTool)
 End Class
 
 Public Class EditorCssClass
@@ -39,12 +47,15 @@ Public Class RadEditor
     Inherits RadWebControl
     Implements IPostBackDataHandler
     Private body As String = ""
-    Private ReadOnly tools As New Dictionary(Of String, EditorTool)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly others As New Dictionary(Of String, EditorTool)(StringComparer.OrdinalIgnoreCase)
     Public Property EditModes As EditModes = EditModes.All
     Public Property EnableResize As Boolean = True
     Public Property AllowScripts As Boolean
     Public Property Skin As String = ""
     Public Property ToolsFile As String = ""
+    Public Property OnClientPasteHtml As String = ""
+    <PersistenceMode(PersistenceMode.InnerProperty)>
+    Public ReadOnly Property Tools As New List(Of EditorToolGroup)
     Public ReadOnly Property CssClasses As New EditorCssClassCollection
     Public ReadOnly Property ImageManager As New FileExplorer.FileExplorerConfiguration
     Public ReadOnly Property FlashManager As New FileExplorer.FileExplorerConfiguration
@@ -75,8 +86,10 @@ Public Class RadEditor
     End Property
 
     Public Function FindTool(name As String) As EditorTool
-        If Not tools.ContainsKey(name) Then tools(name) = New EditorTool With {.Name = name}
-        Return tools(name)
+        Dim declared = Tools.SelectMany(Function(g) g.Tools).FirstOrDefault(Function(t) String.Equals(t.Name, name, StringComparison.OrdinalIgnoreCase))
+        If declared IsNot Nothing Then Return declared
+        If Not others.ContainsKey(name) Then others(name) = New EditorTool With {.Name = name}
+        Return others(name)
     End Function
 
     ' The hidden field carries the HTML URL-encoded, so that request validation lets it through.
@@ -88,6 +101,7 @@ Public Class RadEditor
     Protected Overrides Sub Render(writer As HtmlTextWriter)
         MyBase.Render(writer)
         writer.Write(Client.Init("editor", ClientID, (EditModes And EditModes.Html) <> 0))
+        writer.Write(Client.Init("editorTools", ClientID, Tools.SelectMany(Function(g) g.Tools).Where(Function(t) t.Enabled).Select(Function(t) New With {t.Name, t.Text}).ToArray(), OnClientPasteHtml))
     End Sub
 
     Public Function LoadPostData(postDataKey As String, postCollection As NameValueCollection) As Boolean Implements IPostBackDataHandler.LoadPostData

@@ -392,6 +392,40 @@ var Telerik = window.Telerik || {};
         found[id] = ed;
     };
 
+    // Editor tools: a button for each tool of the editor's <Tools>; a click runs Telerik.Web.UI.Editor.CommandList[name](name, editor, args).
+    // With OnClientPasteHtml, a paste of HTML or of an image (as <img src="data:...">) into the frame goes through that handler
+    // (args.get_value/set_value/set_cancel) before it is inserted.
+    T.Web.UI.Editor = { CommandList: {} };
+    T.editorTools = function (id, tools, onPaste) {
+        var ed = found[id], box = document.getElementById(id), frame = box.querySelector('iframe'), bar = el('div', 'padding:2px');
+        box.insertBefore(bar, frame);
+        tools.forEach(function (t) {
+            var b = el('button', 'margin-right:4px', bar);
+            b.type = 'button';
+            b.textContent = t.Text || t.Name;
+            b.onclick = function () { var c = T.Web.UI.Editor.CommandList[t.Name]; if (c) c(t.Name, ed, Args({})); };
+        });
+        if (onPaste) frame.addEventListener('load', function () {
+            frame.contentDocument.addEventListener('paste', function (e) {
+                var data = e.clipboardData, html = data.getData('text/html');
+                var image = [].filter.call(data.files || [], function (f) { return /^image\//.test(f.type); })[0];
+                if (!html && !image) return;
+                e.preventDefault();
+                function paste(h) {
+                    var a = Args({ commandName: 'Paste' });
+                    a.get_value = function () { return h; };
+                    a.set_value = function (v) { h = v; };
+                    fire(onPaste, ed, a);
+                    if (!a._cancel) ed.pasteHtml(h);
+                }
+                if (html) return paste(html);
+                var reader = new FileReader();
+                reader.onload = function () { paste('<img src="' + reader.result + '" />'); };
+                reader.readAsDataURL(image);
+            });
+        });
+    };
+
     // Upload: the page's OnClientFileUploaded handler runs as soon as a file is chosen (it then posts the form).
     T.uploaded = function (input, handler) {
         fire(handler, { get_id: function () { return input.id; } }, Args({ fileName: input.value.replace(/^.*[\\\/]/, '') }));

@@ -36,3 +36,18 @@ function getRadWindow() {
 function AddPageKeyPress(value, e) {
     return !(e.keyCode === 13 && value.trim() === '');
 }
+
+// Insert dialogs (InsertVariable.aspx, InsertPageObject.aspx): the item's HTML, given as a string or held in the clicked
+// element's hidden input, goes back to the editor that opened the dialog.
+function insertObject(item) {
+    getRadWindow().close(typeof item === 'string' ? item : item.getElementsByTagName('input')[0].value);
+}
+
+// Insert Link dialog (linkpage.aspx): a link to the page selected in the tree, or to an anchor of the page.
+function InsertLink() {
+    var node = $find('TreeView_linkpage').get_selectedNode(), anchor = document.getElementById('txtAnchor').value.trim();
+    if (document.getElementById('linktype').value === 'anchor') {
+        if (anchor) getRadWindow().close('<a href="#' + anchor + '">' + anchor + '</a>');
+    } else if (node) getRadWindow().close('<a href="default.aspx?pageid=' + node.get_value() + '">' + node.get_text() + '</a>');
+    else alert('Select a page in the contents.');
+}

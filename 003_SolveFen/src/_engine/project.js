@@ -528,3 +528,28 @@ function HideStarSelection() {
 function ProcessStarSelection(pageid, stars) {
     ajaxaction({ action: 'RATEPAGE', pageid: pageid, stars: stars }, function () { location.reload(); });
 }
+
+// Editor tools (editor1's <Tools>, named after their dialogs): each opens its dialog; the HTML that the dialog gives back
+// when it closes goes into the editor.
+document.addEventListener('DOMContentLoaded', function () {
+    if (!window.Telerik || !Telerik.Web.UI.Editor) return;
+    ['linkpage', 'InsertVariable', 'InsertCondition', 'InsertPageObject'].forEach(function (page) {
+        Telerik.Web.UI.Editor.CommandList[page] = function (name, editor) {
+            var w = radopen('../_engine/' + page + '.aspx?projectname=' + encodeURIComponent(ProjectName()));
+            w.setSize(520, 480);
+            w.add_close(function (sender, args) { if (args.get_argument()) editor.pasteHtml(args.get_argument()); });
+        };
+    });
+});
+
+// A pasted PNG image (a data: URL) is stored in the project's images folder (ajax SAVEPASTEIMAGE); the page refers to it there.
+function PasteImages(editor, args) {
+    var html = args.get_value(), images = html.match(/data:image\/png;base64,[^"']*/g) || [], left = images.length;
+    if (!left) return;
+    args.set_cancel(true);
+    images.forEach(function (data, i) {
+        var name = 'pasted_' + Date.now() + '_' + i + '.png';
+        html = html.replace(data, 'images/' + name);
+        ajaxaction({ action: 'SAVEPASTEIMAGE', ImageStream: data, filename: name }, function () { if (--left === 0) editor.pasteHtml(html); });
+    });
+}
