@@ -25,7 +25,7 @@ Public Class HostedAccountDetail
 
         Dim dbPath As String
 
-        dbPath = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        dbPath = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         conn = New SqlCeConnection("Data Source = " & dbPath & "config\Application.sdf")
         conn.Open()
 
@@ -72,7 +72,7 @@ Public Class HostedAccountDetail
         Dim sCompany As String
         Dim dbPath As String
 
-        dbPath = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        dbPath = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         conn = New SqlCeConnection("Data Source = " & dbPath & "config\Application.sdf")
         conn.Open()
 
@@ -106,7 +106,7 @@ Public Class HostedAccountDetail
         If (Request.QueryString("accountname") <> "" And UCase(Session("hosted_account")) = "ADMIN") Then
             sScript &= "parent.window.location.href=""HostedAccounts.aspx"";"
         Else
-            sScript &= "parent.window.location.href=""Default.aspx"";"
+            sScript &= "parent.window.location.href=""default.aspx"";"
         End If
         sScript &= "</Script>"
         ClientScript.RegisterStartupScript(GetType(String), "ServerGenCode", sScript)

@@ -27,7 +27,7 @@ Public Class HostedAccounts
         Dim ods As New DataSet
 
         ' connect to projects database
-        sPath = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        sPath = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         oCn = New SqlCeConnection("Data Source = " & sPath & "config\Application.sdf")
         oCn.Open()
 
@@ -133,7 +133,7 @@ Public Class HostedAccounts
         Dim sMessage As String
 
         ' get list of project accounts
-        sDBPath = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        sDBPath = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         sProjectsPath = _Misc.GetProjectsPath(Request)
 
         ' connect to projects database
@@ -211,7 +211,7 @@ Public Class HostedAccounts
         Dim odtr As SqlCeDataReader
         Dim sQuery As String
 
-        ' The result stays "" when the project has no email property.
+        ' The result stays "" when the project has no hosted account property.
         GetHostedProjectEmail = ""
 
         ' get the project email associated with this hosted project
@@ -219,7 +219,7 @@ Public Class HostedAccounts
         oCn = New SqlCeConnection("Data Source = " & sProjectPath & "data\project.sdf")
         oCn.Open()
 
-        sQuery = "Select * from [_Properties] where [property] = ""email"""
+        sQuery = "Select * from [_Properties] where [property] = 'Hosted Account'"
 
         ocout = New SqlCeCommand(sQuery, oCn)
         odtr = ocout.ExecuteReader

@@ -19,7 +19,7 @@ Partial Public Class ProjectInfo
     Sub LoadProjectInfo()
 
         Dim exePath As String
-        exePath = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        exePath = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         Dim projectname As String
         Dim projectPath As String
         Dim projectsPath = _Misc.GetProjectsPath(Request)
@@ -62,7 +62,7 @@ Partial Public Class ProjectInfo
         Dim accountName As String
         Dim li As ListItem
         Dim exePath As String
-        exePath = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        exePath = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
 
         Dim projectname As String
         Dim projectPath As String
@@ -95,7 +95,7 @@ Partial Public Class ProjectInfo
     Sub ChangeProjectInfo()
 
         Dim exePath As String
-        exePath = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        exePath = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         Dim projectname As String
         Dim projectPath As String
         Dim projectsPath = _Misc.GetProjectsPath(Request)
@@ -165,7 +165,7 @@ Partial Public Class ProjectInfo
 
 
         script = "<SCRIPT type='text/javascript'>"
-        script = script & "parent.window.location.href=""Default.aspx"";"
+        script = script & "parent.window.location.href=""default.aspx"";"
         script = script & "</Script>"
 
         Page.ClientScript.RegisterStartupScript(GetType(String), "ServerGenCode", script)

@@ -54,3 +54,10 @@ function ShowProjectInfo() {
 function UploadFileSelected(sender, args) {
     document.getElementById('btnUploadTrigger').click();
 }
+
+// btnShowAccountDetails (HostedAccounts.aspx): the selected account's details in a dialog.
+function ShowAccountDetails() {
+    var row = $find('grid_accounts').get_masterTableView().get_selectedItems()[0];
+    if (!row) alert('Please select an account.');
+    else radopen('HostedAccountDetail.aspx?accountname=' + encodeURIComponent(row.get_cell('account').textContent.trim()), 'AccountDetails');
+}
