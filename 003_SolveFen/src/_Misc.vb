@@ -488,7 +488,7 @@ Err:
                 Dim buffer(fs.Length - 1) As Byte
                 fs.Read(buffer, 0, buffer.Length)
 
-                Dim file_path As String = Replace(file, sFoldertoZip & "\", "", 1, , vbTextCompare)
+                Dim file_path As String = Replace(file.Replace("/", "\"), sFoldertoZip & "\", "", 1, , vbTextCompare)
                 Dim entry As New ZipEntry(file_path)
                 entry.DateTime = DateTime.Now
                 entry.Size = fs.Length

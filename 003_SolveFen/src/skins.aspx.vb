@@ -305,7 +305,7 @@ Partial Public Class tools_skins
         Dim sPhysicalApplicationPath As String, i As Integer, sSkinName As String, sPhysicalProjectPath As String, sProjectName As String
         Dim Files() As String
         Redim Files(0)
-        sPhysicalApplicationPath = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        sPhysicalApplicationPath = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         sProjectName = Request.QueryString("projectname")
         Dim sPhysicalProjectsPath = String.Concat(_Misc.GetProjectsPath(Request))
         sPhysicalProjectPath = String.Concat(sPhysicalProjectsPath, sProjectName, "\")
@@ -332,7 +332,7 @@ Partial Public Class tools_skins
         Array.Sort(Keys, objFiles)
                 
         'browse and add all htm files to the skinlist file and zip subfolders.
-        For i = ubound(objFiles) to 1 step -1
+        For i = ubound(objFiles) to 0 step -1
             sSkinName = objFiles(i).Name
             sSkinName = Left(sSkinName, Len(sSkinName) - 4) 'remove file ext
             sSkinName = Right(sSkinName, Len(sSkinName) - 5) 'remove left part of name
@@ -370,7 +370,7 @@ Partial Public Class tools_skins
         Dim strFile As String, objFile As FileInfo, strSplit() As String, strFileName As String, iUB As Integer
         For Each strFile In sFiles
             'parse string to get only the file name
-            strSplit = strFile.Split("\")
+            strSplit = strFile.Replace("/", "\").Split("\")
             strFileName = strSplit(strSplit.Length - 1)
             objFile = New FileInfo(strFile)
             'dont include the file thumbs.db

@@ -10,7 +10,7 @@ Public Class tools_Styles
         sAppPath = Me.Request.PhysicalPath
         ' Keeps the trailing backslash, so "C:\site\tools\styles.aspx" becomes "C:\site\tools\",
         ' the folder that holds appstyles.css.
-        sAppPath = sAppPath.Substring(0, sAppPath.LastIndexOf("\") + 1)
+        sAppPath = sAppPath.Replace("/", "\").Substring(0, sAppPath.Replace("/", "\").LastIndexOf("\") + 1)
 
         Dim sProjectName As String
         sProjectName = Request.QueryString("projectname")
@@ -51,7 +51,7 @@ Public Class tools_Styles
 
         'load app path
         sAppPath = Me.Request.PhysicalPath
-        sAppPath = sAppPath.Substring(0, sAppPath.LastIndexOf("\") + 1)
+        sAppPath = sAppPath.Replace("/", "\").Substring(0, sAppPath.Replace("/", "\").LastIndexOf("\") + 1)
 
         Dim sSkin As String
         If Request.QueryString("skin") <> "" Then
@@ -63,6 +63,10 @@ Public Class tools_Styles
         If sStyleSheet = "" Then
             sStyleSheet = Request.QueryString("stylesheet")
         End If
+        ' The tab of the stylesheet shown is selected, as Save writes the file of the selected tab.
+        For i As Integer = 0 To RadTabStrip1.Tabs.Count - 1
+            If UCase(RadTabStrip1.Tabs(i).Value) = UCase(sStyleSheet) Then RadTabStrip1.SelectedIndex = i
+        Next
 
 
         Dim sCSSFile As String
@@ -124,7 +128,7 @@ Public Class tools_Styles
         'get app path
         Dim sAppPath As String
         sAppPath = Me.Request.PhysicalPath
-        sAppPath = sAppPath.Substring(0, sAppPath.LastIndexOf("\") + 1)
+        sAppPath = sAppPath.Replace("/", "\").Substring(0, sAppPath.Replace("/", "\").LastIndexOf("\") + 1)
 
         Dim sSkin As String
         If Request.QueryString("skin") <> "" Then

@@ -540,7 +540,7 @@ Partial Class tools_SecurityGroupDetail
 
         ' The list page is reached only on paths that wrote the group. Every error path exits
         ' earlier and leaves this page showing its message.
-        Response.Redirect("../_engine/tools_SecurityGroupList.aspx?projectname=" & sProjectName)
+        Response.Redirect("../_engine/tools_SecurityGrouplist.aspx?projectname=" & sProjectName)
     End Sub
 
     Private Sub btnok_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnok.Click
@@ -550,7 +550,7 @@ Partial Class tools_SecurityGroupDetail
     Protected Sub btnCancel_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnCancel.Click
         Dim sProjectName As String
         sProjectName = Request.QueryString("projectname")
-        Response.Redirect("../_engine/tools_SecurityGroupList.aspx?projectname=" & sProjectName)
+        Response.Redirect("../_engine/tools_SecurityGrouplist.aspx?projectname=" & sProjectName)
     End Sub
 
 End Class
