@@ -167,3 +167,8 @@ function ShowPublish(project) {
 function SetHostedEdition() {
     ajaxaction({ action: 'CHANGEHOSTEDEDITION', edition: document.getElementById('lstHostedEdition').value }, function () { location.reload(); });
 }
+
+// The stylesheet editor (tools_Styles.aspx) in a dialog, showing the skin's stylesheet.
+function EditStyleSheet(skin) {
+    radopen('../_engine/tools_Styles.aspx?projectname=' + encodeURIComponent(ProjectName()) + '&stylesheet=SKIN&skin=' + encodeURIComponent(skin), 'Styles');
+}
