@@ -386,7 +386,7 @@ Partial Public Class tools_skins
     
     Protected Sub btnEdit_Click(sender As Object, e As EventArgs) Handles btnEdit.Click
         Dim sSkinName As String, sProjectName As String
-        If grid_skins.SelectedIndexes.Count = 0 Then tdMsg.InnerHtml = "<img src=""../_engine/images/Warning_icon.png"" align=""middle""/>&nbsp;Please select a skin to edit" : trMsg.Style.Add("display", "") : Exit Sub
+        If grid_skins.SelectedIndexes.Count = 0 Then tdMsg.InnerHtml = "<img src=""../_engine/images/warning_icon.png"" align=""middle""/>&nbsp;Please select a skin to edit" : trMsg.Style.Add("display", "") : Exit Sub
         
         sProjectName = Request.QueryString("projectname")
         sSkinName = CType(CType(grid_skins.SelectedItems(0), Telerik.Web.UI.GridDataItem).Cells(2), TableCell).Text
@@ -402,7 +402,7 @@ Partial Public Class tools_skins
         sCopyTo =  txtCopySkinName.Value
         sErr = _Misc.ValidateName(sCopyTo, "skin name")
         If file.exists(sProjectPath &  "skin_" & sCopyTo & ".htm") then sErr = "The skin '" & sCopyTo & "' already exists."
-        If sErr <> "" then divCopyMessage.innerHtml = "<img src=""../_engine/images/Warning_icon.png"" align=""middle""/>&nbsp;" & sErr : Exit Sub
+        If sErr <> "" then divCopyMessage.innerHtml = "<img src=""../_engine/images/warning_icon.png"" align=""middle""/>&nbsp;" & sErr : Exit Sub
         
         'Copy Skin
         CopySkin(sProjectName,sProjectPath, sSkinName, sCopyTo)
@@ -415,13 +415,13 @@ Partial Public Class tools_skins
     End Sub
     
     Protected Sub btnShowCopyForm_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnShowCopyForm.Click
-        If grid_skins.SelectedIndexes.Count = 0 Then tdMsg.InnerHtml = "<img src=""../_engine/images/Warning_icon.png"" align=""middle""/>&nbsp;Please select a skin to copy" : trMsg.Style.Add("display", "") : Exit Sub
+        If grid_skins.SelectedIndexes.Count = 0 Then tdMsg.InnerHtml = "<img src=""../_engine/images/warning_icon.png"" align=""middle""/>&nbsp;Please select a skin to copy" : trMsg.Style.Add("display", "") : Exit Sub
         tblCopyDialog.Style.Add("display", "") : txtCopySkinName.value="Copy_of_" & CType(CType(grid_skins.SelectedItems(0), Telerik.Web.UI.GridDataItem).Cells(2), TableCell).Text : divtransparency.Style.Add("display", "")
     End Sub
     
     Protected Sub btnShowDeleteForm_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnShowDeleteForm.Click
-        If grid_skins.Items.Count <= 1 then tdMsg.InnerHtml = "<img src=""../_engine/images/Warning_icon.png"" align=""middle""/>&nbsp;This skin cannot be deleted. The project must have at least one skin." : trMsg.Style.Add("display", "") : Exit Sub
-        If grid_skins.SelectedIndexes.Count = 0 Then tdMsg.InnerHtml = "<img src=""../_engine/images/Warning_icon.png"" align=""middle""/>&nbsp;Please select a skin to delete" : trMsg.Style.Add("display", "") : Exit Sub
+        If grid_skins.Items.Count <= 1 then tdMsg.InnerHtml = "<img src=""../_engine/images/warning_icon.png"" align=""middle""/>&nbsp;This skin cannot be deleted. The project must have at least one skin." : trMsg.Style.Add("display", "") : Exit Sub
+        If grid_skins.SelectedIndexes.Count = 0 Then tdMsg.InnerHtml = "<img src=""../_engine/images/warning_icon.png"" align=""middle""/>&nbsp;Please select a skin to delete" : trMsg.Style.Add("display", "") : Exit Sub
         tblDeleteDialog.Style.Add("display", "") : spanConfirmDelete.InnerHtml = CType(CType(grid_skins.SelectedItems(0), Telerik.Web.UI.GridDataItem).Cells(2), TableCell).Text : divtransparency.Style.Add("display", "")
     End Sub
     
@@ -450,7 +450,7 @@ Partial Public Class tools_skins
     End Sub
     
     Protected Sub btnShowRenameForm_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnShowRenameForm.Click
-        If grid_skins.SelectedIndexes.Count = 0 Then tdMsg.InnerHtml = "<img src=""../_engine/images/Warning_icon.png"" align=""middle""/>&nbsp;Please select a skin to rename" : trMsg.Style.Add("display", "") : Exit Sub
+        If grid_skins.SelectedIndexes.Count = 0 Then tdMsg.InnerHtml = "<img src=""../_engine/images/warning_icon.png"" align=""middle""/>&nbsp;Please select a skin to rename" : trMsg.Style.Add("display", "") : Exit Sub
         tblRenameDialog.Style.Add("display", "") : txtRenameSkinName.value=CType(CType(grid_skins.SelectedItems(0), Telerik.Web.UI.GridDataItem).Cells(2), TableCell).Text : divtransparency.Style.Add("display", "")
     End Sub
     
@@ -463,7 +463,7 @@ Partial Public Class tools_skins
         sCopyTo =  txtRenameSkinName.Value
         sErr = _Misc.ValidateName(sCopyTo, "skin name")
         If file.exists(sProjectPath &  "skin_" & sCopyTo & ".htm") then sErr = "The skin '" & sCopyTo & "' already exists."
-        if sErr <> "" then divRenameMessage.innerHtml = "<img src=""../_engine/images/Warning_icon.png"" align=""middle""/>&nbsp;" & sErr : Exit Sub
+        if sErr <> "" then divRenameMessage.innerHtml = "<img src=""../_engine/images/warning_icon.png"" align=""middle""/>&nbsp;" & sErr : Exit Sub
         'Rename the skin
         RenameSkin(sProjectName,sProjectPath,sSkinName,sCopyTo)
      
