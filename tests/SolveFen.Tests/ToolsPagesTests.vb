@@ -97,6 +97,8 @@ Public Class ToolsPagesTests
         page = browser.Post(Row(page, "green"), "btnDeleteSkin=Delete")
         Assert.DoesNotContain("<td>green</td>", page)
         Assert.False(Directory.Exists(site.FilePath("I17bSkins/images_green")))
+        Assert.Contains("The project must have at least one skin.", browser.Post(Row(page, "indigo"), "btnShowDeleteForm=Delete"))
+        page = browser.Get("_engine/tools_skins.aspx?projectname=I17bSkins")
         browser.Post(Row(page, "indigo"), "btnEdit=Edit")
         Assert.Contains("I17bSkins/editor.aspx?loadedfrom=skinsform&skin=indigo", browser.Address)
     End Sub
