@@ -553,3 +553,8 @@ function PasteImages(editor, args) {
         ajaxaction({ action: 'SAVEPASTEIMAGE', ImageStream: data, filename: name }, function () { if (--left === 0) editor.pasteHtml(html); });
     });
 }
+
+// The stylesheet editor (tools_Styles.aspx) in a dialog, showing the skin's stylesheet.
+function EditStyleSheet(skin) {
+    radopen('../_engine/tools_Styles.aspx?projectname=' + encodeURIComponent(ProjectName()) + '&stylesheet=SKIN&skin=' + encodeURIComponent(skin), 'Styles');
+}
