@@ -315,12 +315,12 @@ Public Class ImportPages
 
         For Each sDir As String In sDirs
 
-            Dim sParts() As String = sDir.Split("\"c)
+            Dim sParts() As String = sDir.Replace("/", "\").Split("\"c)
             sNodeText = sParts(sParts.Length - 1)
             sNodeText = UniqueImportFolderName(sNodeText)
 
             sPageID = LCase(sPath)
-            sPageID = Mid(sPath, sPath.LastIndexOf("\import\") + 9)
+            sPageID = Mid(sPath.Replace("/", "\"), sPath.Replace("/", "\").LastIndexOf("\import\") + 9)
             sPageID = Right(Replace(Replace(sPageID, "\", ""), " ", "_") & sNodeText & sImportID, 100)
             sPageID = UniquePageID(sPageID, "")
 
@@ -342,14 +342,14 @@ Public Class ImportPages
         Dim sFiles() As String = System.IO.Directory.GetFiles(sPath)
         For Each sFile As String In sFiles
 
-            Dim sFileParts() As String = sFile.Split("\"c)
+            Dim sFileParts() As String = sFile.Replace("/", "\").Split("\"c)
             Dim sFileShortName As String = sFileParts(sFileParts.Length - 1)
             Dim fi As IO.FileInfo = New IO.FileInfo(sFile)
 
             If ValidImportPage(fi.Name) Then
                 iCount = UBound(PageArray_Path) + 1
                 ReDim Preserve PageArray_Path(iCount)
-                PageArray_Path(iCount) = fi.FullName
+                PageArray_Path(iCount) = fi.FullName.Replace("/", "\")
                 sPageLabel = System.IO.Path.GetFileName(fi.FullName)
                 sPageLabel = Mid(sPageLabel, 1, InStr(sPageLabel, ".htm", CompareMethod.Text) - 1)
                 sPageID = UniqueImportPageID(sPageLabel)
@@ -359,7 +359,7 @@ Public Class ImportPages
             ElseIf ValidImportImage(fi.Name) Then
                 iCount = UBound(ImageArray_Path) + 1
                 ReDim Preserve ImageArray_Path(iCount)
-                ImageArray_Path(iCount) = fi.FullName
+                ImageArray_Path(iCount) = fi.FullName.Replace("/", "\")
                 sNewFileName = fi.Name
                 sNewFileName = Mid(sNewFileName, 1, sNewFileName.LastIndexOf("."))
                 sNewFileName = sNewFileName & CInt(Math.Ceiling(Rnd() * 1000000)) + 1 & fi.Extension

@@ -12,7 +12,7 @@ Partial Public Class UpgradeProject
         lblUpgradeProject.Text = "Upgrade Project: " & Request.QueryString("projectname")
 
         'prepare path for the "/_engine/" folder
-        Dim sFolder As String = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        Dim sFolder As String = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         sFolder = Left(sFolder, Len(sFolder) - Len("_engine\"))
 
         Dim sProjectPath As String = sFolder & Request.QueryString("projectname") & "\"
@@ -40,7 +40,7 @@ Partial Public Class UpgradeProject
 
         On Error GoTo ErrorHandler
 
-        sFolder = Request.PhysicalPath.Substring(0, Request.PhysicalPath.LastIndexOf("\") + 1)
+        sFolder = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         Dim sProjectName As String
         sFolder = Left(sFolder, Len(sFolder) - Len("_engine\")) : sProjectName = Request.QueryString("projectname") : sProjectPath = sFolder & sProjectName & "\"
 
@@ -134,6 +134,8 @@ Partial Public Class UpgradeProject
         Exit Sub
 ErrorHandler:
         tdUpgradeDesc.InnerHtml = "<img src='images/error.png'/>btnUpgrade_Click:" + Err.Description + "(" & Err.Number & ")<br/>"
+        ' Without an open Access connection nothing is upgraded: UpgradeTables' reader loops would never end.
+        If cn_Access Is Nothing OrElse cn_Access.State <> ConnectionState.Open Then Exit Sub
         Resume Next
 
     End Sub

@@ -440,7 +440,7 @@ Public Class editor
 
         cn.Close()
 
-        Response.Redirect("../_engine/tools_pagetemplates.aspx?projectname=" & sProjectName)
+        Response.Redirect("../_engine/tools_PageTemplates.aspx?projectname=" & sProjectName)
 
     End Sub
 

@@ -12,7 +12,7 @@ Public Class Orphaned_Pages
             Exit Sub
         End If
 
-        divBacktoReports.InnerHtml = "<a href='../../" & sProjectName & "/page.aspx?pageid=reports'>Back to Reports</a>"
+        divBacktoReports.InnerHtml = "<a href='../" & sProjectName & "/page.aspx?pageid=reports'>Back to Reports</a>"
 
         If Not Page.IsPostBack Then
             DisplayReport(sProjectName)
@@ -131,7 +131,7 @@ Public Class Orphaned_Pages
 
         Dim sScript As String = "<SCRIPT type='text/javascript'>"
 
-        sScript = sScript & "parent.window.location.href=""../../" & sProjectName & "/default.aspx"";"
+        sScript = sScript & "parent.window.location.href=""../" & sProjectName & "/default.aspx"";"
 
         sScript = sScript & "</Script>"
         ClientScript.RegisterStartupScript(GetType(String), "ServerGenCode", sScript)

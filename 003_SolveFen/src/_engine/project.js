@@ -528,3 +528,8 @@ function HideStarSelection() {
 function ProcessStarSelection(pageid, stars) {
     ajaxaction({ action: 'RATEPAGE', pageid: pageid, stars: stars }, function () { location.reload(); });
 }
+
+// Skin region editor (editor.aspx?skin=): Edit Styles opens the skin's stylesheet in the styles page.
+function EditStyleSheet(skin) {
+    openNewWindow('../_engine/tools_Styles.aspx?projectname=' + encodeURIComponent(ProjectName()) + '&stylesheet=skin&skin=' + encodeURIComponent(skin), 900, 600);
+}
