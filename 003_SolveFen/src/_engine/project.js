@@ -554,7 +554,7 @@ function PasteImages(editor, args) {
     });
 }
 
-// The stylesheet editor (tools_Styles.aspx) in a dialog, showing the skin's stylesheet.
+// Skin region editor (editor.aspx?skin=): Edit Styles opens the skin's stylesheet in the styles page.
 function EditStyleSheet(skin) {
-    radopen('../_engine/tools_Styles.aspx?projectname=' + encodeURIComponent(ProjectName()) + '&stylesheet=SKIN&skin=' + encodeURIComponent(skin), 'Styles');
+    openNewWindow('../_engine/tools_Styles.aspx?projectname=' + encodeURIComponent(ProjectName()) + '&stylesheet=skin&skin=' + encodeURIComponent(skin), 900, 600);
 }
