@@ -97,6 +97,7 @@ Public Class ToolsPagesTests
         page = browser.Post(Row(page, "green"), "btnDeleteSkin=Delete")
         Assert.DoesNotContain("<td>green</td>", page)
         Assert.False(Directory.Exists(site.FilePath("I17bSkins/images_green")))
+        page = browser.Post(Row(page, "mobile"), "btnDeleteSkin=Delete")
         Assert.Contains("The project must have at least one skin.", browser.Post(Row(page, "indigo"), "btnShowDeleteForm=Delete"))
         page = browser.Get("_engine/tools_skins.aspx?projectname=I17bSkins")
         browser.Post(Row(page, "indigo"), "btnEdit=Edit")
@@ -109,7 +110,7 @@ Public Class ToolsPagesTests
         Dim page = browser.Get("_engine/tools_skins.aspx?projectname=I17bCollection")
         browser.Post(Row(page, "indigo"), "txtCopySkinName=teal", "btnCopySkin1=Copy")
         Assert.Contains("Skins Compiled Successfully.", browser.Post("btnCompileSkins=Compile Skins"))
-        Assert.Equal({"indigo", "teal"}, File.ReadAllLines(site.FilePath("I17bCollection/skinlist.txt")).Select(Function(s) s.Trim(ChrW(&HFEFF))).OrderBy(Function(s) s))
+        Assert.Equal({"indigo", "mobile", "teal"}, File.ReadAllLines(site.FilePath("I17bCollection/skinlist.txt")).Select(Function(s) s.Trim(ChrW(&HFEFF))).OrderBy(Function(s) s))
         site.Sql("_engine/config/Application.sdf", "INSERT INTO _ApplicationProperties VALUES ('Skin Collection URL', '" & site.Url("I17bCollection/") & "')")
         Try
             Dim other = Admin("I17bDownload")
