@@ -8,14 +8,6 @@ Public Class InsertDialogsTests
         Me.site = site
     End Sub
 
-    ''' <summary>An admin in a new project made from the template, on its shell page.</summary>
-    Private Function Admin(ByVal project As String) As Browser
-        Dim browser = site.EvaluatingBrowser()
-        site.CreateProject(browser, project)
-        browser.Get(project & "/default.aspx?username=admin")
-        Return browser
-    End Function
-
     ''' <summary>The shell's SAVEPAGE of the editor's HTML.</summary>
     Private Shared Sub Save(ByVal browser As Browser, ByVal project As String, ByVal html As String)
         browser.Get("_engine/ajaxaction.aspx")
@@ -36,7 +28,7 @@ Public Class InsertDialogsTests
 
     <Fact>
     Public Sub A6_WhatTheInsertDialogsOfferIsSavedIntoThePageAndRendered()
-        Dim browser = Admin("i14insert")
+        Dim browser = site.AdminBrowser("i14insert")
         site.Sql("i14insert/data/project.sdf", "INSERT INTO _Variables VALUES ('i14var', 'the value of i14var')")
         File.WriteAllText(site.FilePath("i14insert/PageObject_Box.htm"), "<!--A box-->" & vbLf & "<div class=""box"">It's a box</div>")
         Assert.Contains("{""Name"":""InsertVariable"",""Text"":""Insert Variable""}", browser.Html) ' a tool of the editor's toolbar
@@ -61,7 +53,7 @@ Public Class InsertDialogsTests
 
     <Fact>
     Public Sub A6_AConditionByUserOrBySqlShowsItsTextToThoseUsersAndHidesItFromOthers()
-        Dim browser = Admin("i14users")
+        Dim browser = site.AdminBrowser("i14users")
         browser.Get("_engine/InsertCondition.aspx?projectname=i14users")
         Dim byName = Closed(browser.Post("chkUsers$0=admin", "btnInsertUserCondition=Insert")).Replace("Enter Conditional Content Here", "For admin")
         browser.Get("_engine/InsertCondition.aspx?projectname=i14users")
@@ -76,7 +68,7 @@ Public Class InsertDialogsTests
 
     <Fact>
     Public Sub A7_AnUploadedOrPastedImageIsStoredUnderTheProjectsImagesAndInserted()
-        Dim browser = Admin("i14images")
+        Dim browser = site.AdminBrowser("i14images")
         Dim image = File.ReadAllBytes(site.FilePath("_engine/images/checkmark.png"))
         browser.Get("_engine/QuickImageUpload.aspx?projectname=i14images")
         browser.PostMultipart("File1", "shot.png", image, "btnUpload=Upload")
@@ -89,7 +81,7 @@ Public Class InsertDialogsTests
 
     <Fact>
     Public Sub A8_GlobalReplaceChangesThePagesThatHoldTheText_AndLeavesTheOthersUntouched()
-        Dim browser = Admin("i14replace")
+        Dim browser = site.AdminBrowser("i14replace")
         Dim before = site.Sql("i14replace/data/project.sdf", "SELECT html FROM _HelpPages WHERE id = 'pdf_contents'")
         browser.Get("_engine/GlobalReplace.aspx?projectname=i14replace")
         Assert.Contains("1 pages updated.", browser.Post("txtSearchText=START page", "txtReplaceText=home page", "__EVENTTARGET=btnReplaceAll"))

@@ -8,17 +8,9 @@ Public Class ReadingReportsTests
         Me.site = site
     End Sub
 
-    ''' <summary>An evaluating session logged in as the admin of a new project.</summary>
-    Private Function AdminOf(ByVal project As String) As Browser
-        Dim browser = site.EvaluatingBrowser()
-        site.CreateProject(browser, project)
-        browser.Get(project & "/default.aspx?username=admin")
-        Return browser
-    End Function
-
     <Fact>
     Public Sub V6_AFileAttachedToAPageDownloads()
-        Dim browser = AdminOf("I12Download")
+        Dim browser = site.AdminBrowser("I12Download")
         Directory.CreateDirectory(site.FilePath("I12Download/data/welcome"))
         File.WriteAllText(site.FilePath("I12Download/data/welcome/guide.txt"), "the attached guide")
         Assert.Equal("the attached guide", browser.Get("I12Download/page.aspx?pageid=welcome&file=data%2fwelcome%2fguide.txt"))
@@ -28,7 +20,7 @@ Public Class ReadingReportsTests
 
     <Fact>
     Public Sub V7_TheReportsPageListsTheReportsAndShowsOne()
-        Dim browser = AdminOf("I12Reports")
+        Dim browser = site.AdminBrowser("I12Reports")
         Dim report = site.FilePath("_engine/reports/I12 Report.htm")
         File.WriteAllText(report, "<h1>Report of [project name]</h1>")
         Try
@@ -43,7 +35,7 @@ Public Class ReadingReportsTests
 
     <Fact>
     Public Sub V7_TheBrokenLinksReportShowsTheBrokenLinks()
-        Dim browser = AdminOf("I12Broken")
+        Dim browser = site.AdminBrowser("I12Broken")
         site.Sql("I12Broken/data/project.sdf", "UPDATE _HelpPages SET html = '<a href=""default.aspx?pageid=nosuch"">a</a><a href=""default.aspx?pageid=welcome"">b</a>" &
                  "<a href=""#gone"">c</a><a name=""here""></a><a href=""#here"">d</a><a href=""docs/missing.pdf"">e</a><a href=""images/preview.png"">f</a>' WHERE id = 'welcome'")
         Dim report = browser.Get("_engine/reports/broken_links.aspx?projectname=I12Broken")
@@ -54,7 +46,7 @@ Public Class ReadingReportsTests
 
     <Fact>
     Public Sub V7_TheSystemReportsListUnusedImagesAndPendingComments()
-        Dim browser = AdminOf("I12System")
+        Dim browser = site.AdminBrowser("I12System")
         Dim images = browser.Get("_engine/reports_unusedimages.aspx?projectname=I12System")
         Assert.Contains(">preview.png</a>", images)
         Assert.DoesNotContain(">pdf coverpage heading.png</a>", images) ' named by the PDF cover page
@@ -67,7 +59,7 @@ Public Class ReadingReportsTests
 
     <Fact>
     Public Sub V8_TheSkinListChangesTheSkinAndTheQueryNamesOne()
-        Dim browser = AdminOf("I12Skin")
+        Dim browser = site.AdminBrowser("I12Skin")
         Assert.Contains("onchange=""changeskin('indigo')""", browser.Get("I12Skin/default.aspx"))
         browser.Get("_engine/ajaxaction.aspx")
         browser.Post("action=CHANGESKIN", "projectname=I12Skin", "skin=mobile")
@@ -79,7 +71,7 @@ Public Class ReadingReportsTests
 
     <Fact>
     Public Sub V8_MobilePreviewAndAMobileBrowserGetTheMobileSkin()
-        Dim browser = AdminOf("I12Mobile")
+        Dim browser = site.AdminBrowser("I12Mobile")
         Dim preview = browser.Get("_engine/MobilePreview.aspx?projectname=I12Mobile&skin=indigo&username=admin")
         Assert.Contains("src=""../I12Mobile/default.aspx?username=public&amp;skin=mobile""", preview)
         Assert.Contains("window.open(&#39;../I12Mobile/default.aspx?skin=indigo&amp;username=admin&#39;,&#39;_self&#39;)", preview)
@@ -97,7 +89,7 @@ Public Class ReadingReportsTests
 
     <Fact>
     Public Sub V9_APromptedVariableIsAskedForSavedAndShown()
-        Dim browser = AdminOf("I12Prompt")
+        Dim browser = site.AdminBrowser("I12Prompt")
         site.Sql("I12Prompt/data/project.sdf", "INSERT INTO _Variables VALUES ('company', 'prompt:Your company name'); " &
                  "UPDATE _HelpPages SET html = '<p>By [company].</p>' WHERE id = 'welcome'")
         Assert.Contains("../_engine/VarPrompts.aspx?projectname=I12Prompt", browser.Get("I12Prompt/default.aspx"))

@@ -8,14 +8,6 @@ Public Class TemplatesImportTests
         Me.site = site
     End Sub
 
-    ''' <summary>An admin in a new project made from the template, on its shell page.</summary>
-    Private Function Admin(ByVal project As String) As Browser
-        Dim browser = site.EvaluatingBrowser()
-        site.CreateProject(browser, project)
-        browser.Get(project & "/default.aspx?username=admin")
-        Return browser
-    End Function
-
     ''' <summary>The editor's Save, with the name and the editor's HTML as its client posts them.</summary>
     Private Shared Function SaveInEditor(ByVal browser As Browser, ByVal url As String, ByVal name As String, ByVal html As String) As String
         browser.Get(url)
@@ -24,7 +16,7 @@ Public Class TemplatesImportTests
 
     <Fact>
     Public Sub A9_ATemplateIsAddedCopiedEditedAndDeleted_AndAddPageOffersIt()
-        Dim browser = Admin("I15Tmpl")
+        Dim browser = site.AdminBrowser("I15Tmpl")
         SaveInEditor(browser, "I15Tmpl/editor.aspx?template=_new_", "FAQ", "<h1>[page name]</h1><p>Questions</p>")
         Assert.EndsWith("/_engine/tools_PageTemplates.aspx?projectname=I15Tmpl", browser.Address)
         Assert.Contains("editor.aspx?template=FAQ""", browser.Html)
@@ -40,7 +32,7 @@ Public Class TemplatesImportTests
 
     <Fact>
     Public Sub A10_AVariableIsAddedEditedAndDeleted_AndAPageShowsItsValue()
-        Dim browser = Admin("I15Vars")
+        Dim browser = site.AdminBrowser("I15Vars")
         SaveInEditor(browser, "I15Vars/editor.aspx?variable=_new_", "product", "<b>Widget</b>")
         Assert.EndsWith("/_engine/tools_variables.aspx?projectname=I15Vars", browser.Address)
         SaveInEditor(browser, "I15Vars/editor.aspx?variable=product", "product", "<b>Widget 2</b>")
@@ -52,7 +44,7 @@ Public Class TemplatesImportTests
 
     <Fact>
     Public Sub A11_ASavedSkinRegionIsWrittenToTheSkinFileAndTheShellShowsIt()
-        Dim browser = Admin("I15Skin")
+        Dim browser = site.AdminBrowser("I15Skin")
         Assert.Contains("openNewWindow('editor.aspx?skin=indigo&skinregion=tdfooter'", browser.Html)
         Dim editor = SaveInEditor(browser, "I15Skin/editor.aspx?skin=indigo&skinregion=tdfooter", "", "<p>I15 footer</p>")
         Assert.Contains("value=""%3cp%3eI15+footer%3c%2fp%3e""", editor)
@@ -71,7 +63,7 @@ Public Class TemplatesImportTests
                 End Using
             Next
         End Using
-        Dim browser = Admin("I15Zip")
+        Dim browser = site.AdminBrowser("I15Zip")
         browser.Get("_engine/ImportPages.aspx?projectname=I15Zip")
         Assert.Contains("2 Pages Imported", Text.Encoding.UTF8.GetString(browser.PostMultipart("File1", "pages.zip", zip.ToArray(), "btnUpload=Import")))
         Dim pages = site.Sql("I15Zip/data/project.sdf", "SELECT id || '|' || html FROM _HelpPages WHERE pagename IN ('intro', 'detail', 'more') ORDER BY pagename")
@@ -91,7 +83,7 @@ Public Class TemplatesImportTests
                 writer.Write("<html><body>out</body></html>")
             End Using
         End Using
-        Dim browser = Admin("I15Slip")
+        Dim browser = site.AdminBrowser("I15Slip")
         browser.Get("_engine/ImportPages.aspx?projectname=I15Slip")
         Assert.Contains("0 Pages Imported", Text.Encoding.UTF8.GetString(browser.PostMultipart("File1", "pages.zip", zip.ToArray(), "btnUpload=Import")))
         Assert.False(File.Exists(site.FilePath("i15escape.htm")))
@@ -99,7 +91,7 @@ Public Class TemplatesImportTests
 
     <Fact>
     Public Sub A12_ThePagesOfTheImportFolderAreImportedWhenTheShellsPromptIsAnswered()
-        Dim browser = Admin("I15Folder")
+        Dim browser = site.AdminBrowser("I15Folder")
         Directory.CreateDirectory(site.FilePath("I15Folder/import"))
         File.WriteAllText(site.FilePath("I15Folder/import/dropped.htm"), "<html><body><p>Dropped in</p></body></html>")
         Assert.Matches("\.\./_engine/ImportPages\.aspx\?projectname=I15Folder(&|\\u0026)action=importprompt", browser.Get("I15Folder/default.aspx"))
@@ -114,7 +106,7 @@ Public Class TemplatesImportTests
         site.CreateProject(site.EvaluatingBrowser(), "I15From")
         site.Sql("I15From/data/project.sdf", "UPDATE _HelpPages SET html = '<p>From the other project</p>' WHERE id = 'welcome'; INSERT INTO _HelpPages (id, pagename, html) VALUES ('other', 'Other', '<p>other</p>');" &
                  "UPDATE _Contents SET [contents xml] = replace([contents xml], '<Node Text=""Admin""', '<Node Text=""Other"" Value=""other"" /><Node Text=""Admin""')")
-        Dim browser = Admin("I15To")
+        Dim browser = site.AdminBrowser("I15To")
         browser.Get("_engine/ImportFromProject.aspx?projectname=I15To")
         Dim tree = WebUtility.UrlDecode(WebUtility.HtmlDecode(Regex.Match(browser.Post("__EVENTTARGET=lstProjects", "lstProjects=I15From"), "name=""TreeView1"" value=""([^""]*)""").Groups(1).Value))
         Assert.Contains("<Node Text=""Other"" Value=""other"" />", tree)
@@ -126,7 +118,7 @@ Public Class TemplatesImportTests
 
     <Fact>
     Public Sub A13_AnOrphanedPageIsListedAndAddedToTheContents_APageInTheContentsIsNot()
-        Dim browser = Admin("I15Orphan")
+        Dim browser = site.AdminBrowser("I15Orphan")
         site.Sql("I15Orphan/data/project.sdf", "INSERT INTO _HelpPages (id, pagename, html) VALUES ('lost', 'Lost Page', '<p>lost</p>')")
         Dim report = browser.Get("_engine/reports_orphanedpages.aspx?projectname=I15Orphan")
         Assert.Contains("<a href='../I15Orphan/page.aspx?pageid=reports'>", report)

@@ -8,14 +8,6 @@ Public Class ToolsPagesTests
         Me.site = site
     End Sub
 
-    ''' <summary>A new project, opened by its admin in an Enterprise evaluation.</summary>
-    Private Function Admin(ByVal project As String) As Browser
-        Dim browser = site.EvaluatingBrowser()
-        site.CreateProject(browser, project)
-        browser.Get(project & "/default.aspx?username=admin")
-        Return browser
-    End Function
-
     Private Function Db(ByVal project As String, ByVal statement As String) As String
         Return site.Sql(project & "/data/project.sdf", statement)
     End Function
@@ -27,7 +19,7 @@ Public Class ToolsPagesTests
 
     <Fact>
     Public Sub T7_AGroupCopiedWithDatasetAndFolderRightsGivesThemToItsUsers()
-        Dim browser = Admin("I17bGroups")
+        Dim browser = site.AdminBrowser("I17bGroups")
         Db("I17bGroups", "CREATE TABLE [Contacts] ([ID] nvarchar(50), [name] nvarchar(255)); INSERT INTO _Users VALUES ('bob', '', 'Bob', 'Editors', 'False')")
         Directory.CreateDirectory(site.FilePath("I17bGroups/data/Manuals"))
         Assert.Contains("CopyRecord('Admin','I17bGroups')", browser.Get("_engine/tools_SecurityGrouplist.aspx?projectname=I17bGroups"))
@@ -45,7 +37,7 @@ Public Class ToolsPagesTests
 
     <Fact>
     Public Sub T7_AGroupIsAddedEditedAndDeleted()
-        Dim browser = Admin("I17bGroupEdit")
+        Dim browser = site.AdminBrowser("I17bGroupEdit")
         browser.Get("_engine/tools_SecurityGroupDetail.aspx?action=ADD&projectname=I17bGroupEdit")
         browser.Post("txtGroupName=Readers", "chkpublish=on", "lstdefaultskin=indigo", "btnok=OK")
         Assert.Equal("indigo|False|True", Db("I17bGroupEdit", "SELECT defaultskin, tools, publish FROM _SecurityGroups WHERE [security group] = 'Readers'"))
@@ -61,7 +53,7 @@ Public Class ToolsPagesTests
 
     <Fact>
     Public Sub T8_ATranslatedLabelShowsInTheProject()
-        Dim browser = Admin("I17bTranslated")
+        Dim browser = site.AdminBrowser("I17bTranslated")
         Assert.Contains("name=""Contents""", browser.Get("_engine/tools_translations.aspx?projectname=I17bTranslated"))
         browser.Post("Contents=Inhalt")
         Assert.Contains("class=""ContentsLabel"">Inhalt<", browser.Get("I17bTranslated/default.aspx"))
@@ -70,7 +62,7 @@ Public Class ToolsPagesTests
 
     <Fact>
     Public Sub T9_TheSkinStylesheetOpenedFromTheEditorAndThePageStylesheetAreSaved()
-        Dim browser = Admin("I17bStyled")
+        Dim browser = site.AdminBrowser("I17bStyled")
         ' EditStyleSheet opens the skin's stylesheet; Save writes the file of the tab shown.
         Assert.Contains("#tdheader", browser.Get("_engine/tools_Styles.aspx?projectname=I17bStyled&stylesheet=SKIN&skin=indigo"))
         Assert.Contains("RefreshAndClose();", browser.Post("txtstyles=#tdheader { background-color: #123456; }", "btnsave=Save"))
@@ -83,7 +75,7 @@ Public Class ToolsPagesTests
 
     <Fact>
     Public Sub T10_ASkinIsCopiedRenamedPreviewedAndDeleted()
-        Dim browser = Admin("I17bSkins")
+        Dim browser = site.AdminBrowser("I17bSkins")
         Dim page = browser.Get("_engine/tools_skins.aspx?projectname=I17bSkins")
         page = browser.Post(Row(page, "indigo"), "txtCopySkinName=teal", "btnCopySkin1=Copy")
         Assert.True(File.Exists(site.FilePath("I17bSkins/skin_teal.htm")))
@@ -106,14 +98,14 @@ Public Class ToolsPagesTests
 
     <Fact>
     Public Sub T10_ASkinOfACompiledCollectionIsDownloadedIntoAnotherProject()
-        Dim browser = Admin("I17bCollection")
+        Dim browser = site.AdminBrowser("I17bCollection")
         Dim page = browser.Get("_engine/tools_skins.aspx?projectname=I17bCollection")
         browser.Post(Row(page, "indigo"), "txtCopySkinName=teal", "btnCopySkin1=Copy")
         Assert.Contains("Skins Compiled Successfully.", browser.Post("btnCompileSkins=Compile Skins"))
         Assert.Equal({"indigo", "mobile", "teal"}, File.ReadAllLines(site.FilePath("I17bCollection/skinlist.txt")).Select(Function(s) s.Trim(ChrW(&HFEFF))).OrderBy(Function(s) s))
         site.Sql("_engine/config/Application.sdf", "INSERT INTO _ApplicationProperties VALUES ('Skin Collection URL', '" & site.Url("I17bCollection/") & "')")
         Try
-            Dim other = Admin("I17bDownload")
+            Dim other = site.AdminBrowser("I17bDownload")
             other.Get("_engine/default.aspx") ' the manage page reads the application properties
             Assert.Contains("downloadskin('I17bDownload','teal','true'", other.Get("_engine/tools_skins.aspx?projectname=I17bDownload&action=showskincollection"))
             Assert.Contains("parent.window.location.href=""../I17bDownload/default.aspx""",

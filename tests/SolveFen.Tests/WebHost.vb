@@ -52,6 +52,14 @@ Public Class WebHost
         Return browser.Post("txtTemplate=template_help system", "txtCreateProjectName=" & name, "btnCreateProject=Create")
     End Function
 
+    ''' <summary>An admin in a new project made from the template, on its shell page.</summary>
+    Public Function AdminBrowser(ByVal project As String) As Browser
+        Dim browser = EvaluatingBrowser()
+        CreateProject(browser, project)
+        browser.Get(project & "/default.aspx?username=admin")
+        Return browser
+    End Function
+
     ''' <summary>Runs SQL with sqlite3 on a database of the served folder; returns what it prints.</summary>
     Public Function Sql(ByVal database As String, ByVal statement As String) As String
         Return InstallCopy.Run("sqlite3", """" & FilePath(database) & """ """ & statement.Replace("""", "\""") & """").Trim()
