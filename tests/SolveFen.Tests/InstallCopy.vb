@@ -22,7 +22,7 @@ Public Class InstallCopy
 
     ''' <summary>out/solvefen6, found upward from the test assembly.</summary>
     Friend Shared Function InstallFolder() As String
-        Dim dir = AppDomain.CurrentDomain.BaseDirectory
+        Dim dir = Path.GetDirectoryName(GetType(InstallCopy).Assembly.Location)
         Do Until Directory.Exists(Path.Combine(dir, "out", "solvefen6"))
             dir = Path.GetDirectoryName(dir.TrimEnd("/"c))
         Loop
