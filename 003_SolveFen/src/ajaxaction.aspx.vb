@@ -485,7 +485,7 @@ Public Sub AddField()
             dbtype = "BIT"
         ElseIf sFieldType = "number" Then
             dbtype = "FLOAT"
-        ElseIf sFieldType = "date" Then
+        ElseIf sFieldType = "date" Or sFieldType = "datex" Then
             dbtype = "DATETIME"
         Else
             dbtype = "nVARCHAR(255)"

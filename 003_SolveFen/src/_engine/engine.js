@@ -36,3 +36,9 @@ function getRadWindow() {
 function AddPageKeyPress(value, e) {
     return !(e.keyCode === 13 && value.trim() === '');
 }
+
+// EmailPrompt.aspx: the dialog closes once the mail is sent, or on Cancel.
+function CloseWindow() {
+    var w = getRadWindow();
+    if (w) w.close();
+}

@@ -258,6 +258,7 @@ function EditPage() {
         ajaxaction({ action: 'GETEDITORHTML', pageid: id }, function (html) {
             EditingPageID = id;
             $find('editor1').set_html(AjaxBody(html));
+            DatasetDesigner();
             ShowEditor(true);
         });
     });
@@ -527,4 +528,171 @@ function HideStarSelection() {
 }
 function ProcessStarSelection(pageid, stars) {
     ajaxaction({ action: 'RATEPAGE', pageid: pageid, stars: stars }, function () { location.reload(); });
+}
+
+// Datasets in a page (_Dataset.ProcessDataSet): the page's form Form1 posts the record action and id back to the page.
+function DatasetAction(action, id) {
+    var form = document.getElementById('Form1') || document.forms[0];
+    form.txtdatasetaction.value = action;
+    if (id !== undefined) form.txtdatasetid.value = id;
+    form.submit();
+}
+function SaveRecord() {
+    DatasetAction('save');
+}
+function CancelRecord() {
+    DatasetAction('cancel');
+}
+function AddRecord() {
+    DatasetAction('add', '');
+}
+function EditRecord(id) {
+    DatasetAction('edit', id);
+}
+function DeleteRecord(id) {
+    if (confirm('Delete this record?')) DatasetAction('delete', id);
+}
+// A dropdown's "(Edit List)" item opens its value list (editlist.aspx) in the project page's dialog; the choice before it stays.
+function EditList(list, table) {
+    if (list.value !== '(Edit List)') return;
+    list.selectedIndex = +list.getAttribute('data') || 0;
+    var w = window.radopen ? window : parent;
+    w.radopen('../_engine/editlist.aspx?projectname=' + encodeURIComponent(ProjectName()) + '&dataset=' + encodeURIComponent(table) + '&fieldname=' + encodeURIComponent(list.id), 'EditList');
+}
+// A record's attachment or a file folder's file (ajax DELETEFILE); the record or the folder shows again.
+function DeleteFile(project, folder, file, recordid) {
+    if (!confirm('Delete the file "' + file + '"?')) return;
+    ajaxaction({ action: 'DELETEFILE', foldername: folder, filename: file }, function () {
+        if (recordid) EditRecord(recordid); else location.reload();
+    });
+}
+
+// Dataset designer: in the editor a double click on a dataset form (table tbldataset_find, tbldataset_detail or
+// tbldataset_summary...) or on one of its fields opens its property panel (_engine/Properties_Dataset*.aspx) in a dialog;
+// the panel, whose parent is this page, changes DatasetElement in the editor.
+var DatasetElement = null, DatasetTable = null;
+function DatasetDesigner() {
+    var doc = $find('editor1').get_document();
+    if (!doc || doc.datasetDesigner) return;
+    doc.datasetDesigner = true;
+    doc.addEventListener('dblclick', function (e) {
+        var el = e.target, table = el.closest && el.closest('table[id^="tbldataset_"]');
+        if (!table) return;
+        var field = /^(INPUT|SELECT|TEXTAREA)$/.test(el.nodeName) && el.id && !/^btn/i.test(el.id);
+        var panel = field ? 'Field' : /^tbldataset_summary/i.test(table.id) ? 'Summary' : /^tbldataset_find$/i.test(table.id) ? 'Find' : 'Detail';
+        DatasetElement = field ? el : table;
+        DatasetTable = table;
+        radopen('../_engine/Properties_Dataset' + panel + '.aspx?projectname=' + encodeURIComponent(ProjectName()) + '&id=' + encodeURIComponent(table.id), 'DatasetProperties').setSize(460, 420);
+    });
+}
+// The panels' functions (run in the dialog: parent is the project page).
+function SetDatasetProperty(name, value) {
+    var el = parent.DatasetElement;
+    if (value === '' || value === false) el.removeAttribute(name);
+    else el.setAttribute(name, value === true ? 'true' : value);
+}
+function InsertDatasetVar(text) {
+    parent.$find('editor1').pasteHtml(text);
+}
+// The table or query whose fields the panel lists: the detail form's data source, or the find form's own query.
+function DatasetSource() {
+    var table = parent.DatasetTable, detail = table.ownerDocument.getElementById('tbldataset_detail');
+    var query = /^tbldataset_find$/i.test(table.id) ? table.getAttribute('sqlquery') || '' : '';
+    if (query && query.toUpperCase() !== '-DEFAULT-') return query;
+    return detail ? detail.getAttribute('datasource') || '' : '';
+}
+function DatasetFieldList() {
+    var type = /^tbldataset_find$/i.test(parent.DatasetTable.id) ? 'FIND' : 'DETAIL';
+    parent.ajaxaction({ action: 'GETFIELDLIST', datasource: DatasetSource(), type: type }, function (r) {
+        document.getElementById('divFieldList').innerHTML = parent.AjaxBody(r);
+    });
+}
+function LoadDetailProperties() {
+    var table = parent.DatasetTable;
+    document.getElementById('prop_newtablename').value = table.getAttribute('datasource') || '';
+    document.getElementById('prop_redirecturl').value = table.getAttribute('redirecturl') || '';
+    parent.ajaxaction({ action: 'GETDATASOURCELIST', datasource: table.getAttribute('datasource') || '' }, function (r) {
+        document.getElementById('divDataSource').innerHTML = parent.AjaxBody(r);
+    });
+    DatasetFieldList();
+}
+function SetProp_Detail_DataSource(value) {
+    SetDatasetProperty('datasource', value);
+    document.getElementById('prop_newtablename').value = value;
+    DatasetFieldList();
+}
+function LoadFindProperties() {
+    var table = parent.DatasetTable;
+    document.getElementById('prop_sqlquery').value = table.getAttribute('sqlquery') || '-DEFAULT-';
+    document.getElementById('prop_sortfield').value = table.getAttribute('sortfield') || '';
+    document.getElementById('prop_showall').checked = /^true$/i.test(table.getAttribute('showall') || '');
+    DatasetFieldList();
+}
+function LoadFieldProperties() {
+    var field = parent.DatasetElement;
+    document.getElementById('prop_fieldid').textContent = field.id;
+    document.getElementById('prop_fieldrequired').checked = /^true$/i.test(field.getAttribute('fieldrequired') || '');
+    document.getElementById('prop_fieldlocked').checked = /^true$/i.test(field.getAttribute('fieldlocked') || '');
+    document.getElementById('prop_defaultvalue').value = field.getAttribute('defaultvalue') || '';
+}
+// A field of the table (or query) goes into the form at the editor's cursor: a find box in a find form.
+function InsertExistingField(name, dbtype, type) {
+    var find = type.toUpperCase() === 'FIND', id = (find ? 'find_' : '') + name, html;
+    if (!find && dbtype === 'NTEXT') html = '<textarea id="' + id + '" name="' + id + '"></textarea>';
+    else html = '<input id="' + id + '" name="' + id + '" type="' + (find ? 'text' : dbtype === 'BIT' ? 'checkbox' : dbtype === 'DATETIME' ? 'datex' : 'text') + '">';
+    parent.$find('editor1').pasteHtml(name + ' ' + html + '<br/>');
+}
+// A new field: added to the table (ajax ADDFIELD; a table not made yet gets it on the page's first save) and to the form.
+function AddDatasetField() {
+    var name = document.getElementById('prop_fieldname').value.trim(), type = document.getElementById('prop_fieldtype').value;
+    if (!name) return;
+    var attrs = ' id="' + name + '" name="' + name + '"', html;
+    if (type === 'memo') html = '<textarea' + attrs + '></textarea>';
+    else if (type === 'list') html = '<select' + attrs + '></select>';
+    else html = '<input' + attrs + ' type="' + (type === 'checkbox' || type === 'number' || type === 'datex' ? type : 'text') + '">';
+    parent.$find('editor1').pasteHtml(name + ' ' + html + '<br/>');
+    parent.ajaxaction({ action: 'ADDFIELD', datasettable: parent.DatasetTable.getAttribute('datasource') || '', fieldtype: type, fieldname: name }, DatasetFieldList);
+}
+function RenameField(table, field) {
+    var to = prompt('Rename the field "' + field + '" to:', field);
+    if (!to || to === field) return;
+    parent.ajaxaction({ action: 'RENAMEFIELD', datasettable: table, oldfieldname: field, newfieldname: to }, function () {
+        var el = parent.DatasetTable.ownerDocument.getElementById(field);
+        if (el) { el.id = to; el.setAttribute('name', to); }
+        DatasetFieldList();
+    });
+}
+function DeleteField(table, field) {
+    if (!confirm('Delete the field "' + field + '" and its values?')) return;
+    parent.ajaxaction({ action: 'DELETEFIELD', datasettable: table, fieldname: field }, function () {
+        var el = parent.DatasetTable.ownerDocument.getElementById(field);
+        if (el) el.parentNode.removeChild(el);
+        DatasetFieldList();
+    });
+}
+function RenameDatasetTable() {
+    var from = parent.DatasetTable.getAttribute('datasource') || '', to = document.getElementById('prop_newtablename').value.trim();
+    if (!to || to === from) return;
+    parent.ajaxaction({ action: 'RENAMETABLE', datasettable: from, newtablename: to }, function () {
+        SetDatasetProperty('datasource', to);
+        LoadDetailProperties();
+    });
+}
+function DeleteDatasetTable() {
+    var name = parent.DatasetTable.getAttribute('datasource') || '';
+    if (!name || !confirm('Delete the table "' + name + '" and all its records?')) return;
+    parent.ajaxaction({ action: 'DELETETABLE', datasettable: name }, LoadDetailProperties);
+}
+// Summary panel: the summary table's properties; a table's name sets its query.
+function LoadProperties(id) {
+    var table = parent.$find('editor1').get_document().getElementById(id);
+    parent.DatasetElement = parent.DatasetTable = table;
+    document.getElementById('prop_sqlquery').value = table.getAttribute('sqlquery') || '';
+    document.getElementById('prop_lstOpenPage').value = table.getAttribute('openpage') || ' ';
+    document.getElementById('prop_chkAllowAdd').checked = /^true$/i.test(table.getAttribute('allowadd') || '');
+    document.getElementById('prop_chkAllowDelete').checked = /^true$/i.test(table.getAttribute('allowdelete') || '');
+}
+function SetSQLQuery(id, table) {
+    document.getElementById('prop_sqlquery').value = 'select * from [' + table + ']';
+    SetDatasetProperty('sqlquery', 'select * from [' + table + ']');
 }
