@@ -110,4 +110,113 @@ Public Class DatasetTests
         Assert.Equal("0", site.Sql("i16required/data/project.sdf", "SELECT count(*) FROM pets"))
     End Sub
 
+    <Fact>
+    Public Sub D1_TheUsersDatasetMakesItsRecordsProjectUsers()
+        Dim page = "<table id=""tbldataset_detail"" datasource=""manage_users""><tr><td>User <input id=""username"" name=""username"" type=""text""> " &
+            "Name <input id=""full name"" name=""full name"" type=""text""> Password <input id=""password"" name=""password"" type=""text""> " &
+            "Group <select id=""security group"" name=""security group""></select><input id=""btnsave"" type=""button"" value=""Save""></td></tr></table>"
+        Dim browser = Admin("i16users", page)
+        Dim sdf = "i16users/data/project.sdf"
+        Assert.Equal("manage_users", site.Sql(sdf, "SELECT value FROM _Properties WHERE property = 'users dataset'"))
+        browser.Get("i16users/page.aspx?pageid=welcome")
+        Assert.Contains("<option>Admin</option>", browser.Html) ' the security groups fill the group list
+        Record(browser, "save", "", "username=ann", "full name=Ann Smith", "password=pw", "security group=Admin")
+        Assert.Equal("Ann Smith|pw|Admin", site.Sql(sdf, "SELECT [full name] || '|' || password || '|' || [security group] FROM _Users WHERE username = 'ann'"))
+        Dim id = site.Sql(sdf, "SELECT id FROM manage_users WHERE username = 'ann'")
+        Assert.Contains("value=""Ann Smith""", Record(browser, "edit", id))
+        Record(browser, "delete", id)
+        Assert.Equal("0", site.Sql(sdf, "SELECT count(*) FROM _Users WHERE username = 'ann'"))
+    End Sub
+
+    ''' <summary>A reader of the project's start page.</summary>
+    Private Function Reader(ByVal project As String) As Browser
+        Dim browser As New Browser(site)
+        browser.Get(project & "/default.aspx?username=public")
+        browser.Get(project & "/page.aspx?pageid=welcome")
+        Return browser
+    End Function
+
+    <Fact>
+    Public Sub D2_ARecordListsItsChildRecordsAndAddsThem()
+        Dim summary = "<table id=""tbldataset_summary1"" sqlquery=""select * from [toys]"" openpage=""toys"" allowadd=""true"" allowdelete=""true""><tr><td>[open:toy]</td></tr></table>"
+        Dim browser = Admin("i16summary", PetsPage & summary)
+        site.Sql("i16summary/data/project.sdf", "INSERT INTO _HelpPages (id, pagename, html) VALUES ('toys', 'Toys', ''); " &
+            "UPDATE _contents SET [contents xml] = replace([contents xml], '<Tree>', '<Tree><Node Text=""Toys"" Value=""toys"" />')")
+        Ajax(browser, "action=SAVEPAGE", "projectname=i16summary", "pageid=toys", "pagehtml=<table id=""tbldataset_detail"" datasource=""toys""><tr><td>Toy <input id=""toy"" name=""toy"" type=""text""></td></tr></table>")
+        Dim user = Reader("i16summary")
+        Record(user, "save", "", "name=Rex")
+        Dim rex = site.Sql("i16summary/data/project.sdf", "SELECT id FROM pets")
+        Dim add = WebUtility.HtmlDecode(Regex.Match(Record(user, "edit", rex), "href=""\w+\.aspx\?(pageid=toys[^""]*datasetaction=add)""").Groups(1).Value)
+        Assert.Contains("returnrecordid=" & rex, add)
+        user.Get("i16summary/page.aspx?" & add)
+        Assert.Contains("page.aspx?pageid=welcome&datasetaction=edit&datasetid=" & rex, Record(user, "save", "", "toy=ball")) ' back to the parent
+        Dim parent = WebUtility.HtmlDecode(user.Get("i16summary/page.aspx?pageid=welcome&datasetaction=edit&datasetid=" & rex))
+        Assert.Matches("pageid=toys&parentdatasource=pets&returnrecordid=" & rex & "&returnpageid=welcome&datasetaction=edit&datasetid=\d+"">ball</a>", parent)
+        Assert.Contains("datasetaction=delete", parent)
+    End Sub
+
+    <Fact>
+    Public Sub D3_ARecordTakesAttachmentsThatAreListedAndDeleted()
+        Admin("i16files")
+        Dim user = Reader("i16files")
+        Record(user, "save", "", "name=Rex")
+        Dim rex = site.Sql("i16files/data/project.sdf", "SELECT id FROM pets")
+        Dim upload = WebUtility.HtmlDecode(Regex.Match(Record(user, "edit", rex), "src=""\.\./_engine/(uploadfile\.aspx[^""]*)""").Groups(1).Value)
+        user.Get("_engine/" & upload)
+        user.PostMultipart("AsyncUpload1", "note.txt", Text.Encoding.UTF8.GetBytes("vaccinated"), "btnUploadTrigger=Upload")
+        Assert.Contains("txtdatasetid.value=""" & rex & """", user.Html) ' the record shows again
+        Dim form = user.Get("i16files/page.aspx?pageid=welcome&datasetaction=edit&datasetid=" & rex)
+        Assert.Contains(">note.txt</a>", form)
+        Dim folder = Regex.Match(form, "DeleteFile\('i16files','([^']*)','note.txt'").Groups(1).Value.Replace("\\", "\")
+        Ajax(user, "action=DELETEFILE", "projectname=i16files", "foldername=" & folder, "filename=note.txt")
+        Assert.DoesNotContain("note.txt", user.Get("i16files/page.aspx?pageid=welcome&datasetaction=edit&datasetid=" & rex))
+    End Sub
+
+    <Fact>
+    Public Sub D3_TheFileFolderListsUploadsAndDeletesFiles()
+        Dim browser = Admin("i16folder", "<p>Files</p>[file folder]")
+        browser.Get("i16folder/page.aspx?pageid=welcome")
+        browser.Get("_engine/" & WebUtility.HtmlDecode(Regex.Match(browser.Html, "src=""\.\./_engine/(uploadfile\.aspx[^""]*)""").Groups(1).Value))
+        browser.PostMultipart("AsyncUpload1", "plan.txt", Text.Encoding.UTF8.GetBytes("plan"), "btnUploadTrigger=Upload")
+        Assert.Contains("DeleteFile('i16folder','welcome','plan.txt','')", browser.Get("i16folder/page.aspx?pageid=welcome"))
+        Ajax(browser, "action=DELETEFILE", "projectname=i16folder", "foldername=welcome", "filename=plan.txt")
+        Assert.DoesNotContain("plan.txt", browser.Get("i16folder/page.aspx?pageid=welcome"))
+    End Sub
+
+    ''' <summary>E-mail sent when a record is added, and one to confirm first when a record is deleted.</summary>
+    Private Const MailTables As String =
+        "<table id=""tblOnAddEmail""><tr><td id=""tdOnAddEmail_prompt""></td><td id=""tdOnAddEmail_from"">shop@example.com</td><td id=""tdOnAddEmail_to"">owner@example.com</td>" &
+        "<td id=""tdOnAddEmail_subject"">New pet [field:name]</td><td id=""tdOnAddEmail_body"">[field:All Fields]</td></tr></table>" &
+        "<table id=""tblOnDeleteEmail""><tr><td id=""tdOnDeleteEmail_prompt"">Tell the owner?</td><td id=""tdOnDeleteEmail_from"">shop@example.com</td><td id=""tdOnDeleteEmail_to"">owner@example.com</td>" &
+        "<td id=""tdOnDeleteEmail_subject"">Gone [field:name]</td><td id=""tdOnDeleteEmail_body"">Bye</td></tr></table>"
+
+    <Fact>
+    Public Sub D4_AnAddedRecordIsMailed_AndADeletedOneFirstConfirmedInTheEmailPrompt()
+        Using sink As New MailSink()
+            Admin("i16mail", PetsPage & MailTables)
+            site.Sql("i16mail/data/project.sdf", "INSERT INTO _Properties VALUES ('SMTP Server', '127.0.0.1'), ('SMTP Port', '" & sink.Port & "'); UPDATE _Users SET password = 'pw' WHERE username = 'admin'")
+            Dim user = Reader("i16mail")
+            Record(user, "save", "", "name=Rex", "kind=dog")
+            Assert.Contains("name = Rex", sink.WaitFor("Subject: New pet Rex"))
+            Dim rex = site.Sql("i16mail/data/project.sdf", "SELECT id FROM pets")
+            Dim prompt = Regex.Match(Record(user, "delete", rex), "radopen\(""\.\./_engine/([^""]*)""").Groups(1).Value
+            Assert.DoesNotContain("Gone Rex", sink.Messages())
+            Assert.Contains("Tell the owner?", user.Get("_engine/" & prompt))
+            user.Post("txtTo=owner@example.com", "txtFrom=shop@example.com", "txtSubject=Gone Rex", "btnSend=Send")
+            Assert.Contains("Subject: Gone Rex", sink.WaitFor("Subject: Gone Rex"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub D6_ADropdownOffersTheValuesOfItsList()
+        Dim browser = Admin("i16lists")
+        browser.Get("i16lists/page.aspx?pageid=welcome")
+        Assert.Contains("<option>(Edit List)</option>", Record(browser, "add", ""))
+        browser.Get("_engine/editlist.aspx?projectname=i16lists&dataset=pets&fieldname=kind")
+        Assert.Contains("options[selLength] = newOpt", browser.Post("txtItems=dog" & vbCrLf & "cat", "btnOK=OK"))
+        Dim form = Record(Reader("i16lists"), "add", "")
+        Assert.Contains("<option>dog</option><option>cat</option></select>", form)
+        Assert.DoesNotContain("(Edit List)", form)
+    End Sub
+
 End Class
