@@ -13,6 +13,7 @@ rm -f "$OUT"/*.pdb "$OUT"/bin/*.pdb
 # The engine's resources and the template projects; their databases are built from SQL text.
 cp -r 003_SolveFen/src/_engine 003_SolveFen/src/template_* "$OUT"/
 cp stubs/ftiens4/*.js "$OUT"/_engine/config/static/   # the tree script's stand-in
+cp stubs/CalendarPopup/CalendarPopup.js "$OUT"/_engine/   # the dataset forms' date picker stand-in
 mkdir -p "$OUT"/_engine/reports   # the report list reads it, also when it holds no report
 cp 003_SolveFen/src/web.config 003_SolveFen/src/default.htm "$OUT"/
 cp 003_SolveFen/src/*.aspx "$OUT"/_engine/

@@ -64,7 +64,9 @@ Public Class SqlCeDataReader
             End Try
             Select Case GetDataTypeName(i)
                 Case "BIT" : If sText IsNot Nothing Then Return CBool(sText)
-                Case "DATETIME" : If IsDate(sText) Then Return CDate(sText)
+                Case "DATETIME"
+                    If IsDate(sText) Then Return CDate(sText)
+                    If sText IsNot Nothing AndAlso Text.RegularExpressions.Regex.IsMatch(sText, "^\d{8}$") Then Return Date.ParseExact(sText, "yyyyMMdd", Globalization.CultureInfo.InvariantCulture) ' a 'yyyyMMdd' literal, which SQL Server takes as a date
             End Select
             Return If(sText, oInner.GetValue(i))
         End Get

@@ -15,7 +15,7 @@ Public Class DatasetTests
         "<tr id=""trdataset_find_detail""><td><img id=""imgDeleteRecord"" src=""x.png"">[open:name] ([kind])</td></tr></table>" &
         "<table id=""tbldataset_detail"" datasource=""pets""><tr><td id=""tddataset_detail_fields"">" &
         "Name <input id=""name"" name=""name"" type=""text"" fieldrequired=""true""> Kind <select id=""kind"" name=""kind""></select> " &
-        "Owner <input id=""owner"" name=""owner"" type=""text"" fieldlocked=""true""> Notes <textarea id=""notes"" name=""notes""></textarea>" &
+        "Owner <input id=""owner"" name=""owner"" type=""text"" fieldlocked=""true""> Notes <textarea id=""notes"" name=""notes""></textarea> Born <input id=""born"" name=""born"" type=""datex"">" &
         "<input id=""btnsave"" type=""button"" value=""Save""><input id=""btncancel"" type=""button"" value=""Cancel"">[file attachments]</td></tr></table>"
 
     ''' <summary>An admin in a new project whose start page the shell saved with the given HTML.</summary>
@@ -80,7 +80,7 @@ Public Class DatasetTests
         reader.Get("i16records/default.aspx?username=public")
         reader.Get("i16records/page.aspx?pageid=welcome")
         Record(reader, "add", "")
-        Record(reader, "save", "", "name=Rex", "kind=dog", "notes=barks")
+        Record(reader, "save", "", "name=Rex", "kind=dog", "notes=barks", "born=12/25/2020")
         Record(reader, "save", "", "name=Tom", "kind=cat")
         site.Sql("i16records/data/project.sdf", "UPDATE pets SET owner = 'shop'")
         Assert.DoesNotContain("EditRecord(", Record(reader, "find", "", "find_name=nobody")) ' a find with no match lists nothing
@@ -92,6 +92,7 @@ Public Class DatasetTests
         Dim form = Record(reader, "edit", rex)
         Assert.Contains("value=""Rex""", form)
         Assert.Contains(">barks</textarea>", form)
+        Assert.Contains("value=""12/25/2020", form)
         Assert.Contains("<input id=""owner"" name=""owner"" type=""hidden"" value=""shop"">", form) ' locked for a reader
         Record(reader, "save", rex, "name=Rex II", "kind=dog", "notes=barks")
         Assert.Equal("Rex II|dog|shop", site.Sql("i16records/data/project.sdf", "SELECT name || '|' || kind || '|' || owner FROM pets WHERE id = '" & rex & "'"))

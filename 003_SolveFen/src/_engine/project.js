@@ -582,6 +582,7 @@ function DatasetDesigner() {
         var panel = field ? 'Field' : /^tbldataset_summary/i.test(table.id) ? 'Summary' : /^tbldataset_find$/i.test(table.id) ? 'Find' : 'Detail';
         DatasetElement = field ? el : table;
         DatasetTable = table;
+        if (doc.getSelection().rangeCount) doc.getSelection().collapseToEnd(); // a field pasted from the panel goes after the selection
         radopen('../_engine/Properties_Dataset' + panel + '.aspx?projectname=' + encodeURIComponent(ProjectName()) + '&id=' + encodeURIComponent(table.id), 'DatasetProperties').setSize(460, 420);
     });
 }
