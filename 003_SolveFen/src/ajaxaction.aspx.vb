@@ -558,9 +558,16 @@ Public Sub RenameField()
 
 
     Dim sSQL As String
-    'Create the new field
-    sSQL = "alter Table [" & Replace(sDatasetTable, "]", "]]") & "] add [" & Replace(sNewFieldName, "]", "]]") & "] nvarchar(255)"
-    Dim cmd = New SqlCeCommand(sSQL, cn)
+    'Create the new field, of the old field's type
+    Dim sType As String = "nvarchar(255)"
+    Dim cmd = New SqlCeCommand("select * from [" & Replace(sDatasetTable, "]", "]]") & "]", cn)
+    Dim dr As SqlCeDataReader = cmd.ExecuteReader
+    For x = 0 To dr.FieldCount - 1
+        If UCase(dr.GetName(x)) = UCase(sOldFieldName) And UCase(dr.GetDataTypeName(x)) <> "NVARCHAR" Then sType = dr.GetDataTypeName(x)
+    Next
+    dr.Close()
+    sSQL = "alter Table [" & Replace(sDatasetTable, "]", "]]") & "] add [" & Replace(sNewFieldName, "]", "]]") & "] " & sType
+    cmd = New SqlCeCommand(sSQL, cn)
     cmd.ExecuteNonQuery()
 
     'Copy the old data into the new field
