@@ -51,3 +51,9 @@ function InsertLink() {
     } else if (node) getRadWindow().close('<a href="default.aspx?pageid=' + node.get_value() + '">' + node.get_text() + '</a>');
     else alert('Select a page in the contents.');
 }
+
+// EmailPrompt.aspx: the dialog closes once the mail is sent, or on Cancel.
+function CloseWindow() {
+    var w = getRadWindow();
+    if (w) w.close();
+}
