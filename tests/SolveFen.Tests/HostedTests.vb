@@ -123,6 +123,7 @@ Public Class HostedTests
         Assert.True(File.Exists(site.FilePath("H3Info/data/locked.txt")))
         Assert.True(File.Exists(site.FilePath("H3Info/web.config (disabled)")))
         Assert.Contains("<td>H3Info</td><td><img src=""images/projectlock.png""/></td><td>admin</td>", admin.Get("_engine/default.aspx"))
+        Assert.Contains("radopen('ProjectInfo.aspx", New Browser(site).Get("_engine/default.js")) ' a dialog in the manage page, which its Save reloads as the parent
     End Sub
 
     <Fact>

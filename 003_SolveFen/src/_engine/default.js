@@ -44,10 +44,10 @@ function ConfirmDelete() {
     return name != '' && confirm("Delete the project '" + name + "'? This cannot be undone.");
 }
 
-// btnProjectInfo (hosted admin): the selected project's account and settings.
+// btnProjectInfo (hosted admin): the selected project's account and settings in a dialog; its Save reloads this page.
 function ShowProjectInfo() {
     var name = SelectedProject(), account = name ? SelectedRow().get_cell('hostedemail') : null;
-    if (name) openNewWindow('ProjectInfo.aspx?projectname=' + encodeURIComponent(name) + '&account=' + encodeURIComponent(account ? account.textContent.trim() : ''), 500, 300);
+    if (name) radopen('ProjectInfo.aspx?projectname=' + encodeURIComponent(name) + '&account=' + encodeURIComponent(account ? account.textContent.trim() : ''), 'ProjectInfo').setSize(500, 300);
 }
 
 // AsyncUpload1: once a .dhc.zip file is chosen, post it with btnUploadTrigger.
