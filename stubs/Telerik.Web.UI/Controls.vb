@@ -41,6 +41,31 @@ End Class
 
 Public Class RadAjaxPanel
     Inherits Panel
+    ' Telerik's panel posts back by Ajax and updates only itself, so what the page's code added to the head stays.
+    ' Here the whole page posts back: the panel keeps those additions (as HTML) in its view state and puts them back.
+    Private headCount As Integer = -1
+
+    Protected Overrides Sub OnInit(e As EventArgs)
+        MyBase.OnInit(e)
+        If Page.Header IsNot Nothing Then headCount = Page.Header.Controls.Count
+    End Sub
+
+    Protected Overrides Sub OnLoad(e As EventArgs)
+        MyBase.OnLoad(e)
+        If Page.IsPostBack AndAlso headCount >= 0 AndAlso Page.Header.Controls.Count = headCount AndAlso ViewState("head") IsNot Nothing Then
+            Page.Header.Controls.Add(New LiteralControl(ViewState("head")))
+        End If
+    End Sub
+
+    Protected Overrides Sub OnPreRender(e As EventArgs)
+        MyBase.OnPreRender(e)
+        If headCount < 0 Then Return
+        Dim html = ""
+        For i = headCount To Page.Header.Controls.Count - 1
+            If TypeOf Page.Header.Controls(i) Is LiteralControl Then html &= CType(Page.Header.Controls(i), LiteralControl).Text
+        Next
+        ViewState("head") = html
+    End Sub
 End Class
 
 Public Class RadButton

@@ -129,7 +129,7 @@ Public Class AuthoringTests
         ' Rename Welcome and add the new page after it in the tree, then drop the new page onto Welcome (RadTreeView1_HandleDrop).
         Dim xml = Tree(browser).Replace("<Node Text=""Welcome""", "<Node RenamedFrom=""Welcome"" Text=""Start Here""").Replace("Selected=""True"" />", "/><Node Text=""Second"" Value=""second"" />")
         Assert.Contains("ShowSaveContents()", browser.Post("RadTreeView1=" & Uri.EscapeDataString(xml), "__EVENTTARGET=RadTreeView1", "__EVENTARGUMENT=drop|1|0|over"))
-        browser.Post("btnSaveContents=Save")
+        Assert.Contains("href=""style_indigo.css""", browser.Post("btnSaveContents=Save")) ' the skin's styles stay after the contents' postbacks
         Assert.Matches("<Node Text=""Start Here"" Value=""welcome""[^>]*><Node Text=""Second"" Value=""second""", Reader("i13contents"))
         Assert.Contains("id=""imgLockedContents"" style=""display:;""", browser.Post("btnLockContents=Lock"))
         Assert.Contains("""edit"":false", browser.Html)
