@@ -26,6 +26,7 @@ http {
   scgi_temp_path $RUN/scgi;
   server {
     listen $PORT;
+    charset utf-8;   # ASP.NET on IIS names UTF-8 in the Content-Type of its pages; Mono's FastCGI host leaves it out
     location = /solvefen6 { return 301 /solvefen6/; }
     location /solvefen6/ {
       fastcgi_pass 127.0.0.1:$FCGI_PORT;

@@ -11,10 +11,12 @@ function RefreshStyles() {
         for (var i = 0; i < w.frames.length; i++) if (w.frames[i] !== window) reload(w.frames[i]);
     };
     reload(window.top);
+    if (window.opener && !window.opener.closed) reload(window.opener.top); // opened by EditStyleSheet from the skin-region editor
 }
 
 function RefreshAndClose() {
     RefreshStyles();
     var wnd = GetRadWindow();
     if (wnd) wnd.close();
+    else if (window.opener) window.close();
 }
