@@ -1393,6 +1393,8 @@ Getlinkend:
 
         sIndexHTML = Replace(sSkinHTML, "[page]", sIndexHTML, , , vbTextCompare)
         sIndexHTML = Replace(sIndexHTML, "[pagetitle]", "Index - " & sProjectName, , , vbTextCompare)
+        sIndexHTML = Replace(sIndexHTML, "[HighlightPageID]", "1", , , vbTextCompare)
+        sIndexHTML = Replace(sIndexHTML, "[page name]", "index", , , vbTextCompare)
 
         objStreamWriterContents = New StreamWriter(sProjectPath & sPublishFolder & "\_index.htm", False, System.Text.Encoding.UTF8)
         objStreamWriterContents.Write(sIndexHTML)

@@ -62,6 +62,7 @@ Public Class PublishTests
         Assert.Contains("I18Static/framed/default.htm", browser.Post("btnPublishStatic=Publish", "txtPublishFolder=framed", "lstHelpFormat=Frames"))
         Assert.Contains("giraffe kit", File.ReadAllText(site.FilePath("I18Static/framed/install.htm")))
         Assert.Contains("src=""welcome.htm""", File.ReadAllText(site.FilePath("I18Static/framed/default.htm")))
+        Assert.Contains("href=""style_indigo.css""", File.ReadAllText(site.FilePath("I18Static/framed/default.htm"))) ' the skin's own look
         InOrder(File.ReadAllText(site.FilePath("I18Static/framed/contents_data.js")),
                 "gLnk('R', '&nbsp;Welcome&nbsp;', 'welcome.htm')", "xstart = insFld(foldersTree", "insDoc(xstart, gLnk('R', '&nbsp;Install&nbsp;', 'install.htm'))")
         Assert.Contains("<a href=""configure.htm"" title=""Page: Configure"" target=""basefrm"">okapi", File.ReadAllText(site.FilePath("I18Static/framed/_keywordindex.htm")))
@@ -75,6 +76,7 @@ Public Class PublishTests
         Dim page = File.ReadAllText(site.FilePath("I18Static/flat/install.htm"))
         InOrder(page, "<script src=""ftiens4.js""></script>", "class=""skin_header""", "display_contents()", "<div class=""keywordindex"">", "id=""txtsearch""", "giraffe kit")
         Assert.Contains("id=""divSearchResults""", File.ReadAllText(site.FilePath("I18Static/flat/_search.htm")))
+        Assert.DoesNotContain("findObj([HighlightPageID])", File.ReadAllText(site.FilePath("I18Static/flat/_index.htm"))) ' a script error on the index page
     End Sub
 
     <Fact>

@@ -148,4 +148,12 @@ Public Class ToolsTests
         Assert.Equal("r1", site.Sql("I17Limit/data/project.sdf", "SELECT username FROM _Users WHERE username IN ('a6', 'r1')"))
     End Sub
 
+    <Fact>
+    Public Sub T6_PagesNameUtf8SoABrowserPostsNonAsciiNamesIntact()
+        ' Without a charset a browser reads the page, and encodes its form, as windows-1252: "Éva" was stored with a replacement character.
+        Using response = System.Net.WebRequest.Create(site.Url("_engine/tools_users.aspx?projectname=I17Charset")).GetResponse()
+            Assert.Contains("charset=utf-8", response.ContentType)
+        End Using
+    End Sub
+
 End Class
