@@ -41,7 +41,7 @@ Public Class ToolsTests
         Assert.EndsWith("/_engine/tools.aspx?projectname=I17Lite", browser.Address)
         Dim properties = browser.Get("_engine/tools_Properties.aspx?projectname=I17Lite")
         For Each list In {"lstDraftMode", "lstAllowScripts", "lstDefaultCommentStatus"}
-            Assert.Matches("id=""" & list & """[^>]*opacity:.3", properties)
+            Assert.Matches("<select disabled=""disabled"" name=""" & list & """[^>]*opacity:.3", properties)
         Next
     End Sub
 
