@@ -611,7 +611,7 @@ Err:
         End If
 
         If sMessage <> "" Then
-            response.Write("<br/><br/>&nbsp;<img src=""../_engine/images/Warning_icon.png"" align=""middle""/>&nbsp;" & sMessage)
+            response.Write("<br/><br/>&nbsp;<img src=""../_engine/images/warning_icon.png"" align=""middle""/>&nbsp;" & sMessage)
         End If
 
         Return bResult

@@ -161,7 +161,7 @@ Public Class default_project
         'use only page id, validate it and get page URL           
         sPageID = ValidatePageID(sProjectName, sProjectPath, sPageID, sSkin, Session, cn, sEditor)
         Session(sProjectName & "_CurrentPageID") = sPageID
-        Session(sProjectName & "_CurrentPageURL") = sEditor
+        Session(sProjectName & "_CurrentPageURL") = Replace(sEditor, "[project name]", sProjectName, 1, -1, CompareMethod.Text)
 
         If UCase(Session(sProjectName & "_format")) = "FRAMES" Then
             If Request.QueryString("pageid") <> "" And Request.QueryString.Count = 1 Then
@@ -1149,7 +1149,7 @@ Public Class default_project
 
                     Else
 
-                        sHTML = sHTML & "<td style=""color:orange; font-size:8pt;width:180px;padding-right:15px;""><img src=""../_engine/images/Warning_icon.png"" style=""width:14px;height:14px"" align=""center""/>&nbsp;Upload functions will be disabled until disk space used is reduced.&nbsp;&nbsp;&nbsp;</td><td style=""width:250px; color:#cccccc"" align=""left"">Disk Space Used:&nbsp;" & Format(dbUsedStorage / 1048576, "0.0") & " MB<table title=""Storage Used: " & Format(dbUsedStorage / 1048576, "0.0") & "megs of " & Format(dbAvailStorage / 1048576, "0") & "megs"" cellpadding=""0"" cellspacing=""0""><tr><td style=""width:130px;height:8px;background-color:#bf4343;""></td><td style=""font-size:6pt"">&nbsp;over by " & Format((dbUsedStorage - dbAvailStorage) / 1048576, "0.0") & " megs</td></tr></table></td>"
+                        sHTML = sHTML & "<td style=""color:orange; font-size:8pt;width:180px;padding-right:15px;""><img src=""../_engine/images/warning_icon.png"" style=""width:14px;height:14px"" align=""center""/>&nbsp;Upload functions will be disabled until disk space used is reduced.&nbsp;&nbsp;&nbsp;</td><td style=""width:250px; color:#cccccc"" align=""left"">Disk Space Used:&nbsp;" & Format(dbUsedStorage / 1048576, "0.0") & " MB<table title=""Storage Used: " & Format(dbUsedStorage / 1048576, "0.0") & "megs of " & Format(dbAvailStorage / 1048576, "0") & "megs"" cellpadding=""0"" cellspacing=""0""><tr><td style=""width:130px;height:8px;background-color:#bf4343;""></td><td style=""font-size:6pt"">&nbsp;over by " & Format((dbUsedStorage - dbAvailStorage) / 1048576, "0.0") & " megs</td></tr></table></td>"
 
                         editor1.ImageManager.UploadPaths = Nothing
                         editor1.MediaManager.UploadPaths = Nothing
