@@ -68,6 +68,7 @@ Public Class ImportPages
         Dim sProjectsPath As String = GetProjectsPath(Request)
         Dim sProjectName As String = Request.QueryString("projectname")
         Dim sProjectPath As String = sProjectsPath & sProjectName & "\"
+        Randomize() ' Mono starts Rnd afresh in each request: the page ids and image names of an earlier import came again
 
         Response.Write("<div style='position:absolute;top:40px;height:14px;left:30px;width:360px;background-color:#2E2E2E;border-radius:5px'></div><br/><br/><br/><br/>")
         Response.Flush()
