@@ -73,6 +73,9 @@ Public Class TemplatesImportTests
         Assert.True(File.Exists(site.FilePath("I15Zip/" & Regex.Match(pages, "images/pic\d+\.png").Value)))
         Assert.Contains("<Node Text=""more"" Value=""" & ids(2) & """ ><Node Text=""detail"" Value=""" & ids(0) & """ /></Node><Node Text=""intro"" Value=""" & ids(1) & """ /><Node Text=""Admin""",
                         site.Sql("I15Zip/data/project.sdf", "SELECT [contents xml] FROM _Contents"))
+        browser.Get("_engine/ImportPages.aspx?projectname=I15Zip")
+        browser.PostMultipart("File1", "pages.zip", zip.ToArray(), "btnUpload=Import") ' a second import gives new page ids
+        Assert.Equal("2", site.Sql("I15Zip/data/project.sdf", "SELECT count(DISTINCT id) FROM _HelpPages WHERE pagename = 'intro'"))
     End Sub
 
     <Fact>
@@ -126,6 +129,8 @@ Public Class TemplatesImportTests
         Assert.Contains("parent.window.location.href=""../I15Orphan/default.aspx""", browser.Post("CheckBoxList1$0=lost", "btnAddtoContents=Add to Contents"))
         Assert.Contains("<Node Text=""Lost Page"" Value=""lost"" /><Node Text=""Admin""", site.Sql("I15Orphan/data/project.sdf", "SELECT [contents xml] FROM _Contents"))
         Assert.Contains("No Orphaned Pages Found...", browser.Get("_engine/reports_orphanedpages.aspx?projectname=I15Orphan"))
+        site.Sql("I15Orphan/data/project.sdf", "UPDATE _Contents SET [contents xml] = replace([contents xml], '</Tree>', '<Node Text=""Orphaned Pages"" Value=""admin_orphaned_pages"" externalURL=""../_engine/reports_orphanedpages.aspx?projectname=[project name]"" /></Tree>')")
+        Assert.Contains("src=""../_engine/reports_orphanedpages.aspx?projectname=I15Orphan""", browser.Get("I15Orphan/default.aspx?pageid=admin_orphaned_pages&username=admin"))
     End Sub
 
     <Fact>
