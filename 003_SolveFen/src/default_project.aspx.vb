@@ -161,7 +161,7 @@ Public Class default_project
         'use only page id, validate it and get page URL           
         sPageID = ValidatePageID(sProjectName, sProjectPath, sPageID, sSkin, Session, cn, sEditor)
         Session(sProjectName & "_CurrentPageID") = sPageID
-        Session(sProjectName & "_CurrentPageURL") = sEditor
+        Session(sProjectName & "_CurrentPageURL") = Replace(sEditor, "[project name]", sProjectName, 1, -1, CompareMethod.Text)
 
         If UCase(Session(sProjectName & "_format")) = "FRAMES" Then
             If Request.QueryString("pageid") <> "" And Request.QueryString.Count = 1 Then
