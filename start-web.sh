@@ -29,7 +29,6 @@ http {
     charset utf-8;   # ASP.NET on IIS names UTF-8 in the Content-Type of its pages; Mono's FastCGI host leaves it out
     location = /solvefen6 { return 301 /solvefen6/; }
     location /solvefen6/ {
-      charset utf-8;   # IIS names the pages' UTF-8 in Content-Type; Mono does not, and browsers then post forms in windows-1252
       fastcgi_pass 127.0.0.1:$FCGI_PORT;
       include /etc/nginx/fastcgi_params;
       fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
