@@ -47,6 +47,7 @@ Public Class ReadingReportsTests
     <Fact>
     Public Sub V7_TheSystemReportsListUnusedImagesAndPendingComments()
         Dim browser = site.AdminBrowser("I12System")
+        Assert.Contains("externalURL=""../_engine/reports_pendingcomments.aspx?projectname=[project name]""", WebUtility.UrlDecode(browser.Html))
         Dim images = browser.Get("_engine/reports_unusedimages.aspx?projectname=I12System")
         Assert.Contains(">preview.png</a>", images)
         Assert.DoesNotContain(">pdf coverpage heading.png</a>", images) ' named by the PDF cover page

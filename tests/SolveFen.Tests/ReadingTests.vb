@@ -59,7 +59,9 @@ Public Class ReadingTests
     <Fact>
     Public Sub V3_SearchFindsAPageByItsTextAndLinksToIt()
         Project("I12aSearch")
-        Dim results = Reader("I12aSearch").Get("I12aSearch/page.aspx?pageid=_search_&searchtext=start&filter=&condition=")
+        Dim browser = Reader("I12aSearch")
+        Assert.Contains("onclick=""DisplaySearchTab()""", browser.Html) ' the skin's contents tabs
+        Dim results = browser.Get("I12aSearch/page.aspx?pageid=_search_&searchtext=start&filter=&condition=")
         Assert.Contains("Found 1 results matching your search", results)
         Assert.Contains("parent.loadpage('welcome')", results)
         Assert.Contains("<span class=""SearchResultsHighlight"">start</span>", results)
