@@ -17,12 +17,6 @@ Public Class AuthoringTests
         Return browser
     End Function
 
-    ''' <summary>A post to the engine's ajax page, as the shell's ajaxaction() sends it.</summary>
-    Private Shared Function Ajax(ByVal browser As Browser, ParamArray ByVal fields() As String) As String
-        browser.Get("_engine/ajaxaction.aspx")
-        Return browser.Post(fields)
-    End Function
-
     ''' <summary>The contents tree the shell holds in its tree's hidden field.</summary>
     Private Shared Function Tree(ByVal browser As Browser) As String
         Return WebUtility.UrlDecode(WebUtility.HtmlDecode(Regex.Match(browser.Html, "name=""RadTreeView1"" value=""([^""]*)""").Groups(1).Value))
@@ -43,23 +37,23 @@ Public Class AuthoringTests
     <Fact>
     Public Sub A1_APageOpensInTheEditorAndReadersSeeItsSavedText()
         Dim browser = Admin("i13edit")
-        Assert.Contains("This is the start page", Ajax(browser, "action=GETEDITORHTML", "projectname=i13edit", "pageid=welcome"))
-        Ajax(browser, "action=SAVEPAGE", "projectname=i13edit", "pageid=welcome", "pagehtml=<p>Edited by the admin</p>")
+        Assert.Contains("This is the start page", browser.Ajax("action=GETEDITORHTML", "projectname=i13edit", "pageid=welcome"))
+        browser.Ajax("action=SAVEPAGE", "projectname=i13edit", "pageid=welcome", "pagehtml=<p>Edited by the admin</p>")
         Assert.Contains("Edited by the admin", Reader("i13edit", "welcome"))
     End Sub
 
     <Fact>
     Public Sub A1_ADraftIsNotSeenByReadersUntilPublished_AndCanBeComparedOrDeleted()
         Dim browser = Admin("i13draft", "UPDATE _Properties SET value = 'On' WHERE property = 'Draft Mode'")
-        Ajax(browser, "action=SAVEPAGE", "projectname=i13draft", "pageid=welcome", "pagehtml=<p>First draft</p>")
+        browser.Ajax("action=SAVEPAGE", "projectname=i13draft", "pageid=welcome", "pagehtml=<p>First draft</p>")
         Assert.Contains("This is the start page", Reader("i13draft", "welcome"))
         Assert.Contains("First draft", browser.Get("i13draft/page.aspx?pageid=welcome")) ' the author sees the draft
-        Dim compare = Ajax(browser, "action=GETCOMPAREHTML", "projectname=i13draft", "pageid=welcome")
+        Dim compare = browser.Ajax("action=GETCOMPAREHTML", "projectname=i13draft", "pageid=welcome")
         Assert.Matches("<drafthtml><p>First draft</p></drafthtml><livehtml>.*This is the start page", compare)
-        Ajax(browser, "action=PUBLISHPAGE", "projectname=i13draft", "pageid=welcome")
+        browser.Ajax("action=PUBLISHPAGE", "projectname=i13draft", "pageid=welcome")
         Assert.Contains("First draft", Reader("i13draft", "welcome"))
-        Ajax(browser, "action=SAVEPAGE", "projectname=i13draft", "pageid=welcome", "pagehtml=<p>Second draft</p>")
-        Ajax(browser, "action=DELETEDRAFTPAGE", "projectname=i13draft", "pageid=welcome")
+        browser.Ajax("action=SAVEPAGE", "projectname=i13draft", "pageid=welcome", "pagehtml=<p>Second draft</p>")
+        browser.Ajax("action=DELETEDRAFTPAGE", "projectname=i13draft", "pageid=welcome")
         Assert.Contains("First draft", browser.Get("i13draft/page.aspx?pageid=welcome"))
         Assert.Equal("|", site.Sql("i13draft/data/project.sdf", "SELECT status || '|' || DraftHTML FROM _HelpPages WHERE id = 'welcome'"))
     End Sub
@@ -69,12 +63,12 @@ Public Class AuthoringTests
         Dim first = Admin("i13lock")
         Dim second = site.EvaluatingBrowser()
         second.Get("i13lock/default.aspx?username=admin")
-        Ajax(first, "action=GETEDITORHTML", "projectname=i13lock", "pageid=welcome")
-        Assert.Contains("<lock_message>This page is being edited by another user.", Ajax(second, "action=LOCKSTATUS", "projectname=i13lock", "pageid=welcome"))
-        Assert.DoesNotContain("lock_message", Ajax(first, "action=LOCKSTATUS", "projectname=i13lock", "pageid=welcome"))
-        Assert.DoesNotContain("lock_message", Ajax(first, "action=CONTENTSLOCKSTATUS", "projectname=i13lock", "prop=EDITCONTENTS"))
-        Assert.Contains("The contents is being edited by another user.", Ajax(second, "action=CONTENTSLOCKSTATUS", "projectname=i13lock", "prop=EDITCONTENTS"))
-        Assert.Contains("_locked_", Ajax(second, "action=GETCONTENTSSTATUS", "projectname=i13lock"))
+        first.Ajax("action=GETEDITORHTML", "projectname=i13lock", "pageid=welcome")
+        Assert.Contains("<lock_message>This page is being edited by another user.", second.Ajax("action=LOCKSTATUS", "projectname=i13lock", "pageid=welcome"))
+        Assert.DoesNotContain("lock_message", first.Ajax("action=LOCKSTATUS", "projectname=i13lock", "pageid=welcome"))
+        Assert.DoesNotContain("lock_message", first.Ajax("action=CONTENTSLOCKSTATUS", "projectname=i13lock", "prop=EDITCONTENTS"))
+        Assert.Contains("The contents is being edited by another user.", second.Ajax("action=CONTENTSLOCKSTATUS", "projectname=i13lock", "prop=EDITCONTENTS"))
+        Assert.Contains("_locked_", second.Ajax("action=GETCONTENTSSTATUS", "projectname=i13lock"))
     End Sub
 
     <Fact>
@@ -110,7 +104,7 @@ Public Class AuthoringTests
         browser.Get("i13delete/default.aspx")
         PostTree(browser, Tree(browser).Replace("Selected=""True"" />", "Selected=""True""><Node Text=""Child"" Value=""child"" /></Node>"))
         Assert.Contains("Value=""child""", Reader("i13delete"))
-        Ajax(browser, "action=DELETEPAGE", "projectname=i13delete", "pageid=welcome")
+        browser.Ajax("action=DELETEPAGE", "projectname=i13delete", "pageid=welcome")
         Assert.Equal("0", site.Sql("i13delete/data/project.sdf", "SELECT count(*) FROM _HelpPages WHERE id IN ('welcome', 'child')"))
         ' The shell then drops the node from its tree and saves the contents.
         browser.Get("i13delete/default.aspx")

@@ -23,14 +23,8 @@ Public Class DatasetTests
         Dim browser = site.EvaluatingBrowser()
         site.CreateProject(browser, project)
         browser.Get(project & "/default.aspx?username=admin")
-        Ajax(browser, "action=SAVEPAGE", "projectname=" & project, "pageid=welcome", "pagehtml=" & html)
+        browser.Ajax("action=SAVEPAGE", "projectname=" & project, "pageid=welcome", "pagehtml=" & html)
         Return browser
-    End Function
-
-    ''' <summary>A post to the engine's ajax page, as the shell's ajaxaction() sends it.</summary>
-    Private Shared Function Ajax(ByVal browser As Browser, ParamArray ByVal fields() As String) As String
-        browser.Get("_engine/ajaxaction.aspx")
-        Return browser.Post(fields)
     End Function
 
     ''' <summary>The page's dataset form posted with an action, as SaveRecord(), EditRecord(id) and the others post it.</summary>
@@ -42,24 +36,24 @@ Public Class DatasetTests
     Public Sub D5_TheFirstSaveMakesTheTable_AndTheDesignerAddsRenamesAndDeletesFieldsAndTables()
         Dim browser = Admin("i16design")
         Dim sdf = "i16design/data/project.sdf"
-        Assert.Contains("<option selected=""selected"">pets</option>", Ajax(browser, "action=GETDATASOURCELIST", "projectname=i16design", "datasource=pets"))
-        Dim fields = Ajax(browser, "action=GETFIELDLIST", "projectname=i16design", "datasource=pets", "type=DETAIL")
+        Assert.Contains("<option selected=""selected"">pets</option>", browser.Ajax("action=GETDATASOURCELIST", "projectname=i16design", "datasource=pets"))
+        Dim fields = browser.Ajax("action=GETFIELDLIST", "projectname=i16design", "datasource=pets", "type=DETAIL")
         Assert.Contains("InsertExistingField('name','NVARCHAR','DETAIL')", fields)
         Assert.Contains("InsertExistingField('notes','NTEXT','DETAIL')", fields)
         Assert.Contains("RenameField('pets','kind')", fields)
-        Ajax(browser, "action=ADDFIELD", "projectname=i16design", "datasettable=pets", "fieldtype=datex", "fieldname=born")
-        Assert.Contains("InsertExistingField('born','DATETIME','DETAIL')", Ajax(browser, "action=GETFIELDLIST", "projectname=i16design", "datasource=pets", "type=DETAIL"))
-        Ajax(browser, "action=RENAMEFIELD", "projectname=i16design", "datasettable=pets", "oldfieldname=notes", "newfieldname=remarks")
-        Ajax(browser, "action=DELETEFIELD", "projectname=i16design", "datasettable=pets", "fieldname=born")
-        fields = Ajax(browser, "action=GETFIELDLIST", "projectname=i16design", "datasource=pets", "type=DETAIL")
+        browser.Ajax("action=ADDFIELD", "projectname=i16design", "datasettable=pets", "fieldtype=datex", "fieldname=born")
+        Assert.Contains("InsertExistingField('born','DATETIME','DETAIL')", browser.Ajax("action=GETFIELDLIST", "projectname=i16design", "datasource=pets", "type=DETAIL"))
+        browser.Ajax("action=RENAMEFIELD", "projectname=i16design", "datasettable=pets", "oldfieldname=notes", "newfieldname=remarks")
+        browser.Ajax("action=DELETEFIELD", "projectname=i16design", "datasettable=pets", "fieldname=born")
+        fields = browser.Ajax("action=GETFIELDLIST", "projectname=i16design", "datasource=pets", "type=DETAIL")
         Assert.Contains("InsertExistingField('remarks','NTEXT','DETAIL')", fields) ' a renamed field keeps its type
         Assert.DoesNotContain("'notes'", fields)
         Assert.DoesNotContain("'born'", fields)
-        Ajax(browser, "action=RENAMETABLE", "projectname=i16design", "datasettable=pets", "newtablename=animals")
-        Assert.Contains("<option selected=""selected"">animals</option>", Ajax(browser, "action=GETDATASOURCELIST", "projectname=i16design", "datasource=animals"))
-        Ajax(browser, "action=DELETETABLE", "projectname=i16design", "datasettable=animals")
+        browser.Ajax("action=RENAMETABLE", "projectname=i16design", "datasettable=pets", "newtablename=animals")
+        Assert.Contains("<option selected=""selected"">animals</option>", browser.Ajax("action=GETDATASOURCELIST", "projectname=i16design", "datasource=animals"))
+        browser.Ajax("action=DELETETABLE", "projectname=i16design", "datasettable=animals")
         Assert.Equal("0", site.Sql(sdf, "SELECT count(*) FROM sqlite_master WHERE name IN ('pets', 'animals')"))
-        Assert.Contains("The page must be saved before fields can be added.", Ajax(browser, "action=GETFIELDLIST", "projectname=i16design", "datasource=animals", "type=DETAIL"))
+        Assert.Contains("The page must be saved before fields can be added.", browser.Ajax("action=GETFIELDLIST", "projectname=i16design", "datasource=animals", "type=DETAIL"))
     End Sub
 
     <Fact>
@@ -144,7 +138,7 @@ Public Class DatasetTests
         Dim browser = Admin("i16summary", PetsPage & summary)
         site.Sql("i16summary/data/project.sdf", "INSERT INTO _HelpPages (id, pagename, html) VALUES ('toys', 'Toys', ''); " &
             "UPDATE _contents SET [contents xml] = replace([contents xml], '<Tree>', '<Tree><Node Text=""Toys"" Value=""toys"" />')")
-        Ajax(browser, "action=SAVEPAGE", "projectname=i16summary", "pageid=toys", "pagehtml=<table id=""tbldataset_detail"" datasource=""toys""><tr><td>Toy <input id=""toy"" name=""toy"" type=""text""></td></tr></table>")
+        browser.Ajax("action=SAVEPAGE", "projectname=i16summary", "pageid=toys", "pagehtml=<table id=""tbldataset_detail"" datasource=""toys""><tr><td>Toy <input id=""toy"" name=""toy"" type=""text""></td></tr></table>")
         Dim user = Reader("i16summary")
         Record(user, "save", "", "name=Rex")
         Dim rex = site.Sql("i16summary/data/project.sdf", "SELECT id FROM pets")
@@ -170,7 +164,7 @@ Public Class DatasetTests
         Dim form = user.Get("i16files/page.aspx?pageid=welcome&datasetaction=edit&datasetid=" & rex)
         Assert.Contains(">note.txt</a>", form)
         Dim folder = Regex.Match(form, "DeleteFile\('i16files','([^']*)','note.txt'").Groups(1).Value.Replace("\\", "\")
-        Ajax(user, "action=DELETEFILE", "projectname=i16files", "foldername=" & folder, "filename=note.txt")
+        user.Ajax("action=DELETEFILE", "projectname=i16files", "foldername=" & folder, "filename=note.txt")
         Assert.DoesNotContain("note.txt", user.Get("i16files/page.aspx?pageid=welcome&datasetaction=edit&datasetid=" & rex))
     End Sub
 
@@ -181,7 +175,7 @@ Public Class DatasetTests
         browser.Get("_engine/" & WebUtility.HtmlDecode(Regex.Match(browser.Html, "src=""\.\./_engine/(uploadfile\.aspx[^""]*)""").Groups(1).Value))
         browser.PostMultipart("AsyncUpload1", "plan.txt", Text.Encoding.UTF8.GetBytes("plan"), "btnUploadTrigger=Upload")
         Assert.Contains("DeleteFile('i16folder','welcome','plan.txt','')", browser.Get("i16folder/page.aspx?pageid=welcome"))
-        Ajax(browser, "action=DELETEFILE", "projectname=i16folder", "foldername=welcome", "filename=plan.txt")
+        browser.Ajax("action=DELETEFILE", "projectname=i16folder", "foldername=welcome", "filename=plan.txt")
         Assert.DoesNotContain("plan.txt", browser.Get("i16folder/page.aspx?pageid=welcome"))
     End Sub
 

@@ -10,8 +10,7 @@ Public Class InsertDialogsTests
 
     ''' <summary>The shell's SAVEPAGE of the editor's HTML.</summary>
     Private Shared Sub Save(ByVal browser As Browser, ByVal project As String, ByVal html As String)
-        browser.Get("_engine/ajaxaction.aspx")
-        browser.Post("action=SAVEPAGE", "projectname=" & project, "pageid=welcome", "pagehtml=" & html)
+        browser.Ajax("action=SAVEPAGE", "projectname=" & project, "pageid=welcome", "pagehtml=" & html)
     End Sub
 
     ''' <summary>The welcome page as a user sees it in the page frame.</summary>
@@ -74,8 +73,7 @@ Public Class InsertDialogsTests
         browser.PostMultipart("File1", "shot.png", image, "btnUpload=Upload")
         Assert.Contains("parent.$find(""editor1"").pasteHtml(""<img src='images/shot.png'/>"");", browser.Html)
         Assert.Equal(image, New WebClient().DownloadData(site.Url("i14images/images/shot.png")))
-        browser.Get("_engine/ajaxaction.aspx")
-        browser.Post("action=SAVEPASTEIMAGE", "projectname=i14images", "filename=pasted_1.png", "ImageStream=data:image/png;base64," & Convert.ToBase64String(image))
+        browser.Ajax("action=SAVEPASTEIMAGE", "projectname=i14images", "filename=pasted_1.png", "ImageStream=data:image/png;base64," & Convert.ToBase64String(image))
         Assert.Equal(image, New WebClient().DownloadData(site.Url("i14images/images/pasted_1.png")))
     End Sub
 

@@ -19,8 +19,7 @@ Public Class ReadingTests
 
     ''' <summary>Posts the fields to the engine's ajax page, as the project's script does.</summary>
     Private Shared Function Ajax(ByVal browser As Browser, ByVal projectName As String, ParamArray ByVal fields() As String) As String
-        browser.Get("_engine/ajaxaction.aspx")
-        Return browser.Post(fields.Concat({"projectname=" & projectName}).ToArray())
+        Return browser.Ajax(fields.Concat({"projectname=" & projectName}).ToArray())
     End Function
 
     Private Function Reader(ByVal projectName As String) As Browser

@@ -138,8 +138,7 @@ Public Class ToolsPagesTests
             Assert.Contains("<td style=""width:15%"">Edit Translations</td>", report)
             Assert.Contains("successfully sent to author@example.com", report)
             Assert.Contains("CLEARACTIVITYLOG", report)
-            browser.Get("_engine/ajaxaction.aspx")
-            browser.Post("projectname=I17bLogged", "action=CLEARACTIVITYLOG")
+            browser.Ajax("projectname=I17bLogged", "action=CLEARACTIVITYLOG")
             Assert.Equal("0", Db("I17bLogged", "SELECT count(*) FROM _ActivityLog"))
         End Using
     End Sub

@@ -100,6 +100,14 @@ Public Class Browser
 
     ''' <summary>Posts the last page's form: its hidden fields, then the given "name=value" fields.</summary>
     Public Function Post(ParamArray ByVal fields() As String) As String
+        Dim values = FormFields(fields)
+        Dim action = Attribute(Regex.Match(Html, "<form[^>]*>").Value, "action")
+        Return Send(New Uri(New Uri(Address), action).ToString(),
+                    String.Join("&", values.Select(Function(v) Uri.EscapeDataString(v.Key) & "=" & Uri.EscapeDataString(v.Value))))
+    End Function
+
+    ''' <summary>The last page's hidden fields, then the given "name=value" fields.</summary>
+    Private Function FormFields(ByVal fields() As String) As Dictionary(Of String, String)
         Dim values As New Dictionary(Of String, String)
         For Each input As Match In Regex.Matches(Html, "<input[^>]*type=""hidden""[^>]*>")
             values(Attribute(input.Value, "name")) = Attribute(input.Value, "value")
@@ -107,9 +115,13 @@ Public Class Browser
         For Each field In fields
             values(field.Substring(0, field.IndexOf("="))) = field.Substring(field.IndexOf("=") + 1)
         Next
-        Dim action = Attribute(Regex.Match(Html, "<form[^>]*>").Value, "action")
-        Return Send(New Uri(New Uri(Address), action).ToString(),
-                    String.Join("&", values.Select(Function(v) Uri.EscapeDataString(v.Key) & "=" & Uri.EscapeDataString(v.Value))))
+        Return values
+    End Function
+
+    ''' <summary>A post to the engine's ajax page, as the project pages' ajaxaction() sends it.</summary>
+    Public Function Ajax(ParamArray ByVal fields() As String) As String
+        [Get]("_engine/ajaxaction.aspx")
+        Return Post(fields)
     End Function
 
     Private Shared Function Attribute(ByVal tag As String, ByVal name As String) As String
@@ -143,13 +155,7 @@ Public Class Browser
 
     ''' <summary>Posts the last page's form as multipart/form-data, as its upload control makes it, with a file when fileField is given; returns the response's bytes (a page is kept in Html).</summary>
     Public Function PostMultipart(ByVal fileField As String, ByVal fileName As String, ByVal content As Byte(), ParamArray ByVal fields() As String) As Byte()
-        Dim values As New Dictionary(Of String, String)
-        For Each input As Match In Regex.Matches(Html, "<input[^>]*type=""hidden""[^>]*>")
-            values(Attribute(input.Value, "name")) = Attribute(input.Value, "value")
-        Next
-        For Each field In fields
-            values(field.Substring(0, field.IndexOf("="))) = field.Substring(field.IndexOf("=") + 1)
-        Next
+        Dim values = FormFields(fields)
         Dim boundary = Guid.NewGuid().ToString("N"), body As New MemoryStream
         Dim write = Sub(s As String) body.Write(Text.Encoding.UTF8.GetBytes(s), 0, Text.Encoding.UTF8.GetByteCount(s))
         For Each v In values
