@@ -338,7 +338,7 @@ function ShowTools(project) {
     radopen('../_engine/tools.aspx?projectname=' + encodeURIComponent(project), 'Tools').setSize(600, 560);
 }
 function ShowPublish(project) {
-    radopen('../_engine/publish.aspx?projectname=' + encodeURIComponent(project), 'Publish');
+    radopen('../_engine/publish.aspx?projectname=' + encodeURIComponent(project), 'Publish').setSize(600, 560);
 }
 function SetHostedEdition() {
     ajaxaction({ action: 'CHANGEHOSTEDEDITION', edition: document.getElementById('lstHostedEdition').value }, function () { location.reload(); });
