@@ -32,8 +32,8 @@
                             <telerik:RadAjaxPanel ID="RadAjaxPanel1" runat="server">
                                 <table id="tblContentsTransparency" runat="server" class="Transparency" style="display:none"><tr><td></td></tr></table>
                                 <img id="imgLockedContents" runat="server" src="../_engine/images/projectlock.png" alt="Contents locked" style="display:none" />
-                                <asp:Button ID="btnSaveContents" runat="server" Text="Save" style="display:none" />
-                                <asp:Button ID="btnReloadContents" runat="server" Text="Reload" style="display:none" />
+                                <asp:Button ID="btnSaveContents" runat="server" Text="Save" style="display:none" OnClientClick="HideSaveContents()" />
+                                <asp:Button ID="btnReloadContents" runat="server" Text="Reload" style="display:none" OnClientClick="HideSaveContents()" />
                                 <asp:Button ID="btnLockContents" runat="server" Text="Lock" style="display:none" />
                                 <div id="divTreeContainer" runat="server" class="TreeContainer">
                                     <telerik:RadTreeView ID="RadTreeView1" runat="server" OnNodeDrop="RadTreeView1_HandleDrop">

@@ -41,8 +41,10 @@ End Class
 
 Public Class RadAjaxPanel
     Inherits Panel
-    ' Telerik's panel posts back by Ajax and updates only itself, so what the page's code added to the head stays.
-    ' Here the whole page posts back: the panel keeps those additions (as HTML) in its view state and puts them back.
+    ' A postback from inside the panel is posted in the background by the client script, which takes from the
+    ' response only the panel, the page's state fields and the startup scripts; so what the page's code added to
+    ' the head stays in the browser. The server renders the whole page, so the panel keeps those additions (as HTML)
+    ' in its view state and puts them back for the postbacks that follow.
     Private headCount As Integer = -1
 
     Protected Overrides Sub OnInit(e As EventArgs)
@@ -57,8 +59,14 @@ Public Class RadAjaxPanel
         End If
     End Sub
 
+    Protected Overrides Sub AddAttributesToRender(writer As HtmlTextWriter)
+        MyBase.AddAttributesToRender(writer)
+        writer.AddAttribute("data-ajaxpanel", "true")
+    End Sub
+
     Protected Overrides Sub OnPreRender(e As EventArgs)
         MyBase.OnPreRender(e)
+        Client.Register(Me)
         If headCount < 0 Then Return
         Dim html = ""
         For i = headCount To Page.Header.Controls.Count - 1

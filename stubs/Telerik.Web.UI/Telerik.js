@@ -1,4 +1,4 @@
-/* Client script of the Telerik.Web.UI stand-in: dialogs (radopen, GetRadWindow), grid selection, the editable tree, the editor ($find(id).pasteHtml) and upload. */
+/* Client script of the Telerik.Web.UI stand-in: Ajax panels, dialogs (radopen, GetRadWindow), grid selection, the editable tree, the editor ($find(id).pasteHtml) and upload. */
 var Telerik = window.Telerik || {};
 (function (T) {
     var found = {}, configs = {}, open = {}, zIndex = 3000;
@@ -23,6 +23,55 @@ var Telerik = window.Telerik || {};
         if (parent) parent.appendChild(e);
         return e;
     }
+
+    // Ajax panels: a postback raised inside a RadAjaxPanel is posted in the background. From the response, the panel
+    // takes its new HTML and runs its scripts, the page takes its state fields (view state, event validation), then the
+    // startup scripts that the postback registered (those after __EVENTVALIDATION) run; the rest of the page stays.
+    // $find(panel id).add_responseEnd(handler) runs handler after each update.
+    function panelOf(e) { return e && e.closest ? e.closest('[data-ajaxpanel]') : null; }
+
+    function ajaxPost(form, data, panel) {
+        fetch(form.action, { method: 'POST', body: new URLSearchParams(data), credentials: 'same-origin' }).then(function (r) { return r.text(); }).then(function (text) {
+            var doc = new DOMParser().parseFromString(text, 'text/html'), part = doc.getElementById(panel.id), last = doc.getElementById('__EVENTVALIDATION');
+            if (!part) { document.open(); document.write(text); document.close(); return; } // an error page, as a whole postback shows it
+            panel.innerHTML = part.innerHTML;
+            [].forEach.call(doc.querySelectorAll('input[type=hidden][name^="__"]'), function (f) {
+                var mine = form.elements[f.name] || el('input', '', form);
+                mine.type = 'hidden';
+                mine.name = f.name;
+                mine.value = f.value;
+            });
+            [].forEach.call(doc.querySelectorAll('script'), function (s) {
+                if (part.contains(s) || last && last.compareDocumentPosition(s) & window.Node.DOCUMENT_POSITION_FOLLOWING) (0, eval)(s.text);
+            });
+            found[panel.id]._ends.slice().forEach(function (h) { h(found[panel.id]); });
+        });
+    }
+
+    document.addEventListener('submit', function (e) {
+        var panel = panelOf(e.submitter);
+        if (!panel) return;
+        e.preventDefault();
+        var data = new FormData(e.target);
+        data.append(e.submitter.name, e.submitter.value);
+        ajaxPost(e.target, data, panel);
+    });
+
+    document.addEventListener('DOMContentLoaded', function () {
+        [].forEach.call(document.querySelectorAll('[data-ajaxpanel]'), function (panel) {
+            var p = found[panel.id] = { _ends: [] };
+            p.add_responseEnd = function (h) { p._ends.push(h); };
+            p.remove_responseEnd = function (h) { p._ends = p._ends.filter(function (x) { return x !== h; }); };
+        });
+        var postBack = window.__doPostBack;
+        if (postBack) window.__doPostBack = function (target, argument) {
+            var panel = panelOf(document.getElementById(target.replace(/\$/g, '_'))), form = window.theForm;
+            if (!panel) return postBack(target, argument);
+            form.__EVENTTARGET.value = target;
+            form.__EVENTARGUMENT.value = argument;
+            ajaxPost(form, new FormData(form), panel);
+        };
+    });
 
     // Windows: an iframe in a fixed box; the page inside reaches it as window.frameElement.radWindow.
     T.windows = function (list) {
