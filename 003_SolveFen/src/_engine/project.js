@@ -18,9 +18,10 @@ function ajaxaction(fields, done) {
 }
 
 // FRAMES format: the page frame and the contents take the height left in the window, then the layout shows.
+// The contents' height is set outside their Ajax panel (RadAjaxPanel1), so that it stays when the panel updates.
 function window_resize() {
     var main = document.getElementById('tblmain');
-    var parts = [document.getElementById('divpage'), document.getElementById('divTreeContainer')];
+    var parts = [document.getElementById('divpage'), document.getElementById('divcontents')];
     parts.forEach(function (el) { el.style.height = '0px'; });
     var left = window.innerHeight - main.getBoundingClientRect().bottom;
     parts.forEach(function (el) { el.style.height = Math.max(100, left) + 'px'; });
@@ -159,6 +160,17 @@ function MoveNode(dir) {
     ShowSaveContents();
 }
 
+// Save Contents and Reload post the contents panel in the background: the Save Contents button hides.
+function HideSaveContents() {
+    document.getElementById('divSaveContents').style.display = 'none';
+}
+// Saves the contents (btnSaveContents_Click), then runs done.
+function SaveContents(done) {
+    var panel = $find('RadAjaxPanel1');
+    panel.add_responseEnd(function saved() { panel.remove_responseEnd(saved); done(); });
+    document.getElementById('btnSaveContents').click();
+}
+
 function ShowSaveContents() {
     var save = document.getElementById('divSaveContents');
     if (save.style.display === '') return;
@@ -286,7 +298,7 @@ function DraftDone() {
     var node = $find('RadTreeView1').get_selectedNode();
     if (node && /^TreeNode_status_(New|Edit)Draft$/i.test(node.get_cssClass())) {
         node.set_cssClass('');
-        document.getElementById('btnSaveContents').click();
+        SaveContents(function () { loadpage(node.get_value()); });
     } else loadpage(CurrentPageID());
 }
 // The draft and the live page side by side, in a new window.
@@ -310,7 +322,7 @@ function DeleteSelectedPage() {
         });
     });
 }
-// addpage.aspx made the page: it goes into the contents after the selected node and opens; Save Contents keeps it.
+// addpage.aspx made the page: it goes into the contents after the selected node, the contents are saved, and it opens.
 function AddPage(id, name, extpath, draftaction) {
     var tree = $find('RadTreeView1'), selected = tree.get_selectedNode(), node = new Telerik.Web.UI.RadTreeNode();
     node.set_text(name);
@@ -320,8 +332,7 @@ function AddPage(id, name, extpath, draftaction) {
     if (selected && selected.get_parent()) selected.get_parent().get_nodes().insert(selected.get_index() + 1, node);
     else tree.get_nodes().add(node);
     node.select();
-    ShowSaveContents();
-    loadpage(id, extpath);
+    SaveContents(function () { loadpage(id, extpath); });
     ServerPageID = id;
     ajaxaction({ action: 'SETSERVERPAGEID', pageid: id, pageurl: extpath });
     var w = document.getElementsByName('AddPage')[0];
