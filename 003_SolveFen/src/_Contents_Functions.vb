@@ -606,7 +606,6 @@ L0:
             iMergeStart = iNodeStart + 21
             iMergeEnd = InStr(iMergeStart, sHTML, "]", CompareMethod.Binary)
             sProjectMergeName = Mid(sHTML, iMergeStart, iMergeEnd - iMergeStart)
-            sProjectMergeName = LCase(sProjectMergeName)
 
             ' A ">" before that "/>" means the placeholder is not self-closing and so has child
             ' nodes. It is relabelled, and merging stops for the rest of the tree.
@@ -664,8 +663,8 @@ L0:
 
             Else
 
-                ' Replace relabels every placeholder for this name at once. The lowered name still
-                ' matches because the comparison is textual.
+                ' Replace relabels every placeholder for this name at once, in any letter case, because
+                ' the comparison is textual.
                 sHTML = Replace(sHTML, "<Node Text=""[project:" & sProjectMergeName,
                     "<Node Text=""[Not found:" & sProjectMergeName,
                     , , CompareMethod.Text)
