@@ -238,6 +238,7 @@ Partial Class tools_properties
 
         sXML = _Contents_Functions.GetContentsXML(cn)
         sXML = _Contents_Functions.GetXML_noHidden(sXML, Session(sProjectName & "_skin"))
+        sXML = Replace(sXML, "ImageUrl=""images/", "ImageUrl=""../" & sProjectName & "/images/", , , CompareMethod.Text) ' page icons are kept project-relative
 
         ' Load contents tree
         Me.TreeView_properties.LoadXml(sXML)
