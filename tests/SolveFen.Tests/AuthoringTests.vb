@@ -85,15 +85,25 @@ Public Class AuthoringTests
         Assert.Equal({"parent.AddPage(""new_topic"",""New Topic"",""""", "parent.AddPage(""vendor"",""Vendor"",""http://vendor.example/""",
                       "parent.AddPage(""_project_i13merged_"",""[project:i13merged]"",""../_engine/mergeproject.htm"""}, added)
         Assert.Contains("Type the text of the page here.", site.Sql("i13add/data/project.sdf", "SELECT html FROM _HelpPages WHERE id = 'new_topic'"))
-        ' The shell's AddPage puts the nodes in its tree; Save Contents keeps them.
+        ' The shell's AddPage puts the nodes in its tree and saves the contents; the new page then opens in the page frame.
         browser.Get("i13add/default.aspx")
         PostTree(browser, Tree(browser).Replace("<Node Text=""Admin""", "<Node Text=""New Topic"" Value=""new_topic"" /><Node Text=""Vendor"" Value=""vendor"" externalURL=""http://vendor.example/"" />" &
                                                 "<Node Text=""[project:i13merged]"" Value=""_project_i13merged_"" externalURL=""../_engine/mergeproject.htm"" /><Node Text=""Admin"""))
+        Assert.Contains("Type the text of the page here.", browser.Get("i13add/page.aspx?pageid=new_topic"))
         Dim contents = Reader("i13add")
         Assert.Contains("<Node Text=""New Topic"" Value=""new_topic""", contents)
         Assert.Contains("Value=""vendor"" ImageUrl=""../_engine/images/tree_page.png"" externalURL=""http://vendor.example/""", contents)
         Assert.Contains("Value=""i13merged:welcome""", contents)
         Assert.Contains("Type the text of the page here.", Reader("i13add", "new_topic"))
+    End Sub
+
+    <Fact>
+    Public Sub A2_AMergedProjectNamedWithCapitalsShowsItsPagesToReaders()
+        site.CreateProject(site.EvaluatingBrowser(), "I23Merged")
+        Dim browser = Admin("i23merge")
+        PostTree(browser, Tree(browser).Replace("<Node Text=""Admin""", "<Node Text=""[project:I23Merged]"" Value=""_project_I23Merged_"" /><Node Text=""Admin"""))
+        Assert.Contains("Value=""I23Merged:welcome""", Reader("i23merge"))
+        Assert.Contains("This is the start page", Reader("i23merge", "I23Merged:welcome"))
     End Sub
 
     <Fact>
