@@ -89,6 +89,7 @@ Public Class Browser
     Private ReadOnly cookies As New CookieContainer
     Public Address As String
     Public Html As String
+    Public Timeout As Integer = 120000
 
     Public Sub New(ByVal site As WebHost)
         Me.site = site
@@ -131,7 +132,7 @@ Public Class Browser
     Private Function Send(ByVal url As String, ByVal form As String) As String
         Dim request = CType(WebRequest.Create(url), HttpWebRequest)
         request.CookieContainer = cookies
-        request.Timeout = 120000
+        request.Timeout = Timeout
         If form IsNot Nothing Then
             request.Method = "POST"
             request.ContentType = "application/x-www-form-urlencoded"
