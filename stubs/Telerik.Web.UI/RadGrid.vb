@@ -108,9 +108,10 @@ Public Class RadGrid
     Inherits RadWebControl
     Implements IPostBackDataHandler, IPostBackEventHandler
     Private postedSelection As Integer()
-    Private bound As Boolean
+    Private source As Object
+    Private unbound As Boolean
+    Private loaded As Boolean
     Public ReadOnly Property MasterTableView As New GridTableView
-    Public Property DataSource As Object
     Public Property AllowSorting As Boolean
     Public Property AllowMultiRowSelection As Boolean
     Public Event SortCommand As GridSortCommandEventHandler
@@ -118,6 +119,17 @@ Public Class RadGrid
     Public Sub New()
         MyBase.New(HtmlTextWriterTag.Div)
     End Sub
+
+    ' Set on a first load, or by a postback's event handler (after the page's Load), it is bound before rendering.
+    Public Property DataSource As Object
+        Get
+            Return source
+        End Get
+        Set(value As Object)
+            source = value
+            unbound = Not Page.IsPostBack OrElse loaded
+        End Set
+    End Property
 
     Public ReadOnly Property Items As List(Of GridDataItem)
         Get
@@ -160,7 +172,7 @@ Public Class RadGrid
             Items.Add(New GridDataItem(Me, Items.Count, MasterTableView.Columns.Select(Function(c) CellText(c, row))) With {.DataItem = row})
         Next
         ApplySelection()
-        bound = True
+        unbound = False
     End Sub
 
     Private Shared Function CellText(column As GridColumn, row As Object) As String
@@ -179,10 +191,15 @@ Public Class RadGrid
         Next
     End Sub
 
-    ' Binds on the first load when only DataSource was set.
+    Protected Overrides Sub OnLoad(e As EventArgs)
+        MyBase.OnLoad(e)
+        loaded = True
+    End Sub
+
+    ' Binds when DataSource was set and not bound since; otherwise a postback keeps the rows of the view state.
     Protected Overrides Sub OnPreRender(e As EventArgs)
         MyBase.OnPreRender(e)
-        If Not bound AndAlso DataSource IsNot Nothing AndAlso Not Page.IsPostBack Then DataBind()
+        If unbound AndAlso DataSource IsNot Nothing Then DataBind()
     End Sub
 
     Protected Overrides Function SaveViewState() As Object

@@ -88,6 +88,8 @@ Public Class HostedTests
         Dim cleared = admin.Post("btnClearEmptyAccounts=Delete")
         Assert.Contains("The following accounts were deleted:", cleared)
         Assert.Contains("<br/>h2empty<br/>", cleared)
+        Assert.DoesNotContain("<td>h2empty</td>", cleared)
+        Assert.Contains("<td>h2owner</td>", cleared)
         Assert.Equal("h2owner", site.Sql(Accounts, "SELECT AccountName FROM _Accounts WHERE AccountName LIKE 'h2%'"))
         list = admin.Get("_engine/HostedAccounts.aspx")
         Dim page = admin.Post("grid_accounts=" & RowIndex(list, "h2owner"), "btnShowAccountProjects=Show Projects")
