@@ -1345,6 +1345,46 @@ Partial Public Class _default
             objDb.Close()
         End If
     End Sub
+    Private Sub btnChangeAccountPassword_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnChangeAccountPassword.Click
+        Dim bPasswordMatch As Boolean = False
+        Dim objDb As SqlCeConnection = Nothing, objCommand As SqlCeCommand, objTable As SqlCeDataReader
+        Dim strPassword As String
+
+        Dim sEnginePath As String = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
+
+        objDb = New SqlCeConnection("Data Source = " & sEnginePath & "config\Application.sdf")
+        objDb.Open()
+
+        'the old password is compared as sign in compares it
+        objCommand = New SqlCeCommand("Select * from [_Accounts] where [AccountName] = @AccountName", objDb)
+        objCommand.Parameters.Add("@AccountName", SqlDbType.NVarChar).Value = Session("hosted_account")
+        objTable = objCommand.ExecuteReader()
+        If objTable.Read() Then
+            strPassword = "" & objTable("password")
+            If Left(strPassword, 1) = "#" Then strPassword = base64Decode(Mid(strPassword, 2))
+            bPasswordMatch = (UCase(txtoldpassword.Text) = UCase(strPassword))
+        End If
+        objTable.Close()
+        objCommand.Dispose()
+
+        If Not bPasswordMatch Then
+            divMessage.InnerHtml = "<img src=""images/error.png"">&nbsp;The old password is not valid."
+        ElseIf Trim(txtnewpassword.Text) = "" Then
+            divMessage.InnerHtml = "<img src=""images/error.png"">&nbsp;The password cannot be blank."
+        ElseIf UCase(txtnewpassword.Text) <> UCase(txtnewpassword_confirm.Text) Then
+            divMessage.InnerHtml = "<img src=""images/error.png"">&nbsp;The passwords do not match."
+        Else
+            'stored as sign up stores it
+            objCommand = New SqlCeCommand("UPDATE [_Accounts] SET [password] = @Password where [AccountName] = @AccountName", objDb)
+            objCommand.Parameters.Add("@Password", SqlDbType.NVarChar).Value = "#" & base64Encode(txtnewpassword.Text)
+            objCommand.Parameters.Add("@AccountName", SqlDbType.NVarChar).Value = Session("hosted_account")
+            objCommand.ExecuteNonQuery()
+            objCommand.Dispose()
+            divMessage.InnerHtml = "Your password has been changed."
+        End If
+
+        objDb.Close()
+    End Sub
     Public Sub HostedSendEmail(ByVal sEnginePath As String)
         On Error GoTo L0
 

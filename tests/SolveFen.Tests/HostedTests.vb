@@ -77,6 +77,18 @@ Public Class HostedTests
     End Sub
 
     <Fact>
+    Public Sub H1_AnAccountChangesItsPasswordGivingTheOldOne()
+        AddAccount(site, "h1change", "", "")
+        Dim browser = SignIn("h1change")
+        Assert.Contains("The old password is not valid.", browser.Post("txtoldpassword=wrong", "txtnewpassword=next", "txtnewpassword_confirm=next", "btnChangeAccountPassword=Change Password"))
+        Assert.Contains("The passwords do not match.", browser.Post("txtoldpassword=pw", "txtnewpassword=next", "txtnewpassword_confirm=other", "btnChangeAccountPassword=Change Password"))
+        Assert.Equal("#cHc=", site.Sql(Accounts, "SELECT password FROM _Accounts WHERE AccountName = 'h1change'"))
+        Assert.Contains("Your password has been changed.", browser.Post("txtoldpassword=pw", "txtnewpassword=next", "txtnewpassword_confirm=next", "btnChangeAccountPassword=Change Password"))
+        Assert.Equal("#bmV4dA==", site.Sql(Accounts, "SELECT password FROM _Accounts WHERE AccountName = 'h1change'"))
+        Assert.Contains("spanWelcomeUsername"">h1change<", SignIn("h1change", "next").Html)
+    End Sub
+
+    <Fact>
     Public Sub H2_TheAdminListsActsAsAndClearsEmptyAccounts()
         AddAccount(site, "h2owner", "", "")
         AddAccount(site, "h2empty", "Lite Edition", "FREE")
