@@ -82,12 +82,12 @@
             <asp:Button ID="btnRemovePassword" runat="server" Text="Remove Password" style="display:NONE;" />
         </div>
         <div id="divTabHeading" runat="server" style="font-size:16pt;color:#555555;"></div>
-        <div id="divAddForm" style="display:none">
+        <asp:Panel ID="divAddForm" runat="server" DefaultButton="btnCreateProject" style="display:none">
             <span id="spanAddTitle" style="font-size:14pt"></span><br />
             Project Name: <asp:TextBox ID="txtCreateProjectName" runat="server" />
             <asp:Button ID="btnCreateProject" runat="server" Text="Create" />
             <input id="txtTemplate" runat="server" type="hidden" />
-        </div>
+        </asp:Panel>
         <div id="divCreateList" runat="server" style="display:NONE;"></div>
         <div id="divProjectList" runat="server">
             <div id="divButtonContainer" runat="server" style="float:right;width:220px;padding-left:20px;">

@@ -51,6 +51,8 @@ Public Class WebAppTests
     <Fact>
     Public Sub M4_AProjectCreatedFromTheTemplateOpens()
         Dim browser = site.EvaluatingBrowser()
+        ' Enter in the name box presses Create (the form's first submit button is the hidden OK of the password prompt)
+        Assert.Contains("onkeypress=""javascript:return window.WebForm_FireDefaultButton(event, &#39;btnCreateProject&#39;)""", browser.Get("_engine/default.aspx"))
         Assert.Contains("window.open(""../Created/default.aspx?username=admin"", ""_top"")", site.CreateProject(browser, "Created"))
         Dim page = browser.Get("Created/default.aspx?username=admin")
         Assert.Contains("page.aspx?pageid=welcome", page)
