@@ -81,7 +81,7 @@ Public Class tools_variables
                 str = str & "<td style=""width:200px;border-bottom:1px solid #DDDDDD"">"
                 ' The project name is a path segment, so it is path-encoded. The variable name is
                 ' a query value, so it is fully URL-encoded.
-                str = str & "<a class=""no_underline"" href=""../" & Server.HtmlEncode(Server.UrlPathEncode(sProjectName)) & "/editor.aspx?variable=" & Server.HtmlEncode(Server.UrlEncode(sName)) & """ title=""Click to edit this variable"">" & Server.HtmlEncode(sName) & "</a>"
+                str = str & "<a class=""no_underline"" href=""../" & Server.HtmlEncode(System.Web.HttpUtility.UrlPathEncode(sProjectName)) & "/editor.aspx?variable=" & Server.HtmlEncode(Server.UrlEncode(sName)) & """ title=""Click to edit this variable"">" & Server.HtmlEncode(sName) & "</a>"
                 str = str & "</td>"
                 str = str & "<td style=""border-bottom:1px solid #DDDDDD"">"
                 str = str & sValue

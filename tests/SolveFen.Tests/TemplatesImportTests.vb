@@ -43,6 +43,15 @@ Public Class TemplatesImportTests
     End Sub
 
     <Fact>
+    Public Sub A10_AVariablesEditLinkOpensTheEditorInAProjectNamedWithASpace()
+        Dim browser = site.AdminBrowser("I15 Spaced")
+        SaveInEditor(browser, "I15 Spaced/editor.aspx?variable=_new_", "product", "<b>Widget</b>")
+        Dim link = WebUtility.HtmlDecode(Regex.Match(browser.Html, "href=""([^""]*editor\.aspx\?variable=product)""").Groups(1).Value)
+        Assert.Equal("../I15%20Spaced/editor.aspx?variable=product", link)
+        Assert.Contains("value=""product""", browser.Get("_engine/" & link))
+    End Sub
+
+    <Fact>
     Public Sub A11_ASavedSkinRegionIsWrittenToTheSkinFileAndTheShellShowsIt()
         Dim browser = site.AdminBrowser("I15Skin")
         Assert.Contains("openNewWindow('editor.aspx?skin=indigo&skinregion=tdfooter'", browser.Html)
