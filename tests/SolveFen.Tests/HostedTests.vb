@@ -77,6 +77,18 @@ Public Class HostedTests
     End Sub
 
     <Fact>
+    Public Sub H1_AnAccountChangesItsPasswordGivingTheOldOne()
+        AddAccount(site, "h1change", "", "")
+        Dim browser = SignIn("h1change")
+        Assert.Contains("The old password is not valid.", browser.Post("txtoldpassword=wrong", "txtnewpassword=next", "txtnewpassword_confirm=next", "btnChangeAccountPassword=Change Password"))
+        Assert.Contains("The passwords do not match.", browser.Post("txtoldpassword=pw", "txtnewpassword=next", "txtnewpassword_confirm=other", "btnChangeAccountPassword=Change Password"))
+        Assert.Equal("#cHc=", site.Sql(Accounts, "SELECT password FROM _Accounts WHERE AccountName = 'h1change'"))
+        Assert.Contains("Your password has been changed.", browser.Post("txtoldpassword=pw", "txtnewpassword=next", "txtnewpassword_confirm=next", "btnChangeAccountPassword=Change Password"))
+        Assert.Equal("#bmV4dA==", site.Sql(Accounts, "SELECT password FROM _Accounts WHERE AccountName = 'h1change'"))
+        Assert.Contains("spanWelcomeUsername"">h1change<", SignIn("h1change", "next").Html)
+    End Sub
+
+    <Fact>
     Public Sub H2_TheAdminListsActsAsAndClearsEmptyAccounts()
         AddAccount(site, "h2owner", "", "")
         AddAccount(site, "h2empty", "Lite Edition", "FREE")
@@ -88,6 +100,8 @@ Public Class HostedTests
         Dim cleared = admin.Post("btnClearEmptyAccounts=Delete")
         Assert.Contains("The following accounts were deleted:", cleared)
         Assert.Contains("<br/>h2empty<br/>", cleared)
+        Assert.DoesNotContain("<td>h2empty</td>", cleared)
+        Assert.Contains("<td>h2owner</td>", cleared)
         Assert.Equal("h2owner", site.Sql(Accounts, "SELECT AccountName FROM _Accounts WHERE AccountName LIKE 'h2%'"))
         list = admin.Get("_engine/HostedAccounts.aspx")
         Dim page = admin.Post("grid_accounts=" & RowIndex(list, "h2owner"), "btnShowAccountProjects=Show Projects")
@@ -124,6 +138,31 @@ Public Class HostedTests
         Assert.True(File.Exists(site.FilePath("H3Info/web.config (disabled)")))
         Assert.Contains("<td>H3Info</td><td><img src=""images/projectlock.png""/></td><td>admin</td>", admin.Get("_engine/default.aspx"))
         Assert.Contains("radopen('ProjectInfo.aspx", New Browser(site).Get("_engine/default.js")) ' a dialog in the manage page, which its Save reloads as the parent
+    End Sub
+
+    <Fact>
+    Public Sub H3_TheHostServesOnWhileTheWebConfigIsTurnedOffAndOn()
+        site.CreateProject(SignIn("admin"), "H3Switch")
+        File.WriteAllText(site.FilePath("H3Switch/web.config"), "<configuration/>")
+        For i = 1 To 6
+            Dim admin = SignIn("admin") ' an app restart ends the sessions
+            admin.Get("_engine/ProjectInfo.aspx?projectname=H3Switch&account=admin")
+            admin.Post({"lstHostedAccount=admin", "btnChangeProjectInfo=Save"}.Concat(If(i Mod 2 = 0, {"chkWebConfigEnabled=on"}, New String() {})).ToArray())
+            ' Save reloads the manage page at once. Mono may restart the app on the change, and a request that
+            ' meets its handling of the changed web.config can go unanswered, so these are not waited for long.
+            admin.Timeout = 5000
+            For Each page In {"_engine/default.aspx", "H3Switch/default.aspx?username=admin"}
+                Try
+                    admin.Get(page)
+                Catch ex As WebException
+                End Try
+            Next
+            Threading.Thread.Sleep(1000)
+            Dim browser = SignIn("admin")
+            Assert.Contains("<td>H3Switch</td>", browser.Html)
+            Assert.Contains("ToolbarSubHeading", browser.Get("H3Switch/default.aspx?username=admin"))
+        Next
+        Assert.True(File.Exists(site.FilePath("H3Switch/web.config")))
     End Sub
 
     <Fact>
