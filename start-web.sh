@@ -38,6 +38,10 @@ http {
 }
 CONF
 export MONO_IOMAP=all
+# The app keeps files touched in its projects from recycling it (FixAppDomainRestartWhenTouchingFiles). Mono's
+# watcher of the app's files would reload the configuration when Project Info turns a project's web.config on or
+# off, and a request that meets that reload is never answered; so Mono watches no files here.
+export MONO_MANAGED_WATCHER=disabled
 fastcgi-mono-server4 /applications=/solvefen6:"$ROOT/" /socket=tcp:127.0.0.1:$FCGI_PORT \
     > "$RUN/logs/mono.log" 2>&1 &
 MONO_PID=$!

@@ -141,26 +141,15 @@ Public Class HostedTests
     End Sub
 
     <Fact>
-    Public Sub H3_TheHostServesOnWhileTheWebConfigIsTurnedOffAndOn()
-        site.CreateProject(SignIn("admin"), "H3Switch")
+    Public Sub H3_TheHostAnswersEveryRequestWhileTheWebConfigIsTurnedOffAndOn()
+        Dim admin = SignIn("admin")
+        site.CreateProject(admin, "H3Switch")
         File.WriteAllText(site.FilePath("H3Switch/web.config"), "<configuration/>")
         For i = 1 To 6
-            Dim admin = SignIn("admin") ' an app restart ends the sessions
             admin.Get("_engine/ProjectInfo.aspx?projectname=H3Switch&account=admin")
             admin.Post({"lstHostedAccount=admin", "btnChangeProjectInfo=Save"}.Concat(If(i Mod 2 = 0, {"chkWebConfigEnabled=on"}, New String() {})).ToArray())
-            ' Save reloads the manage page at once. Mono may restart the app on the change, and a request that
-            ' meets its handling of the changed web.config can go unanswered, so these are not waited for long.
-            admin.Timeout = 5000
-            For Each page In {"_engine/default.aspx", "H3Switch/default.aspx?username=admin"}
-                Try
-                    admin.Get(page)
-                Catch ex As WebException
-                End Try
-            Next
-            Threading.Thread.Sleep(1000)
-            Dim browser = SignIn("admin")
-            Assert.Contains("<td>H3Switch</td>", browser.Html)
-            Assert.Contains("ToolbarSubHeading", browser.Get("H3Switch/default.aspx?username=admin"))
+            Assert.Contains("<td>H3Switch</td>", admin.Get("_engine/default.aspx")) ' Save reloads the manage page at once
+            Assert.Contains("ToolbarSubHeading", admin.Get("H3Switch/default.aspx?username=admin"))
         Next
         Assert.True(File.Exists(site.FilePath("H3Switch/web.config")))
     End Sub

@@ -89,7 +89,6 @@ Public Class Browser
     Private ReadOnly cookies As New CookieContainer
     Public Address As String
     Public Html As String
-    Public Timeout As Integer = 120000
 
     Public Sub New(ByVal site As WebHost)
         Me.site = site
@@ -132,7 +131,7 @@ Public Class Browser
     Private Function Send(ByVal url As String, ByVal form As String) As String
         Dim request = CType(WebRequest.Create(url), HttpWebRequest)
         request.CookieContainer = cookies
-        request.Timeout = Timeout
+        request.Timeout = 120000
         If form IsNot Nothing Then
             request.Method = "POST"
             request.ContentType = "application/x-www-form-urlencoded"
