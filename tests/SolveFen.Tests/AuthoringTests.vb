@@ -134,6 +134,7 @@ Public Class AuthoringTests
         Dim xml = Tree(browser).Replace("<Node Text=""Welcome""", "<Node RenamedFrom=""Welcome"" Text=""Start Here""").Replace("Selected=""True"" />", "/><Node Text=""Second"" Value=""second"" />")
         Assert.Contains("ShowSaveContents()", browser.Post("RadTreeView1=" & Uri.EscapeDataString(xml), "__EVENTTARGET=RadTreeView1", "__EVENTARGUMENT=drop|1|0|over"))
         Assert.Contains("href=""style_indigo.css""", browser.Post("btnSaveContents=Save")) ' the skin's styles stay after the contents' postbacks
+        Assert.Matches("<Node Text=""Reports"" Value=""admin__reports""[^>]*[^/]><Node Text=""Unused Images""", site.Sql("i13contents/data/project.sdf", "SELECT [contents xml] FROM _contents")) ' the system reports stay in Reports
         Assert.Matches("<Node Text=""Start Here"" Value=""welcome""[^>]*><Node Text=""Second"" Value=""second""", Reader("i13contents"))
         Assert.Contains("id=""imgLockedContents"" style=""display:;""", browser.Post("btnLockContents=Lock"))
         Assert.Contains("""edit"":false", browser.Html)

@@ -115,8 +115,8 @@ INSERT INTO [_contents] ([name], [contents xml]) VALUES ('help contents',
 '<Node Text="Reports" Value="admin__reports" ImageUrl="../_engine/images/pageicon_piechart.png" ExpandedImageUrl="../_engine/images/pageicon_piechart.png">' ||
 '<Node Text="Unused Images" Value="admin_unused_images" ImageUrl="../_engine/images/pageicon_piechart.png" ExpandedImageUrl="../_engine/images/pageicon_piechart.png" externalURL="../_engine/reports_unusedimages.aspx?projectname=[project name]" type="system_report"/>' ||
 '<Node Text="Pending Comments" Value="admin_pending_comments" ImageUrl="../_engine/images/pageicon_piechart.png" ExpandedImageUrl="../_engine/images/pageicon_piechart.png" externalURL="../_engine/reports_pendingcomments.aspx?projectname=[project name]" type="system_report"/>' ||
-'<Node Text="Orphaned Pages" Value="admin_orphaned_pages" ImageUrl="../_engine/images/pageicon_piechart.png" ExpandedImageUrl="../_engine/images/pageicon_piechart.png" externalURL="../_engine/reports_orphanedpages.aspx?projectname=[project name]" type="system_report"/></Node>' ||
-'<Node Text="Report List" Value="reports" ImageUrl="../_engine/images/pageicon_piechart.png" ExpandedImageUrl="../_engine/images/pageicon_piechart.png" />' ||
+'<Node Text="Orphaned Pages" Value="admin_orphaned_pages" ImageUrl="../_engine/images/pageicon_piechart.png" ExpandedImageUrl="../_engine/images/pageicon_piechart.png" externalURL="../_engine/reports_orphanedpages.aspx?projectname=[project name]" type="system_report"/>' ||
+'<Node Text="Report List" Value="reports" ImageUrl="../_engine/images/pageicon_piechart.png" ExpandedImageUrl="../_engine/images/pageicon_piechart.png" /></Node>' ||
 '</Node></Tree>');
 
 INSERT INTO [_HelpPages] ([ID], [PageName], [html], [type], [created by], [created date], [modified by], [modified date]) VALUES
