@@ -310,15 +310,18 @@ function CompareDraft() {
         w.document.close();
     });
 }
-// Deletes the selected page and its subtree from the database, then from the contents, which are saved.
+// Deletes the selected page and its subtree from the database, then from the contents, which are saved; the frame
+// then shows the deleted page's parent, or the first page of the contents.
 function DeleteSelectedPage() {
     var node = $find('RadTreeView1').get_selectedNode();
     if (!node || !confirm('Delete the page "' + node.get_text() + '" and the pages under it?')) return;
     ajaxaction({ action: 'CONTENTSLOCKSTATUS', prop: 'DELETEPAGE' }, function (r) {
         if (LockMessage(r)) return;
         ajaxaction({ action: 'DELETEPAGE', pageid: node.get_value() }, function () {
-            node.get_parent().get_nodes().remove(node);
-            document.getElementById('btnSaveContents').click();
+            var parent = node.get_parent();
+            parent.get_nodes().remove(node);
+            var next = parent.select ? parent : $find('RadTreeView1').get_nodes().getNode(0);
+            SaveContents(function () { if (next) loadpage(next.get_value(), next.get_attributes().getAttribute('externalURL')); });
         });
     });
 }
@@ -623,7 +626,9 @@ function DatasetDesigner() {
         var panel = field ? 'Field' : /^tbldataset_summary/i.test(table.id) ? 'Summary' : /^tbldataset_find$/i.test(table.id) ? 'Find' : 'Detail';
         DatasetElement = field ? el : table;
         DatasetTable = table;
-        if (doc.getSelection().rangeCount) doc.getSelection().collapseToEnd(); // a field pasted from the panel goes after the selection
+        var fields = table.querySelector('td[id$="_fields"]'), sel = doc.getSelection(); // a field pasted from the panel goes after the form's fields
+        if (fields) sel.selectAllChildren(fields);
+        if (sel.rangeCount) sel.collapseToEnd();
         radopen('../_engine/Properties_Dataset' + panel + '.aspx?projectname=' + encodeURIComponent(ProjectName()) + '&id=' + encodeURIComponent(table.id), 'DatasetProperties').setSize(460, 420);
     });
 }
