@@ -407,8 +407,14 @@ var Telerik = window.Telerik || {};
                     var at = source.selectionStart || source.value.length;
                     source.value = source.value.slice(0, at) + h + source.value.slice(source.selectionEnd || at);
                 } else {
+                    // The HTML goes in whole at the selection (or at the end), and the caret after it.
                     frame.contentWindow.focus();
-                    if (!doc.execCommand('insertHTML', false, h)) doc.body.insertAdjacentHTML('beforeend', h);
+                    var sel = doc.getSelection(), range = sel.rangeCount ? sel.getRangeAt(0) : doc.createRange();
+                    if (!sel.rangeCount) range.setStart(doc.body, doc.body.childNodes.length);
+                    var part = range.createContextualFragment(h), last = part.lastChild;
+                    range.deleteContents();
+                    range.insertNode(part);
+                    if (last) { range.setStartAfter(last); range.collapse(true); sel.removeAllRanges(); sel.addRange(range); }
                 }
                 sync();
             },
