@@ -96,7 +96,9 @@ Public Class SqlCeDataReader
             Case "BIT" : If sText IsNot Nothing Then Return CBool(sText)
             Case "DATETIME"
                 If IsDate(sText) Then Return CDate(sText)
-                If sText IsNot Nothing AndAlso Regex.IsMatch(sText, "^\d{8}$") Then Return Date.ParseExact(sText, "yyyyMMdd", Globalization.CultureInfo.InvariantCulture) ' a 'yyyyMMdd' literal, which SQL Server takes as a date
+                ' A 'yyyyMMdd' literal, which SQL Server takes as a date, is stored as a number: a year before 1000 loses its leading zeros.
+                Dim sDigits As String = If(sText, CStr(inner.GetInt64(i)))
+                If Regex.IsMatch(sDigits, "^\d{5,8}$") Then Return Date.ParseExact(sDigits.PadLeft(8, "0"c), "yyyyMMdd", Globalization.CultureInfo.InvariantCulture)
         End Select
         Return If(sText, inner.GetValue(i))
     End Function

@@ -76,7 +76,7 @@ Public Class DatasetTests
         reader.Get("i16records/page.aspx?pageid=welcome")
         Record(reader, "add", "")
         Record(reader, "save", "", "name=Rex", "kind=dog", "notes=barks", "born=12/25/2020")
-        Record(reader, "save", "", "name=Tom", "kind=cat")
+        Record(reader, "save", "", "name=Tom", "kind=cat", "born=3/14/0001") ' a year before 1000 is read back, so the list still shows
         site.Sql("i16records/data/project.sdf", "UPDATE pets SET owner = 'shop'")
         Assert.DoesNotContain("EditRecord(", Record(reader, "find", "", "find_name=nobody")) ' a find with no match lists nothing
         Dim list = Record(reader, "find", "", "find_name=")
