@@ -44,27 +44,33 @@
             <span id="spanSubscribeMsg" runat="server"></span>
         </div>
         <div id="divSignIn" runat="server" style="display:NONE;">
+            <asp:Panel runat="server" DefaultButton="SignIn" style="display:inline;">
             Account: <asp:TextBox ID="txtSigninAccountName" runat="server" />
             Password: <asp:TextBox ID="txtSigninPassword" runat="server" TextMode="Password" />
             <asp:Button ID="SignIn" runat="server" Text="Sign In" />
+            </asp:Panel>
             <asp:LinkButton ID="lnkCreateHostedAccount" runat="server" Text="Create an account" />
             <div id="divLoginError" runat="server"></div>
         </div>
         <div id="divHosted_Msg" runat="server" style="display:NONE;">
             <div id="divSignupError" runat="server"></div>
+            <asp:Panel runat="server" DefaultButton="btnCreateAccount" style="display:inline;">
             Name: <asp:TextBox ID="txtSignupName" runat="server" /><br />
             Company: <asp:TextBox ID="txtSignupCompany" runat="server" /><br />
             Email: <asp:TextBox ID="txtSignupEmail" runat="server" /><br />
             Password: <asp:TextBox ID="txtSignupPassword" runat="server" TextMode="Password" /><br />
             Confirm Password: <asp:TextBox ID="txtSignupConfirmPassword" runat="server" TextMode="Password" /><br />
             <asp:Button ID="btnCreateAccount" runat="server" Text="Create Account" />
+            </asp:Panel>
             <asp:LinkButton ID="lnkSignIn" runat="server" Text="Sign In" />
         </div>
         <div id="divChangeHostedPassword" runat="server" style="display:NONE;">
+            <asp:Panel runat="server" DefaultButton="btnChangeAccountPassword">
             Old Password: <asp:TextBox ID="txtoldpassword" runat="server" TextMode="Password" />
             New Password: <asp:TextBox ID="txtnewpassword" runat="server" TextMode="Password" />
             Confirm: <asp:TextBox ID="txtnewpassword_confirm" runat="server" TextMode="Password" />
             <asp:Button ID="btnChangeAccountPassword" runat="server" Text="Change Password" />
+            </asp:Panel>
         </div>
         <p>
             <asp:LinkButton ID="lnkRecent" runat="server" Text="Recent" CssClass="Selected" />

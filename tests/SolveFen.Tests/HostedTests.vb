@@ -51,6 +51,9 @@ Public Class HostedTests
     Public Sub H1_SignUpMailsTheWelcomeSignsInAndOutAndListsTheAccountsOwnProjects()
         Dim browser = site.EvaluatingBrowser()
         browser.Get("_engine/default.aspx?page=signup")
+        For Each button In {"SignIn", "btnCreateAccount", "btnChangeAccountPassword"} ' Enter in each hosted form presses its own button
+            Assert.Contains("WebForm_FireDefaultButton(event, &#39;" & button & "&#39;)", browser.Html)
+        Next
         Using mail As New MailSink(25)
             Dim page = browser.Post("txtSignupName=Ann Lee", "txtSignupEmail=h1ann@mail.example", "txtSignupPassword=secret", "txtSignupConfirmPassword=secret", "btnCreateAccount=Create Account")
             Assert.Contains("Welcome <span id=""spanWelcomeUsername"">h1ann@mail.example</span>", page)
