@@ -29,6 +29,21 @@ Partial Public Class UpgradeProject
 
     End Sub
 
+    Protected Sub imgbackup_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles imgbackup.Click
+
+        Dim arrProjectFiles(0) As String
+        Dim sFolder As String = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
+        sFolder = Left(sFolder, Len(sFolder) - Len("_engine\"))
+        Dim sProjectName As String = Request.QueryString("projectname")
+
+        'make sure the project folder lies inside the projects folder
+        If IsInsideFolder(sFolder & sProjectName & "\", sFolder) = False Then Exit Sub
+
+        GetBackupFiles(arrProjectFiles, sFolder & sProjectName, True, sProjectName, True, True, False)
+        CreateZipStream(arrProjectFiles, sFolder & sProjectName, sProjectName & ".dhc.zip", Response)
+
+    End Sub
+
     Protected Sub btnUpgrade_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnUpgrade.Click
 
         Dim cn As SqlCeConnection

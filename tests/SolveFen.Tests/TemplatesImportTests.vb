@@ -153,4 +153,15 @@ Public Class TemplatesImportTests
         Assert.Equal({"SolveFen2012.txt", "project.dat"}, Directory.GetFiles(site.FilePath("I15Old/data")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f, StringComparer.Ordinal))
     End Sub
 
+    <Fact>
+    Public Sub A14_TheUpgradePagesBackupIconGivesTheOldProjectsFolderZipped()
+        Directory.CreateDirectory(site.FilePath("I28Old/data"))
+        File.WriteAllText(site.FilePath("I28Old/data/SolveFen2012.txt"), "")
+        Dim browser = site.EvaluatingBrowser()
+        browser.Get("_engine/UpgradeProject.aspx?projectname=I28Old")
+        Using zip As New Compression.ZipArchive(New MemoryStream(browser.PostMultipart(Nothing, Nothing, Nothing, "imgbackup.x=5", "imgbackup.y=5")))
+            Assert.Equal({"data/SolveFen2012.txt"}, zip.Entries.Select(Function(entry) entry.FullName.Replace("\", "/")))
+        End Using
+    End Sub
+
 End Class
