@@ -1497,6 +1497,11 @@ Public Class default_project
         If iPos > 0 Then
             'insert system reports after the reports node tag
             iEndPos = InStr(iPos, sContentsXML, ">", CompareMethod.Binary)
+            If iEndPos > 1 AndAlso Mid(sContentsXML, iEndPos - 1, 1) = "/" Then
+                'a reports node with no other pages is written self-closed: open it so the reports go inside
+                iEndPos = iEndPos - 1
+                sContentsXML = sContentsXML.Remove(iEndPos - 1, 1).Insert(iEndPos, "</Node>")
+            End If
             If iEndPos > 0 Then sNew = sContentsXML.Insert(iEndPos, sReports)
         End If
 

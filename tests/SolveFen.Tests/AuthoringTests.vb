@@ -130,8 +130,8 @@ Public Class AuthoringTests
         browser.Get("_engine/addpage.aspx?projectname=i13contents")
         browser.Post("txtaddname=Second", "lstPageTemplates=help_page", "btnok=OK")
         browser.Get("i13contents/default.aspx")
-        ' Rename Welcome and add the new page after it in the tree, then drop the new page onto Welcome (RadTreeView1_HandleDrop).
-        Dim xml = Tree(browser).Replace("<Node Text=""Welcome""", "<Node RenamedFrom=""Welcome"" Text=""Start Here""").Replace("Selected=""True"" />", "/><Node Text=""Second"" Value=""second"" />")
+        ' Rename Welcome and add the new page after it in the tree, then drop the new page onto Welcome (RadTreeView1_HandleDrop); Report List is gone, so Reports holds only the system reports.
+        Dim xml = Regex.Replace(Tree(browser), "<Node Text=""Report List""[^>]*/>", "").Replace("<Node Text=""Welcome""", "<Node RenamedFrom=""Welcome"" Text=""Start Here""").Replace("Selected=""True"" />", "/><Node Text=""Second"" Value=""second"" />")
         Assert.Contains("ShowSaveContents()", browser.Post("RadTreeView1=" & Uri.EscapeDataString(xml), "__EVENTTARGET=RadTreeView1", "__EVENTARGUMENT=drop|1|0|over"))
         Assert.Contains("href=""style_indigo.css""", browser.Post("btnSaveContents=Save")) ' the skin's styles stay after the contents' postbacks
         Assert.Matches("<Node Text=""Reports"" Value=""admin__reports""[^>]*[^/]><Node Text=""Unused Images""", site.Sql("i13contents/data/project.sdf", "SELECT [contents xml] FROM _contents")) ' the system reports stay in Reports
