@@ -12,12 +12,16 @@ CalendarPopup.prototype.select = function (input, anchorName, format) {
     div.style.top = (at.bottom + window.scrollY) + 'px';
     div.style.visibility = 'visible';
     var box = div.firstChild;
-    // Each change is written (a typed year changes the date at each digit); the box closes on Enter or when it is left.
+    // Each change is written (a typed year changes the date at each digit); the box closes on Enter, when it is left,
+    // or on a change that no key in the box made (a day chosen in the calendar).
+    var keyed = false, key = function () { keyed = true; setTimeout(function () { keyed = false; }); };
     box.onchange = function () {
         var p = box.value.split('-'), parts = { y: p[0], M: p[1], d: p[2] };
         if (box.value) input.value = format.replace(/y+|M+|d+/g, function (f) { return f.length > 1 ? parts[f[0]] : String(+parts[f[0]]); });
+        if (!keyed) box.onblur();
     };
-    box.onkeydown = function (e) { if (e.key === 'Enter') { e.preventDefault(); box.blur(); } };
+    box.onkeypress = key;
+    box.onkeydown = function (e) { key(); if (e.key === 'Enter') { e.preventDefault(); box.blur(); } };
     box.onblur = function () { div.style.visibility = 'hidden'; };
     box.focus();
 };
