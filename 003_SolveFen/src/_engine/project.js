@@ -626,8 +626,10 @@ function DatasetDesigner() {
         var panel = field ? 'Field' : /^tbldataset_summary/i.test(table.id) ? 'Summary' : /^tbldataset_find$/i.test(table.id) ? 'Find' : 'Detail';
         DatasetElement = field ? el : table;
         DatasetTable = table;
-        var fields = table.querySelector('td[id$="_fields"]'), sel = doc.getSelection(); // a field pasted from the panel goes after the form's fields
+        // a field pasted from the panel goes after the form's fields, in a find form before its Find button
+        var fields = table.querySelector('td[id$="_fields"]'), search = fields && fields.querySelector('#btnsearch'), sel = doc.getSelection();
         if (fields) sel.selectAllChildren(fields);
+        if (search) sel.getRangeAt(0).setEndBefore(search);
         if (sel.rangeCount) sel.collapseToEnd();
         radopen('../_engine/Properties_Dataset' + panel + '.aspx?projectname=' + encodeURIComponent(ProjectName()) + '&id=' + encodeURIComponent(table.id), 'DatasetProperties').setSize(460, 420);
     });
@@ -687,7 +689,7 @@ function InsertExistingField(name, dbtype, type) {
     var find = type.toUpperCase() === 'FIND', id = (find ? 'find_' : '') + name, html;
     if (!find && dbtype === 'NTEXT') html = '<textarea id="' + id + '" name="' + id + '"></textarea>';
     else html = '<input id="' + id + '" name="' + id + '" type="' + (find ? 'text' : dbtype === 'BIT' ? 'checkbox' : dbtype === 'DATETIME' ? 'datex' : 'text') + '">';
-    parent.$find('editor1').pasteHtml(name + ' ' + html + '<br/>');
+    parent.$find('editor1').pasteHtml(name + ' ' + html + (find ? ' ' : '<br/>'));
 }
 // A new field: added to the table (ajax ADDFIELD; a table not made yet gets it on the page's first save) and to the form.
 function AddDatasetField() {
