@@ -87,6 +87,8 @@ Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArg
          Or InStr(My.Computer.Info.OSFullName, "windows 8", CompareMethod.Text) > 0 _
          Or InStr(My.Computer.Info.OSFullName, "vista", CompareMethod.Text) > 0 _
          Or InStr(My.Computer.Info.OSFullName, "windows 7", CompareMethod.Text) > 0 _
+         Or InStr(My.Computer.Info.OSFullName, "windows 10", CompareMethod.Text) > 0 _
+         Or InStr(My.Computer.Info.OSFullName, "windows server 2016", CompareMethod.Text) > 0 _
          Or InStr(My.Computer.Info.OSFullName, "2008", CompareMethod.Text) > 0 Then
 
             'for vista/2008, create virtual dirs with managed code
@@ -119,7 +121,7 @@ Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArg
         Application.DoEvents()
         Application.DoEvents()
         'check to see if ASPNET is configured with IIS
-        If InStr(My.Computer.Info.OSFullName, "windows 2003", CompareMethod.Text) > 0 Then
+        If InStr(My.Computer.Info.OSFullName, "windows server 2003", CompareMethod.Text) > 0 Then
             CheckScriptMap(textfile)
         End If
 
