@@ -6,9 +6,9 @@ Public Class DeleteAllProjects
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         If Not Page.IsPostBack Then
-            If InStr(HttpContext.Current.Request.Url.ToString, "TRIALSITE.EXAMPLE", CompareMethod.Text) > 0 Then
+            If InStr(HttpContext.Current.Request.Url.Host, "TRIALSITE.EXAMPLE", CompareMethod.Text) > 0 Then
                 btnClearOffProjects.Visible = True
-            ElseIf InStr(HttpContext.Current.Request.Url.ToString, "VENDORSITE.EXAMPLE", CompareMethod.Text) > 0 Then
+            ElseIf InStr(HttpContext.Current.Request.Url.Host, "VENDORSITE.EXAMPLE", CompareMethod.Text) > 0 Then
                 btnClearOffProjects.Visible = True
             Else
                 divmsg.InnerHtml = "Access Denied."
@@ -24,7 +24,7 @@ Public Class DeleteAllProjects
         Dim tDirectory As DirectoryInfo
 
         projectsPath = GetProjectsPath(Request)
-        strMess = "Server: " + HttpContext.Current.Request.Url.ToString + "<br/><br/>"
+        strMess = "Server: " + HttpUtility.HtmlEncode(HttpContext.Current.Request.Url.ToString) + "<br/><br/>"
         strMess += "The following projects will be deleted<br/><br/>"
 
         dir = New DirectoryInfo(projectsPath)
@@ -63,7 +63,7 @@ Public Class DeleteAllProjects
             strFolderName = tempProject.Name
             If UCase(Left(strFolderName, 9)) <> "TEMPLATE_" And File.Exists(projectsPath & strFolderName & "\data\project.sdf") And Not File.Exists(projectsPath & strFolderName & "\data\locked.txt") Then
                 Directory.Delete(projectsPath & strFolderName, True)
-                intCounter += 1
+                If Not Directory.Exists(projectsPath & strFolderName) Then intCounter += 1
             End If
         Next
 
