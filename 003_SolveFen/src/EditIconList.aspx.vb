@@ -63,7 +63,7 @@ Public Class EditIconList
         'If there is a file selected, we try to save the file
         'first we build the message onto the window
         message = "<SCRIPT type='text/javascript'>"
-        If File1.PostedFile IsNot Nothing And File1.PostedFile.ContentLength > 0 Then
+        If File1.PostedFile IsNot Nothing AndAlso File1.PostedFile.ContentLength > 0 Then
             strFileName = Path.GetFileName(File1.PostedFile.FileName)
 
             strExtension = LCase(Microsoft.VisualBasic.Right(strFileName, 4))
@@ -105,7 +105,7 @@ Public Class EditIconList
         iconFile = lstIcons.SelectedValue
         iconFile = Replace(iconFile, "../", AppPath)
         iconFile = Replace(iconFile, "/", "\")
-        If IsWithinFolder(AppPath, projectPath) AndAlso IsWithinFolder(projectPath & "images\", iconFile) Then
+        If iconFile <> "" AndAlso IsWithinFolder(AppPath, projectPath) AndAlso IsWithinFolder(projectPath & "images\", iconFile) Then
             File.Delete(iconFile)
         End If
         DisplayIconList()
