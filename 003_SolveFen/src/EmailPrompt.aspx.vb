@@ -34,12 +34,19 @@ Public Class EmailPrompt
         Dim arrTemp() As String
         editor1.ToolsFile = "~" & strRootPath & "_engine/ToolsFile_Email.xml"
         arrTemp = New String() {"~" & strRootPath & strProjectName & "/images"}
+        If Not IsProjectPathContained(strRootPath, strProjectName) Then arrTemp = New String() {}
         CType(editor1.ImageManager, Global.Telerik.Web.UI.FileExplorer.FileExplorerConfiguration).UploadPaths = arrTemp
         CType(editor1.ImageManager, Global.Telerik.Web.UI.FileExplorer.FileExplorerConfiguration).ViewPaths = arrTemp
         CType(editor1.ImageManager, Global.Telerik.Web.UI.FileExplorer.FileExplorerConfiguration).DeletePaths = arrTemp
         editor1.ImageManager.EnableImageEditor = False
         editor1.ImageManager.EnableThumbnailLinking = False
     End Sub
+
+    Private Function IsProjectPathContained(ByVal strRootPath As String, ByVal strProjectName As String) As Boolean
+        Dim strBase As String = System.IO.Path.GetFullPath(Server.MapPath("~" & strRootPath)).TrimEnd("\"c) & "\"
+        Dim strTarget As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(strBase, If(strProjectName, "") & "/images")).TrimEnd("\"c) & "\"
+        Return strTarget.StartsWith(strBase, StringComparison.OrdinalIgnoreCase)
+    End Function
 
     Protected Sub btnSend_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSend.Click
         Dim mystr As String
