@@ -19,6 +19,7 @@ Public Class GlobalReplace
 
         Dim strProjectName As String
         strProjectName = Request.QueryString("projectname")
+        If InStr(strProjectName, "..") > 0 OrElse InStr(strProjectName, "/") > 0 OrElse InStr(strProjectName, "\") > 0 OrElse InStr(strProjectName, ":") > 0 Then Exit Sub
         Dim strProjPath As String
         Dim strProjectsPath As String
         strProjectsPath = _Misc.GetProjectsPath(Request)
@@ -45,12 +46,12 @@ Public Class GlobalReplace
         End If
 
 
-        Dim Cnts As SqlServerCe.SqlCeConnection
+        Dim Cnts As SqlServerCe.SqlCeConnection = Nothing
         Cnts = New SqlServerCe.SqlCeConnection("Data Source = " & strProjPath & "data\project.sdf")
         Cnts.Open()
         Dim strSQLS As String
         Dim cmds As SqlServerCe.SqlCeCommand
-        Dim rdrs As SqlServerCe.SqlCeDataReader
+        Dim rdrs As SqlServerCe.SqlCeDataReader = Nothing
         Dim strOldHTML As String
 
         strSQLS = "Select * from [_HelpPages] WHERE [HTML] Like @Search"
@@ -66,12 +67,14 @@ Public Class GlobalReplace
             newHTML = Replace(strOldHTML, strSearchText, strReplaceText, , , CompareMethod.Text)
 
             strSQLS = "UPDATE [_HelpPages] SET [HTML] = @HTML WHERE [ID] = @ID"
-            cmds = New SqlServerCe.SqlCeCommand(strSQLS, Cnts)
-            cmds.Parameters.Add("@HTML", SqlDbType.NText).Value = newHTML
-            cmds.Parameters.AddWithValue("@ID", strPageID)
-            cmds.ExecuteNonQuery()
+            Dim cmdu As New SqlServerCe.SqlCeCommand(strSQLS, Cnts)
+            cmdu.Parameters.Add("@HTML", SqlDbType.NText).Value = newHTML
+            cmdu.Parameters.AddWithValue("@ID", strPageID)
+            cmdu.ExecuteNonQuery()
+            cmdu.Dispose()
             intPages = intPages + 1
         Loop
+        rdrs.Close()
         cmds.Dispose()
 
         If intPages > 0 Then
@@ -85,6 +88,8 @@ Public Class GlobalReplace
 
         Exit Sub
 HandleError:
+        If Not rdrs Is Nothing Then rdrs.Close()
+        If Not Cnts Is Nothing Then Cnts.Close()
         tdMessage.InnerHtml = "Error: " & Err.Description & " (" & Err.Number & ")"
     End Sub
 
