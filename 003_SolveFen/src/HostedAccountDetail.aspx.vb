@@ -37,16 +37,6 @@ Public Class HostedAccountDetail
 
         If RStableElements.Read Then
             txtFullName.Value = "" & RStableElements("Full Name")
-            Dim strPassword As String
-            strPassword = "" & RStableElements("Password")
-            If strPassword <> "" Then
-                If Left(strPassword, 1) = "#" Then
-                    strPassword = Mid(strPassword, 2)
-                    strPassword = _Misc.base64Decode(strPassword)
-                End If
-            End If
-            txtPassword.Text = strPassword
-            txtPassword.Attributes.Add("value", strPassword)
             txtCompany.Value = "" & RStableElements("Company")
             txtSubscriptionCode.Value = "" & RStableElements("code")
             Dim hostedEdition As String
@@ -84,17 +74,25 @@ Public Class HostedAccountDetail
         Dim txtSubCode = txtSubscriptionCode.Value
         sql = "UPDATE [_Accounts] SET "
         sql &= "[full name] = @fullname, "
-        sql &= "[password] = @password, "
-        sql &= "[company] = @company, "
-        sql &= "[hosted edition] = @edition, "
-        sql &= "[code] = @code"
+        If txtPassword.Text <> "" Then
+            sql &= "[password] = @password, "
+        End If
+        sql &= "[company] = @company"
+        If UCase(Session("hosted_account")) = "ADMIN" Then
+            sql &= ", [hosted edition] = @edition, "
+            sql &= "[code] = @code"
+        End If
         sql &= " WHERE [accountname]=@accountname"
         sqlCmd = New SqlCeCommand(sql, conn)
         sqlCmd.Parameters.AddWithValue("@fullname", If(txtName, ""))
-        sqlCmd.Parameters.AddWithValue("@password", sProtectedString)
+        If txtPassword.Text <> "" Then
+            sqlCmd.Parameters.AddWithValue("@password", sProtectedString)
+        End If
         sqlCmd.Parameters.AddWithValue("@company", If(sCompany, ""))
-        sqlCmd.Parameters.AddWithValue("@edition", If(lstAccountEdition.Items(lstAccountEdition.SelectedIndex).Value, ""))
-        sqlCmd.Parameters.AddWithValue("@code", If(txtSubCode, ""))
+        If UCase(Session("hosted_account")) = "ADMIN" Then
+            sqlCmd.Parameters.AddWithValue("@edition", If(lstAccountEdition.Items(lstAccountEdition.SelectedIndex).Value, ""))
+            sqlCmd.Parameters.AddWithValue("@code", If(txtSubCode, ""))
+        End If
         sqlCmd.Parameters.AddWithValue("@accountname", If(divAccountDetailsName.InnerText, ""))
         sqlCmd.ExecuteNonQuery()
         sqlCmd.Dispose()

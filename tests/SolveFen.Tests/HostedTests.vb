@@ -116,7 +116,9 @@ Public Class HostedTests
     Public Sub H2_AnAccountsDetailsAreShownAndSaved()
         AddAccount(site, "h2detail", "", "")
         Dim admin = SignIn("admin")
-        Assert.Contains("id=""txtPassword"" value=""pw""", admin.Get("_engine/HostedAccountDetail.aspx?accountname=h2detail"))
+        Dim detail = admin.Get("_engine/HostedAccountDetail.aspx?accountname=h2detail")
+        Assert.Contains(">h2detail</div>", detail)
+        Assert.DoesNotContain("value=""pw""", detail) ' the password is not sent back to the browser
         Dim page = admin.Post("txtFullName=Dee Tail", "txtCompany=Acme", "txtPassword=new", "lstAccountEdition=Professional Edition", "txtSubscriptionCode=P-1", "btnSaveAccountDetails=Save")
         Assert.Contains("parent.window.location.href=""HostedAccounts.aspx""", page)
         Assert.Equal("Dee Tail|Acme|#bmV3|Professional Edition|P-1", site.Sql(Accounts, "SELECT [full name], company, password, [hosted edition], code FROM _Accounts WHERE AccountName = 'h2detail'"))
@@ -124,6 +126,8 @@ Public Class HostedTests
         Assert.Contains("value=""Dee Tail""", own.Get("_engine/HostedAccountDetail.aspx"))
         Assert.Contains("parent.window.location.href=""default.aspx""", own.Post("txtFullName=Dee", "txtPassword=new", "btnSaveAccountDetails=Save"))
         Assert.Equal("Dee", site.Sql(Accounts, "SELECT [full name] FROM _Accounts WHERE AccountName = 'h2detail'"))
+        own.Post("txtFullName=Dee Lee", "btnSaveAccountDetails=Save") ' a blank password box keeps the password
+        Assert.Equal("Dee Lee|#bmV3", site.Sql(Accounts, "SELECT [full name] || '|' || password FROM _Accounts WHERE AccountName = 'h2detail'"))
     End Sub
 
     <Fact>
