@@ -148,6 +148,11 @@ Public Class HostedAccounts
             ' skip template projects
             If UCase(Left(sProjectName, 9)) <> "TEMPLATE_" And System.IO.File.Exists(sProjectsPath & sProjectName & "\data\project.sdf") Then
                 sProjEmail = GetHostedProjectEmail(sProjectsPath & sProjectName & "\")
+                If sProjEmail = "~Error~" Then
+                    oCn.Close()
+                    divMessage.InnerHtml = "<br/><br/>Unable to read project " & sProjectName & ". No accounts were deleted.<br/>"
+                    Return
+                End If
                 If sProjEmail <> "" Then
                     ' Element 0 is never used, and all loops over these arrays start at 1.
                     j = UBound(sProjDirs) + 1
@@ -179,6 +184,8 @@ Public Class HostedAccounts
                 sAccounts(j) = sAccountName
             End If
         End While
+        oDtr.Close()
+        ocout.Dispose()
 
         ' UBound of 0 means only the unused slot exists, so no account qualifies.
         If UBound(sAccounts) = 0 Then
@@ -190,6 +197,7 @@ Public Class HostedAccounts
                 ocout = New SqlCeCommand(sQuery, oCn)
                 ocout.Parameters.AddWithValue("@AccountName", sAccounts(j))
                 ocout.ExecuteNonQuery()
+                ocout.Dispose()
                 sMessage += sAccounts(j) + "<br/>"
             Next
         End If
@@ -233,6 +241,9 @@ Public Class HostedAccounts
         oCn.Close()
         Return GetHostedProjectEmail
 bad:
+        If odtr IsNot Nothing Then odtr.Close()
+        If ocout IsNot Nothing Then ocout.Dispose()
+        If oCn IsNot Nothing Then oCn.Close()
         Return "~Error~"
     End Function
 

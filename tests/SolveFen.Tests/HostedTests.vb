@@ -110,6 +110,16 @@ Public Class HostedTests
         Dim page = admin.Post("grid_accounts=" & RowIndex(list, "h2owner"), "btnShowAccountProjects=Show Projects")
         Assert.Contains("spanWelcomeUsername"">h2owner<", page)
         Assert.Contains("<td>H2Owned</td>", page)
+        Dim sdf = site.FilePath("H2Owned/data/project.sdf"), data = IO.File.ReadAllBytes(sdf)
+        IO.File.WriteAllText(sdf, "not a database") ' a project that cannot be read keeps every account
+        Try
+            admin = SignIn("admin")
+            admin.Get("_engine/HostedAccounts.aspx")
+            Assert.Contains("No accounts were deleted.", admin.Post("btnClearEmptyAccounts=Delete"))
+        Finally
+            IO.File.WriteAllBytes(sdf, data)
+        End Try
+        Assert.Equal("h2owner", site.Sql(Accounts, "SELECT AccountName FROM _Accounts WHERE AccountName = 'h2owner'"))
     End Sub
 
     <Fact>
