@@ -133,6 +133,7 @@ Public Class ImportFromProject
         Dim sr As New System.IO.StringReader(sXML_Remote)
         Dim xmlr As New System.Xml.XmlTextReader(sr)
         Do While xmlr.Read
+            If xmlr.NodeType <> System.Xml.XmlNodeType.Element Then Continue Do
             Select Case LCase(xmlr.Name)
                 Case "node"
 
@@ -222,13 +223,13 @@ Public Class ImportFromProject
                 sKeywords = Replace(sKeywords, "'", "''")
                 sUserName = Replace(CStr(Session(sProjectName & "_username")), "'", "''")
 
-                sSQL = "INSERT INTO [_HelpPages] ([id],[pagename],[html],[keywords],[created by],[created date],[modified by],[modified date]) SELECT '" & Replace(sUniqueID_Array(x), "'", "''") & "', '" & sPageName & "', '" & sHTML & "', '" & sKeywords & "', '" & sUserName & "', '" & Now & "', '" & sUserName & "', '" & Now & "'"
+                sSQL = "INSERT INTO [_HelpPages] ([id],[pagename],[html],[keywords],[created by],[created date],[modified by],[modified date]) SELECT '" & Replace(sUniqueID_Array(x), "'", "''") & "', '" & sPageName & "', '" & sHTML & "', '" & sKeywords & "', '" & sUserName & "', GETDATE(), '" & sUserName & "', GETDATE()"
 
                 cmd = New SqlCeCommand(sSQL, cn)
                 cmd.ExecuteNonQuery()
                 cmd.Dispose()
 
-                IMportPageImages(sHTML)
+                IMportPageImages("" & dr_Remote("HTML"))
 
             End If
 
@@ -240,7 +241,7 @@ Public Class ImportFromProject
         Exit Sub
 
 ExitSub:
-        Resume Next
+        Throw Err.GetException()
 
     End Sub
 
