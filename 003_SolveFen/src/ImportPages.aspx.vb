@@ -16,7 +16,7 @@ Public Class ImportPages
     Protected Sub btnUpload_ServerClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnUpload.ServerClick
 
         Dim sProjectName As String = Request.QueryString("projectname")
-        If sProjectName = "" Then Exit Sub
+        If sProjectName = "" OrElse sProjectName.Contains("..") OrElse sProjectName.IndexOfAny(New Char() {"\"c, "/"c}) >= 0 Then Exit Sub
         Dim sProjectsPath As String = GetProjectsPath(Request)
         Dim sProjectPath As String = sProjectsPath & sProjectName & "\"
 
@@ -67,6 +67,7 @@ Public Class ImportPages
         Dim sNode As String
         Dim sProjectsPath As String = GetProjectsPath(Request)
         Dim sProjectName As String = Request.QueryString("projectname")
+        If sProjectName IsNot Nothing AndAlso (sProjectName.Contains("..") OrElse sProjectName.IndexOfAny(New Char() {"\"c, "/"c}) >= 0) Then Exit Sub
         Dim sProjectPath As String = sProjectsPath & sProjectName & "\"
         Randomize() ' Mono starts Rnd afresh in each request: the page ids and image names of an earlier import came again
 
@@ -75,6 +76,7 @@ Public Class ImportPages
 
         Dim cn As New SqlCeConnection("Data Source = " & sProjectPath & "data\project.sdf")
         cn.Open()
+        Try
         Dim sImportID As String = Format(Now, "MMddHHmmss")
         sAppend = GetImportfiles(cn, sProjectPath, sProjectPath & "import\", sImportFolders, sImportFiles, sPageArray_Path, sPageArray_Files, sInsertContentsXML, sImportID)
         If Not sAppend = "" Then sInsertContentsXML = sInsertContentsXML & sAppend
@@ -160,7 +162,9 @@ Public Class ImportPages
         cmd2.ExecuteNonQuery()
         cmd2.Dispose()
         cmd2 = Nothing
-        cn.Close()
+        Finally
+            cn.Close()
+        End Try
 
         '---> Delete import folders
         Response.Write("<div style='position:absolute;top:24px;left:30px;width:360px;font-family:arial;font-size:8pt;background-color:white'>Deleting Temporary Files...</div>")
@@ -174,7 +178,7 @@ Public Class ImportPages
         Next
 
         Response.Write("<div style='position:absolute;top:24px;left:30px;width:360px;font-family:arial;font-size:8pt;background-color:white'>" & UBound(sPageArray_Path) & " Pages Imported...</div>" _
-        & "<input type=""button"" value=""Close"" style=""position:absolute;top:80px;left:30px;width:90px;"" onclick=""parent.window.location.href='../" & sProjectName & "/default.aspx';""/>")
+        & "<input type=""button"" value=""Close"" style=""position:absolute;top:80px;left:30px;width:90px;"" onclick=""parent.window.location.href='../" & Uri.EscapeDataString(sProjectName) & "/default.aspx';""/>")
         Response.Flush()
 
     End Sub
@@ -356,7 +360,7 @@ Public Class ImportPages
                 sPageID = UniqueImportPageID(sPageLabel)
                 ReDim Preserve PageArray_ID(iCount)
                 PageArray_ID(iCount) = sPageID
-                sImportFiles = "<Node Text=""" & sPageLabel & """ Value=""" & sPageID & """ />" & sImportFiles
+                sImportFiles = "<Node Text=""" & System.Security.SecurityElement.Escape(sPageLabel) & """ Value=""" & sPageID & """ />" & sImportFiles
             ElseIf ValidImportImage(fi.Name) Then
                 iCount = UBound(ImageArray_Path) + 1
                 ReDim Preserve ImageArray_Path(iCount)
