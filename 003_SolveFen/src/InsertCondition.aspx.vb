@@ -12,6 +12,13 @@ Public Class InsertCondition
         Dim sProjectName As String
         sProjectName = Request.QueryString("projectname")
 
+        Dim sProjectsRoot As String = Path.GetFullPath(sProjectsPath)
+        If Not sProjectsRoot.EndsWith(Path.DirectorySeparatorChar) Then sProjectsRoot &= Path.DirectorySeparatorChar
+        Dim sFullProjectPath As String = Path.GetFullPath(sProjectsRoot & sProjectName & "\")
+        If Not sFullProjectPath.StartsWith(sProjectsRoot, StringComparison.OrdinalIgnoreCase) OrElse sFullProjectPath.Length <= sProjectsRoot.Length Then
+            Exit Sub
+        End If
+
         If UCase(_Vars.AppEdition(sProjectName, Session)) = "LITE EDITION" Or UCase(_Vars.AppEdition(sProjectName, Session)) = "STANDARD EDITION" Then
             Me.divInsertCondition.InnerHtml = "<img src=""images/warning_icon.png"" hspace=""5"" align=""left""><font size=2 face=arial>The 'insert condition' function is not available in the Lite or standard editions of SolveFen.</font>"
             Exit Sub
