@@ -111,26 +111,33 @@ Partial Public Class ProjectInfo
 
             accountName = lstHostedAccount.Value
             oConnection = New SqlCeConnection("Data Source = " & projectPath & "data\project.sdf")
+            Try
             oConnection.Open()
             sql = "Delete from [_Properties] where [property]='hosted account'"
             oCommand = New SqlCeCommand(sql, oConnection)
             oCommand.ExecuteNonQuery()
+            oCommand.Dispose()
             sql = "Delete from [_Properties] where [property]='email'"
             oCommand = New SqlCeCommand(sql, oConnection)
             oCommand.ExecuteNonQuery()
+            oCommand.Dispose()
             sql = "Delete from [_Properties] where [property]='hosted edition'"
             oCommand = New SqlCeCommand(sql, oConnection)
             oCommand.ExecuteNonQuery()
+            oCommand.Dispose()
             sql = "Delete from [_Properties] where [property]='paypal code'"
             oCommand = New SqlCeCommand(sql, oConnection)
             oCommand.ExecuteNonQuery()
+            oCommand.Dispose()
             accountName = Replace(accountName, "'", "''")
             sql = "INSERT INTO [_Properties] ([property],[value]) SELECT 'hosted account', '" & accountName & "'"
             oCommand = New SqlCeCommand(sql, oConnection)
             oCommand.ExecuteNonQuery()
             oCommand.Dispose()
             oCommand = Nothing
+            Finally
             oConnection.Close()
+            End Try
 
         End If
 
