@@ -6,7 +6,7 @@ Partial Public Class Properties_DatasetSummary
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
-        body.Attributes("onload") = "LoadProperties('" & Request.QueryString("id") & "')"
+        body.Attributes("onload") = "LoadProperties('" & System.Web.HttpUtility.JavaScriptStringEncode(Request.QueryString("id")) & "')"
         txtSelectedSummaryID.Value = Request.QueryString("id")
 
         PopulateLists()
@@ -27,9 +27,13 @@ Partial Public Class Properties_DatasetSummary
         Dim projectPath As String
         Dim projectsPath = _Misc.GetProjectsPath(Request)
         projectname = Request.QueryString("projectname")
+        If projectname IsNot Nothing AndAlso (projectname.Contains("..") OrElse projectname.IndexOfAny(New Char() {"\"c, "/"c, ":"c}) >= 0) Then
+            Throw New System.Web.HttpException(400, "Invalid project name")
+        End If
         projectPath = projectsPath & projectname & "\"
 
         oconnection = New SqlCeConnection("Data Source = " & projectPath & "data\project.sdf")
+        Try
         oconnection.Open()
 
         sql = "select * from [_HelpPages] where [html] like '%tbldataset_detail%'"
@@ -50,13 +54,18 @@ Partial Public Class Properties_DatasetSummary
         Do While oDR.Read
             itemText = oDR.Item("table_name")
             If Left(itemText, 1) <> "_" Then
-                s = s & "<span style=""cursor:pointer"" onclick=""SetSQLQuery('" & Request.QueryString("id") & "','" & itemText & "')"">" & itemText & "</span></br>"
+                s = s & "<span style=""cursor:pointer"" onclick=""SetSQLQuery('" & System.Web.HttpUtility.JavaScriptStringEncode(Request.QueryString("id")) & "','" & itemText & "')"">" & itemText & "</span></br>"
             End If
         Loop
 
         divDataSourceList.InnerHtml = s
 
-        oconnection.Close()
+        Finally
+            If oDR IsNot Nothing Then oDR.Close()
+            If ocommand IsNot Nothing Then ocommand.Dispose()
+            oconnection.Close()
+            oconnection.Dispose()
+        End Try
 
     End Sub
 End Class
