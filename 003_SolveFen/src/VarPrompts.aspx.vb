@@ -100,7 +100,7 @@ Public Class VarPrompts
         conProjectCE = New SQLCEConnection(sSQLCEConnectionCaption)
 
         conProjectCE.Open()
-
+        Try
 
         For i = 0 To Request.Form.Count - 1
             If UCase(Left(Request.Form.AllKeys(i), 4)) = "VAR_" Then
@@ -132,12 +132,14 @@ Public Class VarPrompts
             End If
         Next
 
-        conProjectCE.Close()
+        Finally
+            conProjectCE.Close()
+        End Try
 
 
         sScript = "<SCRIPT type='text/javascript'>"
         sScript = sScript & "parent.document.getElementById('tbltransparency').style.display='';"
-        sScript = sScript & "parent.window.location.href=""../" & sProjectName & "/default.aspx"";"
+        sScript = sScript & "parent.window.location.href=""../" & HttpUtility.JavaScriptStringEncode(sProjectName) & "/default.aspx"";"
         sScript = sScript & "</Script>"
         ClientScript.RegisterStartupScript(GetType(String), "ServerGenCode", sScript)
 
