@@ -101,7 +101,11 @@ Module _Contents_Functions
         xmlText.XmlResolver = Nothing
 
         ' Every Node in the admin section is copied, nested ones included.
-        Do While xmlText.Read()
+        Dim bRead As Boolean
+        Do
+            bRead = False
+            bRead = xmlText.Read()
+            If Not bRead Then Exit Do
             If UCase(xmlText.Name) = "NODE" Then
                 If xmlText.IsStartElement Then
                     sPageID = xmlText.GetAttribute("Value")
@@ -172,7 +176,7 @@ L0:
             UCase(sPageID) = "(HELP_PAGES)") And
             Err.Number = 5) = True Then Resume Next
 
-        UpgradeContents = sError & "<img src='images/error.gif'/>" &
+        sError = sError & "<img src='images/error.gif'/>" &
             "UpgradeContents:" & Err.Description & "(" & Err.Number & ")<br>"
         Resume Next
 
@@ -800,6 +804,7 @@ L0:
 
         sProjectPath = sProjectsPath & sProjectName & "\"
         sCurrentDataSource = sSelectedNodeID
+        sText = sCurrentDataSource
 
         If _Misc.DataTableExists(cn, sCurrentDataSource) Then
 
