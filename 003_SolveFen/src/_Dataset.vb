@@ -99,7 +99,7 @@ Module _Dataset
 
         ' Check for a return url and if one is available then add it to the return record url
         If request.QueryString("returnurl") <> "" Then
-            sReturnUrl = request.QueryString("returnurl")
+            sReturnUrl = HttpUtility.JavaScriptStringEncode(request.QueryString("returnurl"))
         ElseIf request.QueryString("returnpageid") <> "" Then
             If InStr(request.Url.LocalPath, "page.aspx", CompareMethod.Text) > 0 Then
                 sReturnUrl = "page.aspx?pageid=" & request.QueryString("returnpageid")
@@ -159,7 +159,7 @@ Module _Dataset
             'Insert the link
             sHTML = InsertDatasetLink(sHTML, sPageID, sDatasetID, sProjectName, sReturnRecordID, session)
 
-        ElseIf UCase(sDatasetAction) = "SAVE" Then
+        ElseIf UCase(sDatasetAction) = "SAVE" And ((sDatasetID = "" And bCanAdd = True) Or (sDatasetID <> "" And bCanEdit = True)) Then
 
             'save the record
             sNewRecordID = SaveRecord(sDatasetTable, sDatasetID, request, cn, sUserName)
@@ -188,7 +188,7 @@ Module _Dataset
 
             End If
 
-        ElseIf UCase(sDatasetAction) = "DELETE" Then
+        ElseIf UCase(sDatasetAction) = "DELETE" And bCanDelete = True Then
 
             'Check for email prompting
             sEmailMessages = EmailOnSave(sHTML, sProjectName, sDatasetID, sDatasetAction, request, cn, response, sDatasetTable, session, server, "")
@@ -488,10 +488,10 @@ Module _Dataset
         sEmailTo = Replace(sEmailTo, vbLf, "")
         sEmailSubject = Replace(sEmailSubject, vbLf, "")
         sEmailBody = Replace(sEmailBody, vbLf, "")
+        sEmailSubject = Replace(sEmailSubject, "&nbsp;", "%20")
         sEmailSubject = Replace(sEmailSubject, "&amp;", "%26")
         sEmailSubject = Replace(sEmailSubject, "&", "%26")
         sEmailSubject = Replace(sEmailSubject, "?", "%3F")
-        sEmailSubject = Replace(sEmailSubject, "&nbsp;", "%20")
         sEmailBody = Replace(sEmailBody, "&amp;", "%26")
         sEmailBody = Replace(sEmailBody, "&", "%26")
         sEmailBody = Replace(sEmailBody, "?", "%3F")
@@ -512,20 +512,22 @@ Module _Dataset
                 If sURL = "" Then sURL = request.Url.AbsoluteUri()
 
                 Dim sPrompt As String
-                sPrompt = "../_engine/EmailPrompt.aspx?projectname=" & sProjectName & "&prompt=" & sEmailPrompt & "&to=" & sEmailTo & "&from=" & sEmailFrom & "&subject=" & sEmailSubject & "&body=" & sEmailBody & "&returnurl=" & sURL
+                sPrompt = "../_engine/EmailPrompt.aspx?projectname=" & sProjectName & "&prompt=" & sEmailPrompt & "&to=" & sEmailTo & "&from=" & sEmailFrom & "&subject=" & sEmailSubject & "&body=" & sEmailBody & "&returnurl=" & server.UrlEncode(sURL)
 
                 sScript = "<script type=""text/javascript"">" & vbCrLf
                 If UCase(session(sProjectName & "_format")) = "FRAMES" Then
-                    sScript = sScript & "parent.radopen(""" & sPrompt & """, ""RadWindow1"");"
+                    sScript = sScript & "parent.radopen(""" & HttpUtility.JavaScriptStringEncode(sPrompt) & """, ""RadWindow1"");"
                 Else
-                    sScript = sScript & "setTimeout(""radopen('" & sPrompt & "', 'RadWindow1')"", 1000);"
+                    sScript = sScript & "setTimeout(""radopen('" & HttpUtility.JavaScriptStringEncode(HttpUtility.JavaScriptStringEncode(sPrompt)) & "', 'RadWindow1')"", 1000);"
                 End If
                 sScript = sScript & "</script>" & vbCrLf
 
             Else ' Send email
 
                 'Send email
-                SendEmail(sEmailTo, sEmailFrom, sEmailSubject, sEmailBody, session(sProjectName & "_prop_SMTPServer"), session(sProjectName & "_prop_SMTPUserName"), session(sProjectName & "_prop_SMTPPassword"), session(sProjectName & "_prop_SMTPEnableSSL"), session(sProjectName & "_prop_SMTPPort"))
+                Dim sSendError As String
+                sSendError = SendEmail(sEmailTo, sEmailFrom, sEmailSubject, sEmailBody, session(sProjectName & "_prop_SMTPServer"), session(sProjectName & "_prop_SMTPUserName"), session(sProjectName & "_prop_SMTPPassword"), session(sProjectName & "_prop_SMTPEnableSSL"), session(sProjectName & "_prop_SMTPPort"))
+                If sSendError <> "" Then sScript = "<script type=""text/javascript"">alert(""" & HttpUtility.JavaScriptStringEncode(sSendError) & """);</script>" & vbCrLf
 
             End If
         End If
@@ -1366,7 +1368,7 @@ errHandler:
 
         'Insert action and action id tags
         sHTML = sPageHTML
-        sHTML = "<input type=""hidden"" name=""txtdatasetaction"" id=""txtdatasetaction""><input type=""hidden"" name=""txtdatasetid"" id=""txtdatasetid"" value=""" & sActionID & """>" & sHTML
+        sHTML = "<input type=""hidden"" name=""txtdatasetaction"" id=""txtdatasetaction""><input type=""hidden"" name=""txtdatasetid"" id=""txtdatasetid"" value=""" & HttpUtility.HtmlAttributeEncode(sActionID) & """>" & sHTML
 
         'Insert Form tag
         If UCase(sHelpFormat) <> "FLAT" Then
@@ -1700,7 +1702,7 @@ errHandler:
                     sDataType = UCase(MyReader.GetDataTypeName(j))
                     sFieldName = MyReader.GetName(j)
 
-                    sFieldValue = "" & MyReader.Item(sFieldName)
+                    sFieldValue = HttpUtility.HtmlEncode("" & MyReader.Item(sFieldName))
 
 
                     'Convert date time fields to datestring
@@ -2099,7 +2101,7 @@ errHandler:
 
         'create sql script
         sSQL = BuildDatasetSQL(sHTML, sFindQuery, cn)
-        If sParentRecordID <> "" Then
+        If sParentRecordID <> "" And sSQL <> "" Then
             If InStr(sSQL, " where ", CompareMethod.Text) > 0 Then
                 sSQL = sSQL & " and [_parentid] = @parentid"
             Else
@@ -2277,9 +2279,9 @@ CheckExit:
 
                         'Get start and end limits
                         sDateEndLimit = Trim(Mid(sFieldValueReader, iSplitPos + 3))
-                        sDateEndLimit = CDate(sDateEndLimit).ToString("yyyyMMdd")
+                        If IsDate(Mid(sDateEndLimit, 2)) Then sDateEndLimit = Left(sDateEndLimit, 1) & CDate(Mid(sDateEndLimit, 2)).ToString("yyyy-MM-dd")
                         sFieldValueReader = Trim(Mid(sFieldValueReader, 1, iSplitPos - 1))
-                        sFieldValueReader = CDate(sFieldValueReader).ToString("yyyyMMdd")
+                        If IsDate(Mid(sFieldValueReader, 2)) Then sFieldValueReader = Left(sFieldValueReader, 1) & CDate(Mid(sFieldValueReader, 2)).ToString("yyyy-MM-dd")
 
                         If InStr(sDateEndLimit, "dateadd", CompareMethod.Text) > 0 Then
                             sFindSQL = sFindSQL & " [" & fColumn_Name & "]" & sDateEndLimit & " and"
