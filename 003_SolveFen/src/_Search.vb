@@ -71,7 +71,7 @@ Module _Search
         End If
 
 
-        sResponse = "<script type=""text/javascript"">" & vbCrLf
+        sResponse &= "<script type=""text/javascript"">" & vbCrLf
         If UCase(session(sProjectName & "_format")) = "FRAMES" Then
             sResponse = sResponse & "parent.document.getElementById('tbltransparency').style.display = 'none';"
             sResponse = sResponse & "parent.document.getElementById('tdtransparency').innerHTML = '';"
@@ -87,6 +87,7 @@ Module _Search
 
 
         If UCase(sSearchText) = "UNDEFINED" Or sSearchText = "" Then
+            cn.Close()
             Return sMessage & sResponse
 
         Else
@@ -384,6 +385,7 @@ Module _Search
             rs.Close()
             cm.Dispose()
             cm = Nothing
+            cn.Close()
         Next
 
 
@@ -591,6 +593,12 @@ Module _Search
             End If
         End If
 
+        Dim sHiddenText As String = Replace(sSearchText, "''", "'")
+        If UCase(sSearchCondition) = "ANYWORDS" Or UCase(sSearchCondition) = "ALLWORDS" Then
+            sHiddenText = Trim(sHiddenText)
+            If InStr(sHiddenText, " ") > 0 Then sHiddenText = Mid(sHiddenText, 1, InStr(sHiddenText, " ") - 1)
+        End If
+
         ' Loop for every embedded project found
         For iPos = 0 To UBound(sMergeArray)
             cn = New SqlServerCe.SqlCeConnection("Data Source = " & sProjectsPath & sMergeArray(iPos) & "\data\project.sdf")
@@ -609,7 +617,7 @@ Module _Search
                 iRank = GetPageRank(sSystemPageName, rs("html"), sSearchText, sSearchCondition)
 
                 ' Check if the first search term is hidden
-                If SearchTextisHidden(sPageID, sSearchText, rs("html"), sProjectsPath & sMergeArray(iPos), cn, request, session) = True Then sSystemPageName = ""
+                If SearchTextisHidden(sPageID, sHiddenText, rs("html"), sProjectsPath & sMergeArray(iPos), cn, request, session) = True Then sSystemPageName = ""
 
                 If Not Trim(sSystemPageName) = "" Then
                     iMatchFound = UBound(sMatches) + 1
@@ -848,6 +856,10 @@ Module _Search
             End If
             sWhereClause = sWhereClause & " [" & sSearchField & "] Like '%" & sWord & "%' " & sSearchType
         Loop
+
+        If sWhereClause = "WHERE " Then
+            Return "WHERE [" & sSearchField & "] Like '%" & sSearchText & "%'"
+        End If
 
         sWhereClause = Mid(sWhereClause, 1, Len(sWhereClause) - 3)
 

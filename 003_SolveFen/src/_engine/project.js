@@ -412,8 +412,8 @@ function SearchSuggest(text, prefix) {
 }
 
 // Shows the results of page.aspx?pageid=_search_ in the page frame (FRAMES) or as the project page (FLAT);
-// the next page opened from them highlights the searched text.
-var searchHighlight = null;
+// the next page opened from them highlights the searched text and has the Edit buttons that the results hid.
+var searchHighlight = null, searchEditButtons = null;
 function DisplaySearch(text, condition, filter) {
     var w = projectwindow();
     if (w !== window) return w.DisplaySearch(text, condition, filter);
@@ -426,10 +426,14 @@ function DisplaySearch(text, condition, filter) {
     document.getElementById('tdtransparency').innerHTML = 'Searching...';
     document.getElementById('tbltransparency').style.display = '';
     searchHighlight = { text: text, exact: condition === 'exactphrase' };
+    if (!searchEditButtons) searchEditButtons = ['divEditPageButton', 'divEditPageHeaderButton'].map(function (id) { return document.getElementById(id).style.display; });
     frame.onload = function () {
         var page = frame.contentWindow;
         document.getElementById('tbltransparency').style.display = 'none';
-        if (!searchHighlight || /pageid=_search_/i.test(page.location.search)) return;
+        if (/pageid=_search_/i.test(page.location.search)) return;
+        if (searchEditButtons) ['divEditPageButton', 'divEditPageHeaderButton'].forEach(function (id, i) { document.getElementById(id).style.display = searchEditButtons[i]; });
+        searchEditButtons = null;
+        if (!searchHighlight) return;
         if (page.highlightSearchTerms) page.highlightSearchTerms(searchHighlight.text, searchHighlight.exact);
         searchHighlight = null;
     };
