@@ -165,7 +165,7 @@ Module _Startup
                     userPW = _Misc.base64Decode(userPW)
                 End If
             End If
-            If UCase(sPassword) = UCase(userPW) Then
+            If sPassword = userPW Then
                 Session(sProjectName & "_username") = sUserName
                 Session(sProjectName & "_fullname") = "" & rdr.Item("full name")
                 Session(sProjectName & "_password") = sPassword
@@ -174,6 +174,8 @@ Module _Startup
                 bGood = True
             End If
         End If
+        rdr.Close()
+        cmd.Dispose()
         Session(sProjectName & "_AdminHasPassword") = "true"
         Dim sSQL As String = "Select * from [_Users] where username='admin'"
         cmd = New SqlCeCommand(sSQL, cn)
@@ -511,16 +513,21 @@ L0:
         End If
 
         Dim cnCentral As New SqlCeConnection("Data Source = " & sProjectPath & "data\project.sdf")
-        cnCentral.Open()
-        Dim sSQL As String = "Delete from [_Properties] where [property]='Hosted Account'"
-        Dim cmd As New SqlCeCommand(sSQL, cnCentral)
-        cmd.ExecuteNonQuery()
-        sSQL = "INSERT INTO [_Properties] ([property],[value]) SELECT 'Hosted Account', '" & Replace(sHostedAccount, "'", "''") & "'"
-        cmd = New SqlCeCommand(sSQL, cnCentral)
-        cmd.ExecuteNonQuery()
-        cmd.Dispose()
-        cmd = Nothing
-        cnCentral.Close()
+        Dim cmd As SqlCeCommand = Nothing
+        Try
+            cnCentral.Open()
+            Dim sSQL As String = "Delete from [_Properties] where [property]='Hosted Account'"
+            cmd = New SqlCeCommand(sSQL, cnCentral)
+            cmd.ExecuteNonQuery()
+            cmd.Dispose()
+            sSQL = "INSERT INTO [_Properties] ([property],[value]) SELECT 'Hosted Account', '" & Replace(sHostedAccount, "'", "''") & "'"
+            cmd = New SqlCeCommand(sSQL, cnCentral)
+            cmd.ExecuteNonQuery()
+        Finally
+            If cmd IsNot Nothing Then cmd.Dispose()
+            cmd = Nothing
+            cnCentral.Close()
+        End Try
 
     End Sub
 

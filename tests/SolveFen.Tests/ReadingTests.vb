@@ -46,6 +46,7 @@ Public Class ReadingTests
         Assert.Contains("src=""../_engine/login.aspx?projectname=I12aLogin""", browser.Html)
         Assert.Contains("class=""PageWrapper"" style=""display:none;""", browser.Html)
         Assert.Contains("The username or password is not valid.", LogIn(browser, "I12aLogin", "wrong"))
+        Assert.Contains("The username or password is not valid.", LogIn(browser, "I12aLogin", "SECRET")) ' passwords keep their case
         Assert.Contains("parent.window.location.href=""../I12aLogin/default.aspx""", LogIn(browser, "I12aLogin", "secret"))
         Dim page = browser.Get("I12aLogin/default.aspx")
         Assert.Contains("Welcome Rita Reader", page)
