@@ -867,7 +867,7 @@ Module _Vars
                                      "<div class=""var_menu_node_text"" style=""background-image:url(" & sImage & ");background-repeat:no-repeat;"">" & _
                                         GetHref(sValue, "", "", sHelpFormat) & _
                                         sText & "</a>" & _
-                                    "<div>" & _
+                                    "</div>" & _
                                     "</td>" & _
                                     "</tr>"
                 End If
@@ -1008,8 +1008,8 @@ Module _Vars
                 If fRateScore > 0 And fRateCount > 0 Then
                     iScore = Math.Round(fRateScore / fRateCount, 0) * 20
                 End If
-                dreader.Close()
             End If
+            dreader.Close()
         End If
         cmd.Dispose()
         sHTML = ""
@@ -1344,7 +1344,11 @@ Module _Vars
                 End If
             End If
         Loop
-        sHTML = sHTML & "<option " & sSelected & " value=""" & sMenuID & """>" & sText & "</option>"
+        If sHref = "" Then
+            sHTML = sHTML & "<option " & sSelected & " value=""" & sMenuID & """>" & sText & "</option>"
+        Else
+            sHTML = sHTML & "<option " & sSelected & " value=""" & sMenuID & ":" & sHref & """>" & sText & "</option>"
+        End If
         reader.Close()
         'SURROUND IT WITH A SELECT LIST
         sHTML = "<select id=""lstTopMenuList"" onchange=""MenuListSelect()"" class=""TopMenuList"">" & sHTML & "</select>"
@@ -1746,7 +1750,7 @@ Module _Vars
                 bCanDelete = True
             End If
             If bHasAuthority = True Then
-                sStatusOptionsHTML = "<span style=""font-family:'Segoe UI', Arial;font-size:10pt;color:orange; padding-left:10px;padding-right:5px"">Status:<span>"
+                sStatusOptionsHTML = "<span style=""font-family:'Segoe UI', Arial;font-size:10pt;color:orange; padding-left:10px;padding-right:5px"">Status:</span>"
                 sStatusOptionsHTML = sStatusOptionsHTML & "<select id=""lstcommentstatus" & sCommentID & """ onchange=""ChangeCommentStatus('" & sCommentID & "')"" style=""border-width:0px;background-color:transparent; font-family:'Segoe UI', Arial;font-size:10pt;color:orange; padding-top:2px"">"
                 sStatusOptionsHTML = sStatusOptionsHTML & "<option" & sPendingSelected & ">Pending</option>"
                 sStatusOptionsHTML = sStatusOptionsHTML & "<option" & sVisibleSelected & ">Visible</option>"
@@ -1820,8 +1824,8 @@ Module _Vars
             sAddCommentButton = sAddCommentButton & "<table id=""tblCommentWindow"" style=""display:none""><tr>"
             sAddCommentButton = sAddCommentButton & "<td valign=""top""><textarea id=""txtPageCommentBox"" class=""PageCommentBox""></textarea></td>"
             sAddCommentButton = sAddCommentButton & "<td valign=""top""><input id=""btnSubmitPageComment"" class=""PageCommentBox_button"" type=""button"" value=""" & sAddpageChapter & """ onclick=""AddPageComment('" & sPageID & "','" & sApprove & "')""/></td>"
-            sAddCommentButton = sAddCommentButton & "</td></tr></table>"
-            sAddCommentButton = sAddCommentButton & "<td></tr>"
+            sAddCommentButton = sAddCommentButton & "</tr></table>"
+            sAddCommentButton = sAddCommentButton & "</td></tr>"
             sAddCommentButton = sAddCommentButton & "<tr id=""trCommentThankyouMessage"" style=""display:none""><td>" & sMessage & "</td></tr>"
             sAddCommentButton = sAddCommentButton & "</table>"
 
@@ -1904,7 +1908,7 @@ Module _Vars
             End If
             'CHECK FOR EMAIL ASWELL
             sEmailTo = "" & dreader("value")
-            sEmailTo = Right(sEmailTo, Len(sEmailTo) - 1)
+            sEmailTo = Mid(sEmailTo, 2)
         End If
         dreader.Close()
         cmd.Dispose()
@@ -1914,8 +1918,8 @@ Module _Vars
 
         If bLogAction = True Then
             'ESCAPE SINGLE QUOTES
-            sDesc = Replace(sDesc, "'", "''")
-            sSelect = "INSERT INTO [_ActivityLog] ([time],[pageid],[user],[IP Address],[action],[description]) SELECT GETDATE(),'" & Replace(sPageid, "'", "''") & "', '" & Replace(sUser, "'", "''") & "','" & Replace(sIP, "'", "''") & "','" & Replace(sAction, "'", "''") & "','" & sDesc & "'"
+            Dim sDescSQL As String = Replace(sDesc, "'", "''")
+            sSelect = "INSERT INTO [_ActivityLog] ([time],[pageid],[user],[IP Address],[action],[description]) SELECT GETDATE(),'" & Replace(sPageid, "'", "''") & "', '" & Replace(sUser, "'", "''") & "','" & Replace(sIP, "'", "''") & "','" & Replace(sAction, "'", "''") & "','" & sDescSQL & "'"
             cmd2 = New SqlCeCommand(sSelect, cn)
             cmd2.ExecuteNonQuery()
             cmd2.Dispose()
