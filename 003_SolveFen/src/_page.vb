@@ -333,6 +333,7 @@ Module _Page
                 sSearchHighlight = Replace(sSearchHighlight, " and ", " ", 1, -1, 1)
                 sSearchHighlight = Replace(sSearchHighlight, " or ", " ", 1, -1, 1)
                 sSearchHighlight = Trim(sSearchHighlight)
+                sSearchHighlight = HttpUtility.JavaScriptStringEncode(sSearchHighlight)
                 If UCase(request.QueryString("condition")) = "EXACTPHRASE" Then
                     sTemp = sTemp & "highlightSearchTerms(""" & sSearchHighlight & """,true);"
                 Else
@@ -353,10 +354,11 @@ Module _Page
 
 
         If request.QueryString("anchor") <> "" Then
-            sHTML = sHTML & "<script>window.location.href = ""#" & request.QueryString("anchor") & """;</script>"
+            sHTML = sHTML & "<script>window.location.href = ""#" & HttpUtility.JavaScriptStringEncode(request.QueryString("anchor")) & """;</script>"
         End If
 
 fini:
+        If cnMerge IsNot Nothing Then cnMerge.Dispose()
         GetPage_Live = sHTML
 
     End Function
@@ -384,10 +386,9 @@ fini:
             Else
                 AddPageHeader = sTemp & "<div id=""divPageinHeader"">" & sHTML & "</div>"
             End If
-        Else
-            dr.Close()
-            rs.Dispose()
         End If
+        dr.Close()
+        rs.Dispose()
 
     End Function
 
@@ -424,8 +425,8 @@ fini:
         'Get the value of an item in a style string (e.g. "color:red;")
         If iStart > 0 Then
             iEnd = InStr(iStart, sStyle, ";", CompareMethod.Text)
-            If iEnd = 0 Then iEnd = Len(sStyle)
-            sValue = Mid(sStyle, iStart + Len(sItem) + 1, iEnd - iStart - Len(sItem))
+            If iEnd = 0 Then iEnd = Len(sStyle) + 1
+            sValue = Mid(sStyle, iStart + Len(sItem) + 1, iEnd - iStart - Len(sItem) - 1)
         End If
         GetStyleItem = sValue
     End Function
@@ -677,10 +678,12 @@ alldone:
                     '----------------------------------------------------
                     'Determine if the current user name is in the list specified in the IF statement
                     'Format of the conditional code is "IF USER username, username, ..."
-                    sUserList = Mid(InsertConditionalContent, iStart, iTagName_EndEnd - 7 - iStart) + ","
-                    If InStr(sUserList, sUserName & ",", CompareMethod.Text) > 0 Then
-                        bDisplay = True
-                    End If
+                    sUserList = Mid(sConditionalCode, 9)
+                    For Each sName As String In Split(sUserList, ",")
+                        If sUserName <> "" And StrComp(Trim(sName), sUserName, CompareMethod.Text) = 0 Then
+                            bDisplay = True
+                        End If
+                    Next
                 ElseIf UCase(Left(sConditionalCode, 8)) = "IF SKIN " Or UCase(Left(sConditionalCode, 3)) = "IF " Then
                     '----------------------------------------------------
                     'This is a simple if statement
@@ -851,8 +854,8 @@ alldone:
         On Error GoTo errexit
         MatchConditionalUser = "FALSE"
         Dim sSQL As String
-        Dim rs As SqlCeCommand
-        Dim dr As SqlCeDataReader
+        Dim rs As SqlCeCommand = Nothing
+        Dim dr As SqlCeDataReader = Nothing
 
         sSQL = Mid(sCondition, 9)
         rs = New SqlCeCommand(sSQL, cn)
@@ -868,6 +871,8 @@ alldone:
         Exit Function
 errexit:
         MatchConditionalUser = "<br><br>Error in SQL Statement '" & sSQL & "'<br>Error: " & Err.Description & " (" & Err.Number & ")"
+        If dr IsNot Nothing Then dr.Close()
+        If rs IsNot Nothing Then rs.Dispose()
 
     End Function
 
@@ -904,6 +909,8 @@ errexit:
                     sTemp = Mid(sTemp, 1, iCursor - 1) & Mid(sTemp, iEnd + 6)
                     iEnd = iCursor
                 End If
+            Else
+                iEnd = iCursor + 1
             End If
             iCursor = InStr(iEnd, sTemp, "<div", CompareMethod.Text)
         Loop
