@@ -79,6 +79,7 @@ Public Class ActivityLogSettings
         'SQL Server CE connection (sdf)
         Dim oConn As New SqlCeConnection("Data Source = " & sProjectPath & "data\project.sdf")
         oConn.Open()
+        Try
 
         Dim oCmd As SqlCeCommand
         Dim oRs As SqlCeDataReader
@@ -116,7 +117,7 @@ Public Class ActivityLogSettings
             rowHTML = rowHTML & "<tr>"
             rowHTML = rowHTML & "<td style=""width:180px; border-bottom:1px solid #dddddd; padding:2px"">" & EventArray(x) & "</td>"
             rowHTML = rowHTML & "<td style=""width:30px; border-bottom:1px solid #dddddd; ""><input name=""Log_" & EventArray(x) & """ type=""checkbox"" " & sEnabled & " class=""LogCheckbox""/></td>"
-            rowHTML = rowHTML & "<td style=""border-bottom:1px solid #dddddd; ""><input name=""Email_" & EventArray(x) & """ type=""text"" class=""EmailTextBox"" value=""" & sEmail & """/></td>"
+            rowHTML = rowHTML & "<td style=""border-bottom:1px solid #dddddd; ""><input name=""Email_" & EventArray(x) & """ type=""text"" class=""EmailTextBox"" value=""" & Server.HtmlEncode(sEmail) & """/></td>"
             rowHTML = rowHTML & "</tr>"
 
             html += rowHTML
@@ -134,6 +135,8 @@ Public Class ActivityLogSettings
         If oRs.Read Then
             txtFromEmail.Text = "" & oRs("value")
         End If
+        oRs.Close()
+        oCmd.Dispose()
 
 
         'End Connection
@@ -144,6 +147,9 @@ Public Class ActivityLogSettings
 
         'Return value
         divEvents.InnerHtml = html
+        Finally
+            oConn.Close()
+        End Try
     End Sub
 
     Public Sub SaveSettings()
@@ -162,6 +168,8 @@ Public Class ActivityLogSettings
         'SQL Server CE connection (sdf)
         Dim oConn As New SqlCeConnection("Data Source = " & sProjectPath & "data\project.sdf")
         oConn.Open()
+        Dim oTrans As SqlCeTransaction = oConn.BeginTransaction()
+        Try
 
         Dim sSQL As String
         Dim oCmd As SqlCeCommand
@@ -169,7 +177,7 @@ Public Class ActivityLogSettings
 
         'Clear current setting
         sSQL = "Delete from [_ListItems] where [Dataset]='_ActivityLog'"
-        oCmd = New SqlCeCommand(sSQL, oConn)
+        oCmd = New SqlCeCommand(sSQL, oConn, oTrans)
         oCmd.ExecuteNonQuery()
 
         Dim x As Integer
@@ -185,22 +193,30 @@ Public Class ActivityLogSettings
             sVal &= Request.Form("Email_" & EventArray(x))
 
             sSQL = "INSERT INTO [_ListItems] ([dataset],[Field],[Value]) VALUES ('_ActivityLog', @Field, @Value)"
-            oCmd = New SqlCeCommand(sSQL, oConn)
+            oCmd = New SqlCeCommand(sSQL, oConn, oTrans)
             oCmd.Parameters.AddWithValue("@Field", EventArray(x))
             oCmd.Parameters.AddWithValue("@Value", sVal)
             oCmd.ExecuteNonQuery()
+            oCmd.Dispose()
 
         Next
 
         'FromEmail
         sSQL = "INSERT INTO [_ListItems] ([dataset],[Field],[Value]) VALUES ('_ActivityLog', 'FromEmail', @Value)"
-        oCmd = New SqlCeCommand(sSQL, oConn)
+        oCmd = New SqlCeCommand(sSQL, oConn, oTrans)
         oCmd.Parameters.AddWithValue("@Value", "" & txtFromEmail.Text)
         oCmd.ExecuteNonQuery()
 
         oCmd.Dispose()
 
+        oTrans.Commit()
         oConn.Close()
+        Catch
+            oTrans.Rollback()
+            Throw
+        Finally
+            oConn.Close()
+        End Try
 
         Response.Redirect("../" & sProjectName & "/page.aspx?pageid=reports&sys=Activity Log")
     End Sub

@@ -12,6 +12,11 @@ Public Class SqlCeCommand
         oConnection = connection
     End Sub
 
+    ' SQLite's transaction belongs to the connection, so a command of an open transaction joins it.
+    Public Sub New(ByVal commandText As String, ByVal connection As SqlCeConnection, ByVal transaction As SqlCeTransaction)
+        Me.New(commandText, connection)
+    End Sub
+
     Public Sub Prepare()
     End Sub
 

@@ -32,8 +32,30 @@ Public Class SqlCeConnection
         Close()
     End Sub
 
+    Public Function BeginTransaction() As SqlCeTransaction
+        Return New SqlCeTransaction(Inner.BeginTransaction())
+    End Function
+
     Public Function CreateCommand() As SqlCeCommand
         Return New SqlCeCommand("", Me)
     End Function
+
+End Class
+
+Public Class SqlCeTransaction
+
+    Private ReadOnly oInner As SqliteTransaction
+
+    Friend Sub New(ByVal inner As SqliteTransaction)
+        oInner = inner
+    End Sub
+
+    Public Sub Commit()
+        oInner.Commit()
+    End Sub
+
+    Public Sub Rollback()
+        oInner.Rollback()
+    End Sub
 
 End Class
