@@ -194,6 +194,7 @@ Public Class AddPage
         'SQL Server CE connection (sdf)
         Dim oConn As New SqlCeConnection("Data Source = " & sProjectPath & "data\project.sdf")
         oConn.Open()
+        Try
 
         Dim sContents As String
         sContents = _Contents_Functions.GetContentsXML(oConn)
@@ -267,10 +268,14 @@ Public Class AddPage
         'Close popup and reload page in browser
         Dim sHTML As String
         sHTML = "<SCRIPT type='text/javascript'>"
-        sHTML = sHTML & "parent.AddPage(""" & sNewPageID & """,""" & sPageName & """,""" & sExtPath & """, """ & sDraftAction & """);"
+        sHTML = sHTML & "parent.AddPage(""" & System.Web.HttpUtility.JavaScriptStringEncode(sNewPageID) & """,""" & System.Web.HttpUtility.JavaScriptStringEncode(sPageName) & """,""" & System.Web.HttpUtility.JavaScriptStringEncode(sExtPath) & """, """ & System.Web.HttpUtility.JavaScriptStringEncode(sDraftAction) & """);"
         sHTML = sHTML & "</Script>"
 
         ClientScript.RegisterStartupScript(GetType(System.String), "ServerGenCode", sHTML)
+
+        Finally
+            oConn.Close()
+        End Try
 
     End Sub
 
