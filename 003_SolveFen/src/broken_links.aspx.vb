@@ -22,7 +22,7 @@ Public Class Broken_Links
         Dim sHTML As String = ""
 
         sHTML = sHTML & "<img src=""images/BrokenLink.png"" class=""ReportHeadingImage""/>"
-        sHTML = sHTML & "<div id=""divBacktoReports"" runat=""server"" class=""BacktoReportsLink""><a href='../../" & sProjectName & "/page.aspx?pageid=reports'>Back to Reports</a></div>"
+        sHTML = sHTML & "<div id=""divBacktoReports"" runat=""server"" class=""BacktoReportsLink""><a href='../../" & Server.HtmlEncode(sProjectName) & "/page.aspx?pageid=reports'>Back to Reports</a></div>"
         sHTML = sHTML & "<span class=""ReportHeading"">Broken Links</span><br />"
 
         sHTML = sHTML & "<span class=""ReportDesc"">The following pages contain broken image or page links. Click a page to load it.</span><br/><br/><br/>"
@@ -31,15 +31,24 @@ Public Class Broken_Links
         Response.Flush()
 
 
+        If sProjectName Is Nothing OrElse sProjectName.IndexOfAny(IO.Path.GetInvalidFileNameChars()) >= 0 OrElse sProjectName.Trim("."c) = "" Then
+            Exit Sub
+        End If
+
         Dim ApplicationPath As String = Request.PhysicalApplicationPath
         Dim ProjectPath As String = ApplicationPath & sProjectName & "\"
 
+        Dim csb As New SqlCeConnectionStringBuilder()
+        csb.DataSource = ProjectPath & "data\project.sdf"
 
-        Dim cn As SqlCeConnection = New SqlCeConnection("Data Source = " & ProjectPath & "data\project.sdf")
+        Dim cn As SqlCeConnection = New SqlCeConnection(csb.ConnectionString)
 
         cn.Open()
-        BrokenPageLinks(sProjectName, cn)
-        cn.Close()
+        Try
+            BrokenPageLinks(sProjectName, cn)
+        Finally
+            cn.Close()
+        End Try
 
 
 
@@ -53,7 +62,9 @@ Public Class Broken_Links
         Dim sSQL As String = "Select * from [_HelpPages] WHERE [HTML] Like '%href=%' or [HTML] like '%<a%'"
 
         Dim cmd As SqlCeCommand = New SqlCeCommand(sSQL, cn)
-        Dim dr As SqlCeDataReader = cmd.ExecuteReader()
+        Dim dr As SqlCeDataReader = Nothing
+        Try
+        dr = cmd.ExecuteReader()
         Dim sHTML As String
         Dim sPageID As String
         Dim sPageName As String
@@ -70,8 +81,10 @@ Public Class Broken_Links
             sPageLinks = sPageLinks & GetBrokenLinks(sProjectName, sHTML, sPageID, sPageName, cn, iCount)
         End While
 
-        dr.Close()
-        cmd.Dispose()
+        Finally
+            If dr IsNot Nothing Then dr.Close()
+            cmd.Dispose()
+        End Try
 
         If iCount = 0 Then
             Response.Write("<span style=""font-size:8pt;font-family:Tahoma;"">No broken links found.</span>")
@@ -108,7 +121,7 @@ Public Class Broken_Links
                 End If
 
                 If InStr(sContentsXML, "Value=""" & sPageIDOnly & """") = 0 Then
-                    Response.Write("<div class=""BrokenLinkPage""><a href=""../../" & sProjectName & "/page.aspx?pageid=" & sPageID & """>" & sPageName & "</a></div><div class=""BrokenLinkURL"">" & Server.HtmlEncode(sLink) & "</div><br/>")
+                    Response.Write("<div class=""BrokenLinkPage""><a href=""../../" & Server.HtmlEncode(sProjectName) & "/page.aspx?pageid=" & Server.HtmlEncode(sPageID) & """>" & Server.HtmlEncode(sPageName) & "</a></div><div class=""BrokenLinkURL"">" & Server.HtmlEncode(sLink) & "</div><br/>")
                     Response.Flush()
                     iCount = iCount + 1
                 End If
@@ -116,7 +129,7 @@ Public Class Broken_Links
             ElseIf Left(sLink, 1) = "#" Then
 
                 If InStr(sHTML, "<a name=""" & Microsoft.VisualBasic.Right(sLink, Len(sLink) - 1) & """>", CompareMethod.Text) = 0 Then
-                    Response.Write("<div class=""BrokenLinkPage""><a href=""../../" & sProjectName & "/page.aspx?pageid=" & sPageID & """>" & sPageName & "</a></div><div class=""BrokenLinkURL"">" & Server.HtmlEncode(sLink) & "</div><br/>")
+                    Response.Write("<div class=""BrokenLinkPage""><a href=""../../" & Server.HtmlEncode(sProjectName) & "/page.aspx?pageid=" & Server.HtmlEncode(sPageID) & """>" & Server.HtmlEncode(sPageName) & "</a></div><div class=""BrokenLinkURL"">" & Server.HtmlEncode(sLink) & "</div><br/>")
                     Response.Flush()
                     iCount = iCount + 1
                 End If
@@ -144,7 +157,7 @@ Public Class Broken_Links
 
                 If bIsDroplink Then
                     If BrokenLink(sLink) Then
-                        Response.Write("<div class=""BrokenLinkPage""><a href=""../../" & sProjectName & "/page.aspx?pageid=" & sPageID & """>" & sPageName & "</a></div><div class=""BrokenLinkURL"">" & Server.HtmlEncode(sLink) & "</div><br/>")
+                        Response.Write("<div class=""BrokenLinkPage""><a href=""../../" & Server.HtmlEncode(sProjectName) & "/page.aspx?pageid=" & Server.HtmlEncode(sPageID) & """>" & Server.HtmlEncode(sPageName) & "</a></div><div class=""BrokenLinkURL"">" & Server.HtmlEncode(sLink) & "</div><br/>")
                         Response.Flush()
                         iCount = iCount + 1
                     End If
@@ -165,6 +178,9 @@ Public Class Broken_Links
             oResponse.Close()
 
             Return False
+        Catch ex As WebException
+            If ex.Response IsNot Nothing Then ex.Response.Close()
+            Return True
         Catch ex As Exception
             Return True
         End Try

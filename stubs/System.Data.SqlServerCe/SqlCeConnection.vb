@@ -59,3 +59,17 @@ Public Class SqlCeTransaction
     End Sub
 
 End Class
+
+Public Class SqlCeConnectionStringBuilder
+    Inherits Common.DbConnectionStringBuilder
+
+    Public Property DataSource As String
+        Get
+            Return CStr(Me("Data Source"))
+        End Get
+        Set(ByVal value As String)
+            Me("Data Source") = value
+        End Set
+    End Property
+
+End Class
