@@ -165,12 +165,14 @@ Public Class default_project
 
         If UCase(Session(sProjectName & "_format")) = "FRAMES" Then
             If Request.QueryString("pageid") <> "" And Request.QueryString.Count = 1 Then
+                cn.Close()
                 Response.Redirect("default.aspx")   'if pageid but no user or skin then root is too far, load default
             End If
         End If
 
         If UCase(Session(sProjectName & "_format")) = "FRAMES" Then
             If Request.QueryString("username") <> "" Then
+                cn.Close()
                 Response.Redirect("default.aspx")   'if username in querystring, redirect to default.aspx so it is only in the login page so when back button pressed the anonymous login page is loaded
             End If
         End If
@@ -639,6 +641,7 @@ Public Class default_project
 
             If bParentGrayedFlag = True Then
                 nodes(iLoop).CssClass = "GrayedTreeNode"
+                bGrayedFlag = True
             End If
 
             sSkins = nodes(iLoop).Attributes("HiddenSkins")
@@ -1252,6 +1255,11 @@ Public Class default_project
                     End If
                 Catch ex As Exception
                     iCount = 0
+                Finally
+                    If Not dr Is Nothing Then dr.Close()
+                    If Not cm Is Nothing Then cm.Dispose()
+                    dr = Nothing
+                    cm = Nothing
                 End Try
 
                 If iCount > 0 Then
@@ -1533,6 +1541,16 @@ Public Class default_project
                 If UCase(sRenameID) <> UCase(nodes(iLoop).Value) Then sRenameID = GetValidPageID(sRenameID)
                 sOldPageID = nodes(iLoop).Value
 
+                'rename page folder in data area if it exists or next page edit will not find the data
+                If UCase(sOldPageID) <> UCase(sRenameID) AndAlso Directory.Exists(sProjectPath & "data\" & sOldPageID & "\") Then
+                    Try
+                        Directory.Move(sProjectPath & "data\" & sOldPageID, sProjectPath & "data\" & sRenameID)
+                    Catch ex As Exception
+                        CType(nodes(iLoop), Object).attributes.Remove("renameid")
+                        Continue For
+                    End Try
+                End If
+
                 'rename page in help pages and comments database using old page id
                 q = "UPDATE [_HelpPages] SET "
                 q = q & "[ID] = @newid, "
@@ -1555,13 +1573,6 @@ Public Class default_project
 
                 cd.Dispose()
                 cd = Nothing
-
-                'rename page folder in data area if it exists or next page edit will not find the data
-                On Error Resume Next
-                If Directory.Exists(sProjectPath & "data\" & sOldPageID & "\") Then
-                    Directory.Move(sProjectPath & "data\" & sOldPageID, sProjectPath & "data\" & sRenameID)
-                End If
-                On Error GoTo 0
 
                 'remove rename attribute so it uses the new page id
                 CType(nodes(iLoop), Object).attributes.Remove("renameid")
