@@ -19,7 +19,7 @@ Partial Public Class editlist
         Dim sProjectName As String = Request.QueryString("projectname")
         ' Pull Project Path
         Dim sProjectsPath As String = _Misc.GetProjectsPath(Request)
-        Dim sProjectPath As String = sProjectsPath & sProjectName & "\"
+        Dim sProjectPath As String = sProjectsPath & ProjectFolderName(sProjectName) & "\"
         ' Get the Selected Dataset from the calling request 
         Dim sTableName As String = Request.QueryString("dataset")
         ' Get the Selected Field from the calling request 
@@ -67,7 +67,7 @@ Partial Public Class editlist
         Dim sProjectName As String = Request.QueryString("projectname")
         ' Pull Project Path
         Dim sProjectsPath As String = _Misc.GetProjectsPath(Request)
-        Dim sProjectPath As String = sProjectsPath & sProjectName & "\"
+        Dim sProjectPath As String = sProjectsPath & ProjectFolderName(sProjectName) & "\"
         ' Get the Selected Dataset from the calling request 
         Dim sTableName As String = Request.QueryString("dataset")
         ' Get the Selected Field from the calling request 
@@ -90,7 +90,7 @@ Partial Public Class editlist
         If UCase(sFieldName) = "_PAGETYPE" And UCase(sTableName) = "_PAGETYPE" Then
             sScript = sScript & "parent.document.getElementById('lstPageType').length=2;"
         Else
-            sScript = sScript & sParent & "document.getElementById('" & sFieldName & "').length=2;"
+            sScript = sScript & sParent & "document.getElementById('" & HttpUtility.JavaScriptStringEncode(sFieldName) & "').length=2;"
         End If
 
         '  Create Connection Object
@@ -144,7 +144,7 @@ Partial Public Class editlist
                     If UCase(sFieldName) = "_PAGETYPE" And UCase(sTableName) = "_PAGETYPE" Then
                         sScript = AddItemtoCode("parent.", sScript, sProjectName, sProjectPath, sThisItem, "lstPageType")
                     Else
-                        sScript = AddItemtoCode(sParent, sScript, sProjectName, sProjectPath, sThisItem, sFieldName)
+                        sScript = AddItemtoCode(sParent, sScript, sProjectName, sProjectPath, sThisItem, HttpUtility.JavaScriptStringEncode(sFieldName))
                     End If
                 End If
                 iLinefeedStart = InStr(iLinefeedStart + 1, sNewEditContent, Chr(13) & Chr(10))
@@ -173,19 +173,21 @@ Partial Public Class editlist
         Dim sReturnString As String = sCode
 
         '   Check if Read from a table
+        Dim myConnD As SqlCeConnection = Nothing
+        Dim myCmdD As SqlCeCommand = Nothing
         On Error GoTo NOTSELECT
         If UCase(Left(sThisItem, 7)) = "SELECT " Then
-            Dim myConnD As New SqlCeConnection("Data Source = " & sProjectPath & "data\project.sdf")
+            myConnD = New SqlCeConnection("Data Source = " & sProjectPath & "data\project.sdf")
             myConnD.Open()
             '   Create command - Values from the selected Dataset
             Dim sSQLSelectCmd As String = sThisItem
-            Dim myCmdD As New SqlCeCommand(sSQLSelectCmd, myConnD)
+            myCmdD = New SqlCeCommand(sSQLSelectCmd, myConnD)
             Dim dr As SqlCeDataReader
             dr = myCmdD.ExecuteReader()
             '   Read the tables to add
             While dr.Read()
 
-                sReturnString = sReturnString & "sitem = " & Chr(34) & dr(0) & Chr(34) & ";"
+                sReturnString = sReturnString & "sitem = " & Chr(34) & HttpUtility.JavaScriptStringEncode(Convert.ToString(dr(0))) & Chr(34) & ";"
                 sReturnString = sReturnString & "newOpt  = new Option(sitem, sitem);"
                 sReturnString = sReturnString & "selLength = " & sParent & "document.getElementById('" & sFieldName & "').length;"
                 sReturnString = sReturnString & sParent & "document.getElementById('" & sFieldName & "').options[selLength] = newOpt;"
@@ -211,12 +213,20 @@ Partial Public Class editlist
 
         '   Error return
 NOTSELECT:
+        If myCmdD IsNot Nothing Then myCmdD.Dispose()
+        If myConnD IsNot Nothing Then myConnD.Close()
         sReturnString = sReturnString & "sitem = " & Chr(34) & sThisItem & Chr(34) & ";"
         sReturnString = sReturnString & "newOpt  = new Option(sitem, sitem);"
         sReturnString = sReturnString & "selLength = " & sParent & "document.getElementById('" & sFieldName & "').length;"
         sReturnString = sReturnString & sParent & "document.getElementById('" & sFieldName & "').options[selLength] = newOpt;"
         Return sReturnString
 
+    End Function
+
+    Private Function ProjectFolderName(ByVal sName As String) As String
+        Dim sFolder As String = System.IO.Path.GetFileName(If(sName, ""))
+        If sFolder = "." Or sFolder = ".." Then sFolder = ""
+        Return sFolder
     End Function
 
 End Class
