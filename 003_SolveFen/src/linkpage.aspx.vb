@@ -26,6 +26,7 @@ Public Class linkpage
         'open the database 
         projconn = New SqlCeConnection("Data Source = " & strprojectpath & "data\project.sdf")
         projconn.Open()
+        Try
 
         ' store reference to project css
         Me.Header.Controls.AddAt(0, New LiteralControl("<link href=""../" & System.Web.HttpUtility.HtmlAttributeEncode(strprojectname) & "/pagestyles.css"" type=""text/css"" rel=""stylesheet""/>"))
@@ -52,8 +53,10 @@ Public Class linkpage
 
         TreeView_linkpage.UnselectAllNodes()
 
+        Finally
         'close the database
         projconn.Close()
+        End Try
     End Sub
 
     Private Shared Function IsInsideFolder(ByVal strbase As String, ByVal strpath As String) As Boolean
