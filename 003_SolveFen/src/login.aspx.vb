@@ -37,6 +37,7 @@ Public Class login
         'open the database 
         Dim projconn As New SqlCeConnection("Data Source = " & strprojectpath & "data\project.sdf")
         projconn.Open()
+        Try
 
         If txtusername.Text <> "" Then
             If ValidLogin(strprojectpath, strprojectname, txtusername.Text, txtpassword.Text, Session, projconn) = True Then
@@ -61,8 +62,10 @@ Public Class login
             End If
         End If
 
+        Finally
         'close DB
         projconn.Close()
+        End Try
     End Sub
 
     Private Shared Function IsInsideFolder(ByVal strbase As String, ByVal strpath As String) As Boolean
