@@ -44,6 +44,7 @@ Public Class page
                 'open project
                 Dim projconn As New SqlCeConnection("Data Source = " & strprojectpath & "data\project.sdf")
                 projconn.Open()
+                Try
 
                 'get the page contents
                 Dim strcustomStyleSheet As String = ""
@@ -66,8 +67,10 @@ Public Class page
                 _Page.AddHeaderContent(strpagecontents, Header)
                 'load the page
                 body.InnerHtml = strpagecontents
+                Finally
                 'close DB
                 projconn.Close()
+                End Try
             End If
         End If
     End Sub
