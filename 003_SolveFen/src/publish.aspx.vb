@@ -27,7 +27,7 @@ Inherits System.Web.UI.Page
         Dim ioInfo As DirectoryInfo
         For Each ioInfo In ioDir.GetDirectories()
             If IO.File.Exists(strPath & ioInfo.Name & "\default.htm") And IO.File.Exists(strPath & ioInfo.Name & "\AppStyles.css") And UCase(ioInfo.Name) <> "_TEMP_PUBLISHPDF" Then
-                strOptions += "<img src=""images/publish_delete.gif"" alt=""Delete This Folder"" style=""cursor:pointer"" hspace=""3"" onclick=""DeletePublishFolder('" & strProjectName & "','" & ioInfo.Name & "')""><a class=""greylink"" href=""../" & strProjectName & "/" & ioInfo.Name & "/default.htm"" target=""_blank"" title=""Open " & ioInfo.Name & " Static Help System"">" & ioInfo.Name & "</a><br>"
+                strOptions += "<img src=""images/publish_delete.gif"" alt=""Delete This Folder"" style=""cursor:pointer"" hspace=""3"" onclick=""DeletePublishFolder('" & strProjectName & "','" & HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(ioInfo.Name)) & "')""><a class=""greylink"" href=""../" & strProjectName & "/" & Uri.EscapeDataString(ioInfo.Name) & "/default.htm"" target=""_blank"" title=""Open " & HttpUtility.HtmlAttributeEncode(ioInfo.Name) & " Static Help System"">" & HttpUtility.HtmlEncode(ioInfo.Name) & "</a><br>"
             End If
         Next
         If strOptions <> "" Then divStaticOptions.InnerHtml = "Previously Published:<br>" & strOptions
@@ -52,7 +52,7 @@ Inherits System.Web.UI.Page
         If chkPublishSelected_PDF.Checked = True Then strFilterPageID = Session(strProjectName & "_CurrentPageID")
         Response.Redirect("publish_pdf.aspx?projectname=" & strProjectName & "&type=PDF" _
                           & "&FilterPageID=" & strFilterPageID _
-                          & "&pdftitle=" & txtPDFTitle.Value _
+                          & "&pdftitle=" & HttpUtility.UrlEncode(txtPDFTitle.Value) _
                           & "&topicnewpage=" & chkTopicOnNewPage.Checked)
     End Sub
 
@@ -65,11 +65,11 @@ Inherits System.Web.UI.Page
         If UCase(strFormat) = "SINGLE HTML FILE" Then
             Response.Redirect("publish_pdf.aspx?projectname=" & strProjectName & "&type=SingleHTMLFile" _
                               & "&FilterPageID=" & strFilterPageID _
-                              & "&publishfolder=" & strPublishFolder)
+                              & "&publishfolder=" & HttpUtility.UrlEncode(strPublishFolder))
         Else
             Response.Redirect("publish_static.aspx?projectname=" & strProjectName _
                               & "&FilterPageID=" & strFilterPageID _
-                              & "&publishfolder=" & strPublishFolder _
+                              & "&publishfolder=" & HttpUtility.UrlEncode(strPublishFolder) _
                               & "&format=" & strFormat)
         End If
     End Sub
