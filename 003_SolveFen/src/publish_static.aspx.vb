@@ -70,7 +70,7 @@ Public Class publish_static
 
         sPublishFolder = Request.QueryString("publishfolder")
         If sPublishFolder = "" Then sPublishFolder = "static"
-        If ValidPublishFolder(sPublishFolder) = False Then
+        If ValidPublishFolder(sPublishFolder) = False OrElse Not IsInsideFolder(sProjectPath, sProjectPath & sPublishFolder) Then
             Response.Write("The Publish folder is not valid")
             Exit Sub
         End If
@@ -252,6 +252,7 @@ Public Class publish_static
 
         cn = New Data.SqlServerCe.SqlCeConnection("Data Source = " & sProjectPath & "data\project.sdf")
         cn.Open()
+        Try
 
         If Strings.UCase(sType) = "FRAMES" Then
             sTargetWindow = "R"
@@ -430,7 +431,9 @@ Public Class publish_static
 
         _Vars.RecordAction(sProjectName, cn, "", "Publish", "Published to Static " & sType, Session, Request)
 
-        cn.Close()
+        Finally
+            cn.Close()
+        End Try
 
     End Sub
 
@@ -496,6 +499,7 @@ Public Class publish_static
 
             cnMerge = New Data.SqlServerCe.SqlCeConnection("Data Source = " & sProjectsPath & sMergeArray(i) & "\data\project.sdf")
             cnMerge.Open()
+            Try
 
             strOrderBy = "Select * from [_HelpPages]"
             cmd = New SqlCeCommand(strOrderBy, cnMerge)
@@ -582,10 +586,11 @@ Public Class publish_static
                 End If
             Loop
 
-            dr.Close()
-            cmd.Dispose()
-
-            cnMerge.Close()
+            Finally
+                If dr IsNot Nothing Then dr.Close()
+                If cmd IsNot Nothing Then cmd.Dispose()
+                cnMerge.Close()
+            End Try
 
         Next
 
@@ -738,7 +743,7 @@ Public Class publish_static
                 sSearchPageHTML = Mid(arrSearchIndex(i), iPos1 + 6, iPos2 - iPos1 - 6)
                 sSearchFilename = Mid(arrSearchIndex(i), iPos2 + 6)
 
-                sSearchData &= """" & sSearchPageName & "|" & sSearchPageHTML & "||" & sSearchFilename & ""","
+                sSearchData &= """" & Replace(Replace(sSearchPageName, "\", "\\"), """", "\""") & "|" & sSearchPageHTML & "||" & sSearchFilename & ""","
                 iCount = iCount + 1
             End If
 
@@ -1172,7 +1177,7 @@ StripEnd:
                 'This page is NOT found in the contents tree:
                 sTitle &= "<body class=""page_body"">"
             Else
-                sTitle = sTitle & "<body onload=""HighlightSearchText();HighlightPage('" & iNodeNumber & "','" & sPageLabel & "');parent.MenuItemSelected('" & sTopNodeID & "');"" class=""page_body"">"
+                sTitle = sTitle & "<body onload=""HighlightSearchText();HighlightPage('" & iNodeNumber & "','" & Replace(Replace(sPageLabel, "\", "\\"), "'", "\'") & "');parent.MenuItemSelected('" & sTopNodeID & "');"" class=""page_body"">"
             End If
 
             sPageHTML = sTitle & sPageHTML & "</body></html>"
@@ -1266,7 +1271,7 @@ Getnext:
 
                 sTarget = LCase(sTarget)
 
-                sLink = Replace(sLink, "href=""" & sAttrValue & """", "href=""" & sTarget & ".htm""", , , vbTextCompare)
+                sLink = Replace(sLink, "href=""" & sAttrValue & """", "href=""" & sTarget & ".htm" & If(iFoundLenPos > 0, Mid(sAttrValue, InStr(sAttrValue, "#")), "") & """", , , vbTextCompare)
 
                 sHTML = Mid(sHTML, 1, iFoundStartPos - 1) & sLink & Mid(sHTML, iFoundEndPos)
 
@@ -1353,6 +1358,7 @@ Getlinkend:
 
         sContentsHTML = Replace(sSkinHTML, "[page]", sContentsHTML, , , vbTextCompare)
         sContentsHTML = Replace(sContentsHTML, "[pagetitle]", "Contents - " & sProjectName, , , vbTextCompare)
+        sContentsHTML = Replace(sContentsHTML, "[HighlightPageID]", "1", , , vbTextCompare)
 
         objStreamWriterContents = New StreamWriter(sProjectPath & sPublishFolder & "\contents.htm", False, System.Text.Encoding.UTF8)
         objStreamWriterContents.Write(sContentsHTML)
