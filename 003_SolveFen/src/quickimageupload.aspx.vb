@@ -41,7 +41,7 @@ Public Class QuickImageUpload
             Try
                 File1.PostedFile.SaveAs(sPath)
 
-                sScript = sScript & "parent.$find(""editor1"").pasteHtml(""<img src='images/" & sFilename & "'/>"");"
+                sScript = sScript & "parent.$find(""editor1"").pasteHtml(""<img src='images/" & System.Web.HttpUtility.JavaScriptStringEncode(System.Web.HttpUtility.HtmlEncode(sFilename)) & "'/>"");"
             Catch exc As Exception
                 sScript = sScript & "alert(""Error: " & exc.Message & """);"
             End Try
