@@ -3,6 +3,8 @@ Imports System.IO
 Public Class tools_Styles
     Inherits System.Web.UI.Page
 
+    Private bCanManageStyles As Boolean = False
+
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
         'get app path
@@ -18,6 +20,7 @@ Public Class tools_Styles
         If Not _Misc.CanViewForm("managestyles", sProjectName, Response, Session) Then
             tblwrapper.Style("display") = "none"
         Else
+            bCanManageStyles = True
 
             If UCase(Application("AppName")) = "HOSTEDHELP.EXAMPLE" Or File.Exists(sAppPath & "testserver.txt") Then
                 ' Tab index 1 is disabled on the hosted site name or wherever testserver.txt sits
@@ -113,6 +116,11 @@ Public Class tools_Styles
 
         ' With no session data there is no lock flag to check, so nothing is written.
         If Session.Contents.Count = 0 Then
+            Exit Sub
+        End If
+
+        ' Only users allowed to manage styles may write stylesheets.
+        If Not bCanManageStyles Then
             Exit Sub
         End If
 
