@@ -137,14 +137,14 @@ Partial Public Class tools
     ''' project name. Any change to a target must be made in both handlers.
     ''' </summary>
     Protected Sub imgbackup_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles imgbackup.Click
-        Response.Redirect("tools_backup.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_backup.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
     Protected Sub imgSecurityGroups_Click(sender As Object, e As System.Web.UI.ImageClickEventArgs) Handles imgSecurityGroups.Click
-        Response.Redirect("tools_SecurityGrouplist.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_SecurityGrouplist.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
 
     Protected Sub LinkSecurityGroups_Click(sender As Object, e As System.EventArgs) Handles LinkSecurityGroups.Click
-        Response.Redirect("tools_SecurityGrouplist.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_SecurityGrouplist.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
 
     ''' <summary>
@@ -152,67 +152,67 @@ Partial Public Class tools
     ''' serves. The same holds for LinkPermissions_Click and LinkUsers.
     ''' </summary>
     Protected Sub imgPermissions_Click(sender As Object, e As System.Web.UI.ImageClickEventArgs) Handles imgusers.Click
-        Response.Redirect("tools_users.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_users.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
     Protected Sub LinkPermissions_Click(sender As Object, e As System.EventArgs) Handles LinkUsers.Click
-        Response.Redirect("tools_users.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_users.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
 
     Protected Sub linkVariables_Click(sender As Object, e As System.EventArgs) Handles linkVariables.Click
-        Response.Redirect("tools_variables.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_variables.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
     Protected Sub imgvariables_Click(sender As Object, e As System.Web.UI.ImageClickEventArgs) Handles imgvariables.Click
-        Response.Redirect("tools_variables.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_variables.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
     Private Sub imgSkins_Click(sender As Object, e As System.Web.UI.ImageClickEventArgs) Handles imgSkins.Click
-        Response.Redirect("tools_skins.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_skins.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
 
     Private Sub linkSkins_Click(sender As Object, e As System.EventArgs) Handles linkSkins.Click
-        Response.Redirect("tools_skins.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_skins.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
 
     Private Sub imgProperties_Click(sender As Object, e As System.Web.UI.ImageClickEventArgs) Handles imgProperties.Click
-        Response.Redirect("tools_Properties.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_Properties.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
 
     Private Sub linkProperties_Click(sender As Object, e As System.EventArgs) Handles linkProperties.Click
-        Response.Redirect("tools_Properties.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_Properties.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
     Protected Sub linkStyles_Click(sender As Object, e As System.EventArgs) Handles linkStyles.Click
-        Response.Redirect("tools_Styles.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_Styles.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
     Protected Sub imgStyles_Click(sender As Object, e As System.Web.UI.ImageClickEventArgs) Handles imgStyles.Click
-        Response.Redirect("tools_Styles.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_Styles.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
     Protected Sub LinkPageTemplates_Click(sender As Object, e As System.EventArgs) Handles LinkPageTemplates.Click
-        Response.Redirect("tools_PageTemplates.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_PageTemplates.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
     Protected Sub imgPageTemplates_Click(sender As Object, e As System.Web.UI.ImageClickEventArgs) Handles imgPageTemplates.Click
-        Response.Redirect("tools_PageTemplates.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_PageTemplates.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
     Protected Sub LinkBackup_Click(sender As Object, e As System.EventArgs) Handles LinkBackup.Click
-        Response.Redirect("tools_backup.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_backup.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
     Protected Sub linkTranslation_Click(sender As Object, e As System.EventArgs) Handles linkTranslation.Click
-        Response.Redirect("tools_translations.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_translations.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
     Protected Sub ImgTranslation_Click(sender As Object, e As System.Web.UI.ImageClickEventArgs) Handles ImgTranslation.Click
-        Response.Redirect("tools_translations.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_translations.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
 
     Private Sub ImgAbout_Click(sender As Object, e As System.Web.UI.ImageClickEventArgs) Handles ImgAbout.Click
-        Response.Redirect("tools_about.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_about.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
 
     Private Sub linkAbout_Click(sender As Object, e As System.EventArgs) Handles linkAbout.Click
-        Response.Redirect("tools_about.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_about.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
     Protected Sub LinkMoreTools_Click(sender As Object, e As System.EventArgs) Handles LinkMoreTools.Click
-        Response.Redirect("tools_more.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_more.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
 
     Protected Sub ImgMoreTools_Click(sender As Object, e As System.Web.UI.ImageClickEventArgs) Handles ImgMoreTools.Click
-        Response.Redirect("tools_more.aspx?projectname=" & Request.QueryString("projectname"))
+        Response.Redirect("tools_more.aspx?projectname=" & Uri.EscapeDataString(If(Request.QueryString("projectname"), "")))
     End Sub
 End Class
