@@ -165,6 +165,7 @@ Partial Class tools_SecurityGroupDetail
         Else
             Dim myData As New SqlCeConnection("Data Source = " & sProjectFolder & "data\project.sdf")
             myData.Open()
+            Try
 
             Dim sSQL As String
             sSQL = _
@@ -205,14 +206,14 @@ Partial Class tools_SecurityGroupDetail
                 chkManageSkins.Checked = dr("manage skins")
                 chkManageStyles.Checked = dr("manage styles")
 
-            End If
-
             ' Matching is case-insensitive. If several items match, the last one wins.
             For i = 0 To lstdefaultskin.Items.Count - 1
                 If UCase(lstdefaultskin.Items(i).Value) = UCase(dr("defaultskin")) Then
                     lstdefaultskin.SelectedIndex = i
                 End If
             Next
+
+            End If
 
             dr.Close()
             command1.Dispose()
@@ -281,7 +282,9 @@ Partial Class tools_SecurityGroupDetail
             dr.Close()
             command1.Dispose()
 
-            myData.Close()
+            Finally
+                myData.Close()
+            End Try
         End If
     End Sub
 
