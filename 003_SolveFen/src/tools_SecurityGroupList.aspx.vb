@@ -38,13 +38,15 @@ Public Class tools_SecurityGroupList
     Public Sub DisplayGroups(ByVal sProjectName As String, ByVal sProjectPath As String)
 
         Dim oConn As New SqlCeConnection("Data Source = " & sProjectPath & "data\project.sdf")
+        Dim oCmd As SqlCeCommand = Nothing
+        Dim oResults As SqlCeDataReader = Nothing
+        Try
         oConn.Open()
 
         Dim sSQL As String
         sSQL = "Select * from [_SecurityGroups] order by [Security Group]"
 
-        Dim oCmd As New SqlCeCommand(sSQL, oConn)
-        Dim oResults As SqlCeDataReader
+        oCmd = New SqlCeCommand(sSQL, oConn)
         oResults = oCmd.ExecuteReader()
 
         Dim sList As String
@@ -80,6 +82,11 @@ Public Class tools_SecurityGroupList
         oConn.Close()
 
         btnadd.Attributes("onclick") = "AddRecord('" & sProjectNameJs & "')"
+        Finally
+            If oResults IsNot Nothing Then oResults.Close()
+            If oCmd IsNot Nothing Then oCmd.Dispose()
+            oConn.Dispose()
+        End Try
     End Sub
 
     Public Sub DeleteGroup(ByVal sProjectName As String, ByVal sProjectPath As String, ByVal sSecurityGroup As String)
@@ -90,6 +97,7 @@ Public Class tools_SecurityGroupList
         End If
 
         Dim oConn As New SqlCeConnection("Data Source = " & sProjectPath & "data\project.sdf")
+        Try
         oConn.Open()
 
         Dim sSQL As String
@@ -101,6 +109,9 @@ Public Class tools_SecurityGroupList
 
         RecordAction(sProjectName, oConn, "", "Delete Security Group", "Deleted Security Group '" & sSecurityGroup & "'", Session, Request)
         oConn.Close()
+        Finally
+            oConn.Dispose()
+        End Try
 
     End Sub
 
