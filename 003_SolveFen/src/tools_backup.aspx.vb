@@ -49,9 +49,12 @@ Public Class tools_backup
 
 
         SqlceConnection = New System.Data.SqlServerCe.SqlCeConnection("Data Source = " & projectpath & "data\project.sdf")
-        SqlceConnection.Open()
-        RecordAction(projectname, SqlceConnection, "", "Create Backup", "Backed up project", Session, Request)
-        SqlceConnection.Close()
+        Try
+            SqlceConnection.Open()
+            RecordAction(projectname, SqlceConnection, "", "Create Backup", "Backed up project", Session, Request)
+        Finally
+            SqlceConnection.Close()
+        End Try
     End Sub
 
     Private Function IsWithinFolder(ByVal basePath As String, ByVal targetPath As String) As Boolean
