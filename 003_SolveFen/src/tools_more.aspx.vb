@@ -88,6 +88,7 @@ Partial Public Class tools_more
         End If
         Dim connstring As String = "Data Source = " & projectpath & "data\project.sdf"
         Dim conn As New SqlServerCe.SqlCeConnection(connstring)
+        Try
         conn.Open()
 
         Dim sql As String = "UPDATE [_HelpPages] SET [_HelpPages].views = 0 WHERE [views]>0"
@@ -99,7 +100,9 @@ Partial Public Class tools_more
 
         tblMoreTools.Style("display") = "none"
         _Vars.RecordAction(projectname, conn, "", "Reset Page Views", "Reset Page Views", Session, Request)
+        Finally
         conn.Close()
+        End Try
     End Sub
 
     Protected Sub btnSetDefaultFontSize_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSetDefaultFontSize.Click
@@ -146,7 +149,9 @@ Partial Public Class tools_more
             fontsize = GetFontSize(s)
 
             If IsNumeric(fontsize) Then
-                OldStyles = Replace(styles, "font-size: " & fontsize & "pt", "font-size: " & txtDefaultFontSize.Value & "pt", , , CompareMethod.Text)
+                temp = InStr(styles, "font-size:", CompareMethod.Text)
+                Dim r2 As Integer = InStr(temp, styles, ";")
+                OldStyles = Left(styles, temp - 1) & "font-size: " & txtDefaultFontSize.Value & "pt" & Mid(styles, r2)
                 s = Replace(s, styles, OldStyles)
             Else
                 NewStyles = Replace(styles, "{", "{ font-size: " & txtDefaultFontSize.Value & "pt; ", , , CompareMethod.Text)
@@ -173,6 +178,7 @@ Partial Public Class tools_more
         End If
         Dim connstring As String = "Data Source = " & projectpath & "data\project.sdf"
         Dim conn As New SqlServerCe.SqlCeConnection(connstring)
+        Try
         conn.Open()
 
         Dim sql As String = "UPDATE [_HelpPages] SET [ratecount]=0, [ratescore]=0 WHERE [RateCount]>0"
@@ -183,6 +189,8 @@ Partial Public Class tools_more
         spanMessage.InnerHtml = "<img style=""width:16px;height:16px"" src=""images/publish_success.gif""/>Successfully Reset Page Ratings."
 
         tblMoreTools.Style("display") = "none"
+        Finally
         conn.Close()
+        End Try
     End Sub
 End Class
