@@ -21,13 +21,16 @@ Partial Class tools_properties
         If Not Page.IsPostBack Then
 
             cn = New SqlServerCe.SqlCeConnection("Data Source = " & sFilePath & "data\project.sdf")
+            Try
             cn.Open()
 
             LoadTree(cn)
             PopulateLists()
             PopulateDatasetList(sProjectName, sFilePath, cn)
             DisplayProperties(sFilePath, sProjectName, cn)
+            Finally
             cn.Close()
+            End Try
         End If
 
     End Sub
@@ -303,11 +306,12 @@ Partial Class tools_properties
             Exit Sub
         End If
 
-        If Not IsProjectFolderName(sProjectName) Then
+        If Not IsProjectFolderName(sProjectName) OrElse _Misc.CanViewForm("manageproperties", sProjectName, Response, Session) = False Then
             Exit Sub
         End If
 
         cn = New SqlServerCe.SqlCeConnection("Data Source = " & sFilePath & "data\project.sdf")
+        Try
         cn.Open()
 
         SavePropertyValue(cn, "default skin", lstDefaultSkin.SelectedValue)
@@ -335,7 +339,9 @@ Partial Class tools_properties
         _Vars.RecordAction(sProjectName, cn, "", "Change Properties", "Change Project Properties", Session, Request)
         _Vars.GetProjProperties(sFilePath, sProjectName, Session, Application, Request, cn)
 
+        Finally
         cn.Close()
+        End Try
 
         Response.Redirect("../_engine/tools.aspx?projectname=" & sProjectName)
     End Sub
@@ -347,6 +353,7 @@ Partial Class tools_properties
         cmdCE = New SqlServerCe.SqlCeCommand(sSQL, cn)
         cmdCE.Parameters.Add("@property", SqlDbType.NVarChar).Value = PropName
         cmdCE.ExecuteNonQuery()
+        cmdCE.Dispose()
 
         cmdCE = cn.CreateCommand
         cmdCE.CommandText = "INSERT INTO [_Properties] ([property],[value]) SELECT @property, @value"
