@@ -54,7 +54,6 @@ Partial Class tools_userdetail
         Dim strProjectName As String
         Dim strProjectsPath As String
         Dim i As Integer
-        Dim strPassword As String
         Dim strUsername As String
 
         strUsername = Request.QueryString("username")
@@ -80,16 +79,7 @@ Partial Class tools_userdetail
                 txtUserName.Text = "" & oReader.Item("username")
             End If
             txtFullName.Text = "" & oReader.Item("full name")
-            strPassword = "" & oReader.Item("password")
-            If strPassword <> "" Then
-                If Left(strPassword, 1) = "#" Then
-                    strPassword = Mid(strPassword, 2)
-                    strPassword = _Misc.base64Decode(strPassword)
-                End If
-            End If
-            txtpassword.Text = strPassword
             chkAuthor.Checked = UCase("" & oReader.Item("author")) = "TRUE"
-            txtpassword.Attributes.Add("value", "" & strPassword)
 
             For i = 0 To lstSecurityGroup.Items.Count - 1
                 If UCase(lstSecurityGroup.Items(i).Text) = UCase(oReader.Item("Security Group")) Then
@@ -143,6 +133,13 @@ Partial Class tools_userdetail
 
         If Me.txtpassword.Text = "" Then
             strPassword = ""
+            If Request.QueryString("username") <> "" Then
+                sSQL = "Select [password] from [_Users] where username=@username"
+                cmd = New SqlCeCommand(sSQL, con)
+                cmd.Parameters.AddWithValue("@username", Request.QueryString("username"))
+                strPassword = "" & cmd.ExecuteScalar()
+                cmd.Dispose()
+            End If
         Else
             strPassword = "#" & _Misc.base64Encode(Me.txtpassword.Text)
         End If

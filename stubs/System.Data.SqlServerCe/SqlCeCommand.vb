@@ -24,6 +24,10 @@ Public Class SqlCeCommand
         Return Command().ExecuteNonQuery()
     End Function
 
+    Public Function ExecuteScalar() As Object
+        Return Command().ExecuteScalar()
+    End Function
+
     Public Function ExecuteReader() As SqlCeDataReader
         Return New SqlCeDataReader(Command().ExecuteReader())
     End Function
