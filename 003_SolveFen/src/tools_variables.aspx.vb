@@ -43,6 +43,7 @@ Public Class tools_variables
 
         Dim str As String
         Dim cnCE As New SqlCeConnection("Data Source = " & sProjectPath & "data\project.sdf")
+        Try
         cnCE.Open()
 
         Dim i As Integer
@@ -96,7 +97,10 @@ Public Class tools_variables
 
         btnadd.Attributes("onclick") = "AddVariable('" & System.Web.HttpUtility.JavaScriptStringEncode(sProjectName) & "')"
 
-        cnCE.Close()
+        Finally
+            cnCE.Close()
+            cnCE.Dispose()
+        End Try
 
     End Sub
 
@@ -109,20 +113,27 @@ Public Class tools_variables
         End If
 
         Dim cnCE As New SqlCeConnection("Data Source = " & sProjectPath & "data\project.sdf")
+        Try
         cnCE.Open()
 
         Dim sQuery As String
         sQuery = "Delete from [_variables] where [variable name]=@variablename"
 
         Dim queryCommand As SqlCeCommand = New SqlCeCommand(sQuery, cnCE)
-        queryCommand.Parameters.AddWithValue("@variablename", If(sVariable, ""))
-        queryCommand.ExecuteNonQuery()
-        queryCommand.Dispose()
+        Try
+            queryCommand.Parameters.AddWithValue("@variablename", If(sVariable, ""))
+            queryCommand.ExecuteNonQuery()
+        Finally
+            queryCommand.Dispose()
+        End Try
 
         ' The action is recorded on the still-open connection, so it must come before Close.
         _Vars.RecordAction(sProjectName, cnCE, "", "Delete Variable", "Deleted Variable '" & sVariable & "'", Session, Request)
 
-        cnCE.Close()
+        Finally
+            cnCE.Close()
+            cnCE.Dispose()
+        End Try
 
     End Sub
 
