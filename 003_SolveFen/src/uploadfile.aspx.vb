@@ -58,7 +58,7 @@ Public Class uploadfile
                 sScript = sScript & "parent.location.href=surl;"
             Else
                 sScript = sScript & "parent.document.getElementById(""Form1"").txtdatasetaction.value=""edit"";"
-                sScript = sScript & "parent.document.getElementById(""Form1"").txtdatasetid.value=""" & sRecordID & """;"
+                sScript = sScript & "parent.document.getElementById(""Form1"").txtdatasetid.value=""" & HttpUtility.JavaScriptStringEncode(sRecordID) & """;"
                 sScript = sScript & "parent.document.getElementById(""Form1"").submit();"
             End If
             sScript = sScript & "</Script>"
