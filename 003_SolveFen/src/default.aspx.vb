@@ -97,7 +97,7 @@ Partial Public Class _default
         Session("ManageProjectsPassword") = GetManageProjectsPassword(sEnginePath)
 
         'See if a password needs to be filled before the form loads
-        If UCase("" & Session("AppPasswordEntered")) <> UCase(Session("ManageProjectsPassword")) Then 'Display password prompt
+        If "" & Session("AppPasswordEntered") <> Session("ManageProjectsPassword") Then 'Display password prompt
             DisplayPasswordPrompt()
             Exit Sub
         End If
@@ -1208,7 +1208,7 @@ Partial Public Class _default
                 End If
             End If
 
-            If UCase(txtSigninPassword.Text) = UCase(strPassword) Then
+            If txtSigninPassword.Text = strPassword Then
                 bPasswordMatch = True
             End If
         End If
@@ -1362,7 +1362,7 @@ Partial Public Class _default
         If objTable.Read() Then
             strPassword = "" & objTable("password")
             If Left(strPassword, 1) = "#" Then strPassword = base64Decode(Mid(strPassword, 2))
-            bPasswordMatch = (UCase(txtoldpassword.Text) = UCase(strPassword))
+            bPasswordMatch = (txtoldpassword.Text = strPassword)
         End If
         objTable.Close()
         objCommand.Dispose()

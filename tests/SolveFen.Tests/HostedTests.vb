@@ -77,6 +77,7 @@ Public Class HostedTests
         Dim page = SignIn("h1wrong", "other").Html
         Assert.Contains("The username or password are not valid.", page)
         Assert.Contains("id=""divWelcome"" style=""display:none;""", page)
+        Assert.Contains("The username or password are not valid.", SignIn("h1wrong", "PW").Html) ' passwords keep their case
     End Sub
 
     <Fact>
