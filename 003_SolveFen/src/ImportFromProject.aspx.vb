@@ -29,7 +29,7 @@ Public Class ImportFromProject
                 If UCase(Left(diSub.Name, 9)) <> "TEMPLATE_" And UCase(diSub.Name) <> UCase(sThisProject) Then
                     'Only add projects that they have access to
 
-                    If (UCase(Application("AppName")) = "SOLVEFEN.COM") And (UCase(Session("hosted_account")) = UCase(GetHostedProjectemail(diSub.Name))) Then
+                    If (UCase(Application("AppName")) = "SOLVEFEN.COM") And (UCase(Session("hosted_account")) = UCase(GetHostedProjectEmail(diSub.Name))) Then
                         lstProjects.Items.Add(diSub.Name)
                     ElseIf UCase(Application("AppName")) <> "SOLVEFEN.COM" Then
                         lstProjects.Items.Add(diSub.Name)
@@ -46,7 +46,7 @@ Public Class ImportFromProject
 
     End Sub
 
-    Function GetHostedProjectemail(ByVal sProjectName As String) As String
+    Function GetHostedProjectEmail(ByVal sProjectName As String) As String
         Dim sProjectFolder As String
         sProjectFolder = GetProjectsPath(Request)
         Dim cn As New SqlCeConnection("Data Source = " & sProjectFolder & sProjectName & "\data\project.sdf")
@@ -57,9 +57,9 @@ Public Class ImportFromProject
         Dim dr As SqlCeDataReader
         dr = cmd.ExecuteReader
         If dr.Read Then
-            GetHostedProjectemail = "" & dr("value")
+            GetHostedProjectEmail = "" & dr("value")
         Else
-            GetHostedProjectemail = ""
+            GetHostedProjectEmail = ""
         End If
 
         dr.Close()
@@ -229,7 +229,7 @@ Public Class ImportFromProject
                 cmd.ExecuteNonQuery()
                 cmd.Dispose()
 
-                IMportPageImages("" & dr_Remote("HTML"))
+                ImportPageImages("" & dr_Remote("HTML"))
 
             End If
 
@@ -245,7 +245,7 @@ ExitSub:
 
     End Sub
 
-    Public Sub IMportPageImages(ByVal sPageHTML As String)
+    Public Sub ImportPageImages(ByVal sPageHTML As String)
 
         If InStr(sPageHTML, "images/", CompareMethod.Text) = 0 Then
             Exit Sub
