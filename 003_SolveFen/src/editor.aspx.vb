@@ -681,6 +681,7 @@ Public Class editor
     End Sub
 
     Protected Sub btnSave_Click(ByVal sender As Object, ByVal args As System.EventArgs) Handles btnSave.Click
+        If CanViewForm("tools", ProjName(ProjPath(Request)), Response, Session) = False Then Exit Sub
         If Request.QueryString("skin") <> "" Then
             SaveSkinRegion()
         ElseIf Request.QueryString("template") <> "" Then

@@ -302,6 +302,7 @@ Partial Public Class tools_skins
     End Function
     
     Protected Sub btnCompileSkins_Click(sender As Object, e As EventArgs) Handles btnCompileSkins.Click
+        If _Misc.CanViewForm("manageskins", Request.QueryString("projectname"), Response, Session) = False Then Exit Sub
         Dim sPhysicalApplicationPath As String, i As Integer, sSkinName As String, sPhysicalProjectPath As String, sProjectName As String
         Dim Files() As String
         Redim Files(0)
@@ -394,6 +395,7 @@ Partial Public Class tools_skins
     End Sub
     
     Protected Sub btnCopySkin1_Click(sender As Object, e As EventArgs) Handles btnCopySkin1.Click
+        If _Misc.CanViewForm("manageskins", Request.QueryString("projectname"), Response, Session) = False Then Exit Sub
         Dim sProjectName As String, sSkinName As String, sCopyTo As String, sErr As String
         sProjectName = request.querystring("projectname")
         Dim sProjectPath As String = _Misc.GetProjectsPath(Request) & sProjectName & "\"
@@ -426,6 +428,7 @@ Partial Public Class tools_skins
     End Sub
     
     Protected Sub btnDeleteSkin_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnDeleteSkin.Click
+        If _Misc.CanViewForm("manageskins", Request.QueryString("projectname"), Response, Session) = False Then Exit Sub
         Dim sProjectName As String, sSkinName As String
         sProjectName = request.querystring("projectname")
         Dim sProjectPath As String = _Misc.GetProjectsPath(Request) & sProjectName & "\"
@@ -455,6 +458,7 @@ Partial Public Class tools_skins
     End Sub
     
     Protected Sub btnRenameSkin1_Click(sender As Object, e As EventArgs) Handles btnRenameSkin1.Click
+        If _Misc.CanViewForm("manageskins", Request.QueryString("projectname"), Response, Session) = False Then Exit Sub
         Dim sProjectName As String, sCopyTo As String, sSkinName As String, sErr As String
         sProjectName = request.querystring("projectname")
         Dim sProjectPath As String = _Misc.GetProjectsPath(Request) & sProjectName & "\"

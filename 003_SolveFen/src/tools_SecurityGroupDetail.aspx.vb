@@ -547,6 +547,7 @@ Partial Class tools_SecurityGroupDetail
     End Sub
 
     Private Sub btnok_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnok.Click
+        If _Misc.CanViewForm("managesecuritygroups", Request.QueryString("projectname"), Response, Session) = False Then Exit Sub
         SaveGroup()
     End Sub
 

@@ -71,6 +71,7 @@ Public Class tools_backup
     End Function
 
     Protected Sub btnCreateBackup_ServerClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnCreateBackup.ServerClick
+        If CanViewForm("tools", Request.QueryString("projectname"), Response, Session) = False Then Exit Sub
         If UCase(Session(Request.QueryString("projectname") & "_locked")) = "TRUE" Then
             spanMessage.InnerHtml = "<img src=""../_engine/images/warning_icon.png"">" & "&nbsp;" & GetDemoMessage()
         Else

@@ -77,6 +77,7 @@ Partial Public Class tools_more
     End Function
 
     Protected Sub btnResetPageViews_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnResetPageViews.Click
+        If _Misc.CanViewForm("tools", Request.QueryString("projectname"), Response, Session) = False Then Exit Sub
         If Session.Contents.Count = 0 Then Exit Sub
         Dim projectname As String = Request.QueryString("projectname")
         Dim projectspath As String = _Misc.GetProjectsPath(Request)
@@ -106,6 +107,7 @@ Partial Public Class tools_more
     End Sub
 
     Protected Sub btnSetDefaultFontSize_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSetDefaultFontSize.Click
+        If _Misc.CanViewForm("tools", Request.QueryString("projectname"), Response, Session) = False Then Exit Sub
         Dim s As String
         Dim temp As Integer
 
@@ -167,6 +169,7 @@ Partial Public Class tools_more
     End Sub
 
     Protected Sub btnResetRatings_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnResetRatings.Click
+        If _Misc.CanViewForm("tools", Request.QueryString("projectname"), Response, Session) = False Then Exit Sub
         If Session.Contents.Count = 0 Then Exit Sub
         Dim projectname As String = Request.QueryString("projectname")
         Dim projectspath As String = _Misc.GetProjectsPath(Request)

@@ -234,6 +234,7 @@ Partial Class tools_userdetail
     End Sub
 
     Protected Sub btnok_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnok.Click
+        If CanViewForm("manageusers", Request.QueryString("projectname"), Response, Session) = False Then Exit Sub
         SaveUser()
     End Sub
 
