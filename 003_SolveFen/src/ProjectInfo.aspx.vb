@@ -103,7 +103,7 @@ Partial Public Class ProjectInfo
         projectPath = projectsPath & projectname & "\"
         Dim script As String
 
-        If IO.File.Exists(projectPath & "data\project.sdf") Then
+        If UCase(Session("hosted_account")) = "ADMIN" And IO.File.Exists(projectPath & "data\project.sdf") Then
             Dim sql As String
             Dim accountName As String
             Dim oConnection As SqlCeConnection
