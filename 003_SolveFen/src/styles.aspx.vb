@@ -114,11 +114,6 @@ Public Class tools_Styles
     End Sub
     Public Sub Save()
 
-        ' With no session data there is no lock flag to check, so nothing is written.
-        If Session.Contents.Count = 0 Then
-            Exit Sub
-        End If
-
         ' Only users allowed to manage styles may write stylesheets.
         If Not bCanManageStyles Then
             Exit Sub

@@ -78,7 +78,6 @@ Partial Public Class tools_more
 
     Protected Sub btnResetPageViews_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnResetPageViews.Click
         If _Misc.CanViewForm("tools", Request.QueryString("projectname"), Response, Session) = False Then Exit Sub
-        If Session.Contents.Count = 0 Then Exit Sub
         Dim projectname As String = Request.QueryString("projectname")
         Dim projectspath As String = _Misc.GetProjectsPath(Request)
         Dim projectpath As String = projectspath & projectname & "\"
@@ -170,7 +169,6 @@ Partial Public Class tools_more
 
     Protected Sub btnResetRatings_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnResetRatings.Click
         If _Misc.CanViewForm("tools", Request.QueryString("projectname"), Response, Session) = False Then Exit Sub
-        If Session.Contents.Count = 0 Then Exit Sub
         Dim projectname As String = Request.QueryString("projectname")
         Dim projectspath As String = _Misc.GetProjectsPath(Request)
         Dim projectpath As String = projectspath & projectname & "\"
