@@ -14,6 +14,7 @@ Partial Public Class InsertPageObject
 
         Dim sProjectPath As String
         sProjectPath = sProjectsPath & sProjectName & "\"
+        If Not _Page.IsInsideFolder(sProjectsPath, sProjectsPath & sProjectName) Then Exit Sub
 
         Dim SQL As SqlCeConnection
         SQL = New SqlCeConnection("Data Source = " & sProjectPath & "data\project.sdf")

@@ -101,6 +101,7 @@ Partial Public Class ProjectInfo
         Dim projectsPath = _Misc.GetProjectsPath(Request)
         projectname = Request.QueryString("projectname")
         projectPath = projectsPath & projectname & "\"
+        If Not _Page.IsInsideFolder(projectsPath, projectsPath & projectname) Then Exit Sub
         Dim script As String
 
         If UCase(Session("hosted_account")) = "ADMIN" And IO.File.Exists(projectPath & "data\project.sdf") Then

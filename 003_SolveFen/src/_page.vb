@@ -411,7 +411,7 @@ fini:
         End If
     End Sub
 
-    Private Function IsInsideFolder(ByVal sBase As String, ByVal sPath As String) As Boolean
+    Public Function IsInsideFolder(ByVal sBase As String, ByVal sPath As String) As Boolean
         Dim sFullBase As String = Path.GetFullPath(If(String.IsNullOrEmpty(sBase), ".", sBase))
         If Not sFullBase.EndsWith(Path.DirectorySeparatorChar.ToString()) Then sFullBase = sFullBase & Path.DirectorySeparatorChar
         Return Path.GetFullPath(sPath).StartsWith(sFullBase, StringComparison.OrdinalIgnoreCase)

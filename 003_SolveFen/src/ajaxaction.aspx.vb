@@ -181,7 +181,7 @@ Public Sub DeletePublishFolder()
     Dim sFolderName As String = Request.Form("foldername")
     If sFolderName = "" Then Exit Sub
     Dim sFullPath = sProjectsPath & sProjectName & "\" & sFolderName
-    If Not IsInsideFolder(sProjectsPath & sProjectName & "\", sFullPath) Then Exit Sub
+    If Not IsInsideFolder(sProjectsPath, sProjectsPath & sProjectName) Or Not IsInsideFolder(sProjectsPath & sProjectName & "\", sFullPath) Then Exit Sub
     If Directory.Exists(sFullPath) Then
         Directory.Delete(sFullPath, True)
     End If
@@ -929,7 +929,7 @@ Sub RenameTable()
 
     cn.Close()
 
-    If Directory.Exists(sProjectFolder & "data\attachments\" & sDatasetTable) = True Then
+    If Directory.Exists(sProjectFolder & "data\attachments\" & sDatasetTable) = True And IsInsideFolder(sProjectFolder & "data\attachments\", sProjectFolder & "data\attachments\" & sDatasetTable) And IsInsideFolder(sProjectFolder & "data\attachments\", sProjectFolder & "data\attachments\" & sNewTableName) Then
         Directory.Move(sProjectFolder & "data\attachments\" & sDatasetTable, sProjectFolder & "data\attachments\" & sNewTableName)
     End If
 
@@ -972,7 +972,7 @@ Sub DeleteTable()
     cn.Close()
 
     'Delete the attachment folder since it is no longer needed
-    If Directory.Exists(sProjectFolder & "data\attachments\" & sDatasetTable) = True Then
+    If Directory.Exists(sProjectFolder & "data\attachments\" & sDatasetTable) = True And IsInsideFolder(sProjectFolder & "data\attachments\", sProjectFolder & "data\attachments\" & sDatasetTable) Then
         Directory.Delete(sProjectFolder & "data\attachments\" & sDatasetTable, True)
     End If
 End Sub

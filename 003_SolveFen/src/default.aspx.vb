@@ -760,7 +760,7 @@ Partial Public Class _default
         Dim sEnginePath As String = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         Dim sRootPath As String = Microsoft.VisualBasic.Left(sEnginePath, Len(sEnginePath) - Len("_engine\"))
 
-        Dim sProjectArchive As String = e.File.FileName
+        Dim sProjectArchive As String = e.File.GetName()
 
         If UCase(Microsoft.VisualBasic.Right(sProjectArchive, 8)) <> ".DHC.ZIP" Then
 

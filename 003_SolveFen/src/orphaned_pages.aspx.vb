@@ -24,6 +24,7 @@ Public Class Orphaned_Pages
 
         Dim ApplicationPath As String = Request.PhysicalApplicationPath
         Dim ProjectPath As String = ApplicationPath & sProjectName & "\"
+        If Not _Page.IsInsideFolder(ApplicationPath, ApplicationPath & sProjectName) Then Exit Sub
 
         Dim cn As SqlCeConnection = New SqlCeConnection("Data Source = " & ProjectPath & "data\project.sdf")
         Dim cmd As SqlCeCommand
@@ -88,6 +89,7 @@ Public Class Orphaned_Pages
         Dim sProjectName As String = Request.QueryString("projectname")
         Dim ApplicationPath As String = Request.PhysicalApplicationPath
         Dim ProjectPath As String = ApplicationPath & sProjectName & "\"
+        If Not _Page.IsInsideFolder(ApplicationPath, ApplicationPath & sProjectName) Then Exit Sub
 
 
         Dim cn As SqlCeConnection = New SqlCeConnection("Data Source = " & ProjectPath & "data\project.sdf")

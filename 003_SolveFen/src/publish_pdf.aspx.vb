@@ -17,6 +17,7 @@ Public Class publish_pdf
 
         sProjectName = Request.QueryString("projectname")
         sProjectsPath = _Misc.GetProjectsPath(Request) & sProjectName & "\"
+        If Not _Page.IsInsideFolder(_Misc.GetProjectsPath(Request), _Misc.GetProjectsPath(Request) & sProjectName) Then Exit Sub
 
         'Reload session if it has timed-out
         If Session.Contents.Count < 5 Then

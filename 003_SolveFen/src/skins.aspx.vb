@@ -75,6 +75,7 @@ Partial Public Class tools_skins
     
     Sub DeleteSkin(sProjectName As String,sProjectPath As String, sSkinName As String)
         Dim cn As SqlCeConnection, objDirectory As DirectoryInfo, objFile As FileInfo
+        If Not IsInsideFolder(sProjectPath, _Misc.GetProjectsPath(Request)) Then Exit Sub
         
         'If this is the demo version, display demo message        
         If UCase(Session(sProjectName & "_locked")) = "TRUE" Then Response.Write("<img src=""../_engine/images/warning_icon.png"">&nbsp;" & _Misc.GetDemoMessage() ) : exit sub
@@ -103,6 +104,7 @@ Partial Public Class tools_skins
     Sub CopySkin(sProjectName As String, sProjectPath As String, sSkinName As String, sCopyTo As String)
         Dim sMsg As String , cn As SQLceConnection , sTemplate As String, sr As StreamReader, sw As StreamWriter
         Dim objDirectory As DirectoryInfo, objFile As FileInfo
+        If Not IsInsideFolder(sProjectPath, _Misc.GetProjectsPath(Request)) Then Exit Sub
         
          'If this is the demo version, display demo message        
         If UCase(Session(sProjectName & "_locked")) = "TRUE" Then Response.Write("<img src=""../_engine/images/warning_icon.png"">&nbsp;" & _Misc.GetDemoMessage() ) : exit sub
@@ -141,6 +143,7 @@ Partial Public Class tools_skins
     Sub RenameSkin(sProjectName As String,sProjectPath As String, sSkinName As String, sRenameTo As String)
         Dim sMsg As String, sTemplate As String, sErr As String, sr As StreamReader, sw As StreamWriter
         Dim objDirectory As DirectoryInfo, objFile As FileInfo, cn As SQLceConnection
+        If Not IsInsideFolder(sProjectPath, _Misc.GetProjectsPath(Request)) Then Exit Sub
         
         
          'If this is the demo version, display demo message        
@@ -310,6 +313,7 @@ Partial Public Class tools_skins
         sProjectName = Request.QueryString("projectname")
         Dim sPhysicalProjectsPath = String.Concat(_Misc.GetProjectsPath(Request))
         sPhysicalProjectPath = String.Concat(sPhysicalProjectsPath, sProjectName, "\")
+        If Not IsInsideFolder(sPhysicalProjectPath, sPhysicalProjectsPath) Then Exit Sub
         
         'create skinlist file in projecs folder
         Dim sw As StreamWriter
