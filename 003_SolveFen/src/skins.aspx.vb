@@ -21,8 +21,8 @@ Partial Public Class tools_skins
         Dim sProjectPath As String = _Misc.GetProjectsPath(Request) & sProjectName & "\"
         
         'Check Permission
-        If UCase(Request.QueryString("action"))="" Then
-            If _Misc.CanViewForm("manageskins", sProjectName, Response, Session) = False Then tblwrapper.Style("display") = "none" : Exit Sub
+        If UCase(Request.QueryString("action"))<>"SHOWSKINCOLLECTION" Then
+            If _Misc.CanViewForm("manageskins", sProjectName, Response, Session) = False OrElse Not IsInsideFolder(sProjectPath, _Misc.GetProjectsPath(Request)) Then tblwrapper.Style("display") = "none" : Exit Sub
         End If
                 
         If Page.IsPostBack = False And UCase(Request.QueryString("action"))="DOWNLOADSKIN" then  

@@ -106,6 +106,10 @@ Public Class ToolsPagesTests
         site.Sql("_engine/config/Application.sdf", "INSERT INTO _ApplicationProperties VALUES ('Skin Collection URL', '" & site.Url("I17bCollection/") & "')")
         Try
             Dim other = site.AdminBrowser("I17bDownload")
+            Dim reader = site.EvaluatingBrowser()
+            reader.Get("I17bDownload/default.aspx?username=public")
+            Assert.Contains("You do not have permission", reader.Get("_engine/tools_skins.aspx?projectname=I17bDownload&action=downloadskin&skin=teal"))
+            Assert.False(File.Exists(site.FilePath("I17bDownload/skin_teal.htm")))
             other.Get("_engine/default.aspx") ' the manage page reads the application properties
             Assert.Contains("downloadskin('I17bDownload','teal','true'", other.Get("_engine/tools_skins.aspx?projectname=I17bDownload&action=showskincollection"))
             Assert.Contains("parent.window.location.href=""../I17bDownload/default.aspx""",
