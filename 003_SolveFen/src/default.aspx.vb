@@ -78,6 +78,11 @@ Partial Public Class _default
                 Exit Sub
             End If
 
+            'The form's password guards each post as it does the first load: without it, the page reloads to its prompt
+            If "" & Session("AppPasswordEntered") <> GetManageProjectsPassword(GetProjectsPath(Request) & "_engine\") And Request.Form(btnPasswordOK.UniqueID) Is Nothing Then
+                Response.Redirect(Request.RawUrl)
+            End If
+
             divMessage.InnerHtml = ""
             divLoadMsg.InnerHtml = ""
             spanSubscribeMsg.InnerHtml = ""

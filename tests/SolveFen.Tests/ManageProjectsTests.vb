@@ -100,9 +100,12 @@ Public Class ManageProjectsTests
     Public Sub M8_APasswordGuardsTheFormUntilItIsEnteredAndCanBeRemoved()
         AddProject("I11Guarded", Now)
         Try
+            Dim early = OpenTab()
             Dim owner = site.EvaluatingBrowser()
             owner.Get("_engine/default.aspx")
             Assert.Contains("Remove Form Password", owner.Post("txtAssignPassword=I11pass", "txtAssignPassword_confirm=I11pass", "btnAssignPassword=Assign Password"))
+            early.Post(SelectRow(early.Html, "I11Guarded"), "btnDeleteProject=Delete") ' a page opened before the password was set
+            Assert.True(Directory.Exists(site.FilePath("I11Guarded")))
             Dim visitor = site.EvaluatingBrowser()
             Assert.DoesNotContain(">I11Guarded<", visitor.Get("_engine/default.aspx"))
             Assert.Contains("id=""divPasswordPromptHTML"" style=""display:;""", visitor.Html)
