@@ -26,9 +26,10 @@ Public Class tools_SecurityGroupList
         End If
 
         '------------------------------------------------------------------
-        ' Do we have a group to delete?
+        ' Do we have a group to delete? Only the list's own delete link carries the session's token
         '------------------------------------------------------------------
-        If Request.QueryString("deleterecord") <> "" Then
+        If Session("deletetoken") = "" Then Session("deletetoken") = Guid.NewGuid().ToString()
+        If Request.QueryString("deleterecord") <> "" And Request.QueryString("token") = Session("deletetoken") Then
             DeleteGroup(sProjectName, sProjectPath, Request.QueryString("deleterecord"))
         End If
 
@@ -64,7 +65,7 @@ Public Class tools_SecurityGroupList
             sList = sList & "<a href=""#"" onclick=""CopyRecord('" & sKeyJs & "','" & sProjectNameJs & "');return false;"">"
             sList = sList & "<img src=""images/copy.gif"" border=""0"" alt=""Copy this Security Group"" />"
             sList = sList & "</a>"
-            sList = sList & "<a href=""#"" onclick=""DeleteRecord('" & sKeyJs & "','" & sProjectNameJs & "');return false;"">"
+            sList = sList & "<a href=""#"" onclick=""DeleteRecord('" & sKeyJs & "','" & sProjectNameJs & "','" & Session("deletetoken") & "');return false;"">"
             sList = sList & "<img src=""images/delete.gif"" border=""0"" alt=""Delete this Security Group"" />"
             sList = sList & "</a>"
             sList = sList & "</td>"

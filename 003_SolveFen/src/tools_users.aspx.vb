@@ -1,7 +1,7 @@
 Imports System.Data.SqlServerCe
 ''' <summary>
 ''' Lists the users of the project named in the query string and, when a deleterecord value is also
-''' given, deletes that user before the list is built.
+''' given with the list's token, deletes that user before the list is built.
 ''' </summary>
 Public Class tools_users
     Inherits System.Web.UI.Page
@@ -20,8 +20,9 @@ Public Class tools_users
         Else
 
             ' The deletion runs before the list is read, so the list shown no longer contains the
-            ' deleted user.
-            If Request.QueryString("deleterecord") <> "" Then
+            ' deleted user. Only the list's own delete link carries the session's token.
+            If Session("deletetoken") = "" Then Session("deletetoken") = Guid.NewGuid().ToString()
+            If Request.QueryString("deleterecord") <> "" And Request.QueryString("token") = Session("deletetoken") Then
                 DeleteUser(sProjectName, sProjectPath, Request.QueryString("deleterecord"))
             End If
             DisplayUsers(sProjectName, sProjectPath)
@@ -96,7 +97,7 @@ Public Class tools_users
             sUserHtml = Server.HtmlEncode(sUsername)
 
             If complexList = True Then
-                str = str & "<a href=""#"" onclick=""DeleteRecord('" & sUserJs & "','" & sProjectJs & "');return false;""><span style=""color:red;font-weidht:bold"">X</span></a>&nbsp;&nbsp;"
+                str = str & "<a href=""#"" onclick=""DeleteRecord('" & sUserJs & "','" & sProjectJs & "','" & Session("deletetoken") & "');return false;""><span style=""color:red;font-weidht:bold"">X</span></a>&nbsp;&nbsp;"
                 str = str & "<a class=""no_underline"" href=""tools_userdetail.aspx?username=" & sUserUrl & "&amp;projectname=" & sProjectUrl & """>" & sUserHtml & "&nbsp;&nbsp;&nbsp;(" & Server.HtmlEncode(sFullName) & ", " & Server.HtmlEncode(sSecurityGroup) & ")</a>"
                 If bAuthor = True Then
                     str = str & ", Author"
@@ -114,7 +115,7 @@ Public Class tools_users
 
                 '' -------- DELETE button
                 str = str & "<td style=""width:24px;border-bottom:1px solid #DDDDDD"">"
-                str = str & "<a href=""#"" onclick=""DeleteRecord('" & sUserJs & "','" & sProjectJs & "');return false;"">"
+                str = str & "<a href=""#"" onclick=""DeleteRecord('" & sUserJs & "','" & sProjectJs & "','" & Session("deletetoken") & "');return false;"">"
                 str = str & "<img src=""images/delete.gif"" border=""0"" style=""width:16px;height:16px"" alt=""Delete this User"" title=""Delete this User"" />"
                 str = str & "</a>"
                 str = str & "</td>"

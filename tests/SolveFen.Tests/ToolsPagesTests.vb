@@ -47,7 +47,10 @@ Public Class ToolsPagesTests
         browser.Get("_engine/tools_SecurityGroupDetail.aspx?securitygroup=Readers&projectname=I17bGroupEdit")
         browser.Post("chktools=on", "lstdefaultskin=[default]", "btnok=OK")
         Assert.Equal("[default]|True|False", Db("I17bGroupEdit", "SELECT defaultskin, tools, publish FROM _SecurityGroups WHERE [security group] = 'Readers'"))
-        Assert.DoesNotContain(">Readers</a>", browser.Get("_engine/tools_SecurityGrouplist.aspx?projectname=I17bGroupEdit&deleterecord=Readers"))
+        Dim list = browser.Get("_engine/tools_SecurityGrouplist.aspx?projectname=I17bGroupEdit&deleterecord=Readers")
+        Assert.Contains(">Readers</a>", list) ' an address without the list's token deletes nothing
+        Dim token = Regex.Match(list, "DeleteRecord\('Readers','I17bGroupEdit','([^']+)'").Groups(1).Value
+        Assert.DoesNotContain(">Readers</a>", browser.Get("_engine/tools_SecurityGrouplist.aspx?projectname=I17bGroupEdit&deleterecord=Readers&token=" & token))
         Assert.Equal("0", Db("I17bGroupEdit", "SELECT count(*) FROM _SecurityGroups WHERE [security group] = 'Readers'"))
     End Sub
 

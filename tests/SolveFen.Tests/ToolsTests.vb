@@ -130,7 +130,8 @@ Public Class ToolsTests
         browser.Post("btnok=OK", "txtUserName=reader2", "txtFullName=Reader Two", "txtpassword=pw3", "lstSecurityGroup=Public")
         Assert.Equal("reader1|Reader One|Public|False" & vbLf & "reader2|Reader Two|Public|False",
                      site.Sql(Db, "SELECT username, [full name], [security group], author FROM _Users WHERE username LIKE 'reader%' ORDER BY username"))
-        browser.Get("_engine/tools_users.aspx?deleterecord=reader2&projectname=I17Users")
+        Dim token = Regex.Match(browser.Get("_engine/tools_users.aspx?projectname=I17Users"), "DeleteRecord\('reader2','I17Users','([^']+)'").Groups(1).Value
+        browser.Get("_engine/tools_users.aspx?deleterecord=reader2&projectname=I17Users&token=" & token)
         Assert.Equal("", site.Sql(Db, "SELECT username FROM _Users WHERE username = 'reader2'"))
         Assert.Contains("Reader One", site.EvaluatingBrowser().Get("I17Users/default.aspx?username=reader1&password=pw2"))
         Assert.DoesNotContain("Reader One", site.EvaluatingBrowser().Get("I17Users/default.aspx?username=reader1&password=pw1"))

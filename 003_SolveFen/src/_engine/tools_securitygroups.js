@@ -6,7 +6,7 @@ function AddRecord(project) {
 function CopyRecord(group, project) {
     location.href = 'tools_SecurityGroupDetail.aspx?action=COPY&securitygroup=' + encodeURIComponent(group) + '&projectname=' + encodeURIComponent(project);
 }
-function DeleteRecord(group, project) {
+function DeleteRecord(group, project, token) {
     if (confirm("Delete the security group '" + group + "'?"))
-        location.href = 'tools_SecurityGrouplist.aspx?deleterecord=' + encodeURIComponent(group) + '&projectname=' + encodeURIComponent(project);
+        location.href = 'tools_SecurityGrouplist.aspx?deleterecord=' + encodeURIComponent(group) + '&projectname=' + encodeURIComponent(project) + '&token=' + encodeURIComponent(token);
 }

@@ -6,9 +6,9 @@ function AddRecord(project) {
 function CopyRecord(username, project) {
     location.href = 'tools_userdetail.aspx?action=COPY&username=' + encodeURIComponent(username) + '&projectname=' + encodeURIComponent(project);
 }
-function DeleteRecord(username, project) {
+function DeleteRecord(username, project, token) {
     if (confirm("Delete the user '" + username + "'?"))
-        location.href = 'tools_users.aspx?deleterecord=' + encodeURIComponent(username) + '&projectname=' + encodeURIComponent(project);
+        location.href = 'tools_users.aspx?deleterecord=' + encodeURIComponent(username) + '&projectname=' + encodeURIComponent(project) + '&token=' + encodeURIComponent(token);
 }
 function SortUsers(field) {
     location.href = 'tools_users.aspx?sort=' + field + '&projectname=' + encodeURIComponent(new URLSearchParams(location.search).get('projectname') || '');
