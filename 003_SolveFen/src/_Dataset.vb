@@ -940,7 +940,7 @@ errHandler:
         MyReader = cmdCommand.ExecuteReader()
 
         If MyReader.Read = True Then
-            sHTML = _Page.SetTagAttribute(sHTML, "input", "password", "value", MyReader("password"))
+            sHTML = _Page.SetTagAttribute(sHTML, "input", "password", "value", "")
             sHTML = _Page.SetTagAttribute(sHTML, "input", "full name", "value", MyReader("full name"))
             sHTML = _Page.SetTagAttribute(sHTML, "input", "security group", "value", MyReader("security group"))
             sHTML = SelectListItem(sHTML, "security group", MyReader("security group"))
@@ -1401,15 +1401,15 @@ errHandler:
             cmdCommand.ExecuteNonQuery()
             cmdCommand.Dispose()
         Else
-            'update user
+            'update user; a blank password keeps the stored one
             sSQL = "UPDATE [_users] SET "
             sSQL = sSQL & "[full name] = @fullname, "
-            sSQL = sSQL & "[password] = @password, "
+            If "" & request.Form("password") <> "" Then sSQL = sSQL & "[password] = @password, "
             sSQL = sSQL & "[security group] = @securitygroup "
             sSQL = sSQL & "WHERE [username] = @username"
             cmdCommand = New SqlCeCommand(sSQL, cn)
             cmdCommand.Parameters.AddWithValue("@fullname", "" & request.Form("full name"))
-            cmdCommand.Parameters.AddWithValue("@password", "" & request.Form("password"))
+            If "" & request.Form("password") <> "" Then cmdCommand.Parameters.AddWithValue("@password", "" & request.Form("password"))
             cmdCommand.Parameters.AddWithValue("@securitygroup", "" & request.Form("security group"))
             cmdCommand.Parameters.AddWithValue("@username", "" & request.Form("username"))
             cmdCommand.ExecuteNonQuery()

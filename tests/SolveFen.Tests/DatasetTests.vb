@@ -119,7 +119,11 @@ Public Class DatasetTests
         Record(browser, "save", "", "username=ann", "full name=Ann Smith", "password=pw", "security group=Admin")
         Assert.Equal("Ann Smith|pw|Admin", site.Sql(sdf, "SELECT [full name] || '|' || password || '|' || [security group] FROM _Users WHERE username = 'ann'"))
         Dim id = site.Sql(sdf, "SELECT id FROM manage_users WHERE username = 'ann'")
-        Assert.Contains("value=""Ann Smith""", Record(browser, "edit", id))
+        Dim form = Record(browser, "edit", id)
+        Assert.Contains("value=""Ann Smith""", form)
+        Assert.DoesNotContain("value=""pw""", form) ' the stored password stays out of the page
+        Record(browser, "save", id, "username=ann", "full name=Ann Smith", "password=", "security group=Admin")
+        Assert.Equal("pw", site.Sql(sdf, "SELECT password FROM _Users WHERE username = 'ann'")) ' a blank password keeps it
         Record(browser, "delete", id)
         Assert.Equal("0", site.Sql(sdf, "SELECT count(*) FROM _Users WHERE username = 'ann'"))
     End Sub
