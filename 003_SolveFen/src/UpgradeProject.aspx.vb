@@ -9,7 +9,7 @@ Partial Public Class UpgradeProject
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
-        lblUpgradeProject.Text = "Upgrade Project: " & Request.QueryString("projectname")
+        lblUpgradeProject.Text = "Upgrade Project: " & Server.HtmlEncode(Request.QueryString("projectname"))
 
         'prepare path for the "/_engine/" folder
         Dim sFolder As String = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)

@@ -614,15 +614,15 @@ Public Sub GetDatasourceList()
         Else
             If UCase(sDatasetName) = UCase(sCurrentDataSource) Then
                 bDetected = True
-                sOutput += "<option selected=""selected"">" & sDatasetName & "</option>"
+                sOutput += "<option selected=""selected"">" & HttpUtility.HtmlEncode(sDatasetName) & "</option>"
             Else
-                sOutput += "<option>" & sDatasetName & "</option>"
+                sOutput += "<option>" & HttpUtility.HtmlEncode(sDatasetName) & "</option>"
             End If
         End If
     End While
 
     If bDetected = False Then
-        sOutput += "<option selected=""selected"">" & sCurrentDataSource & "</option>"
+        sOutput += "<option selected=""selected"">" & HttpUtility.HtmlEncode(sCurrentDataSource) & "</option>"
     End If
 
     cn.Close()

@@ -23,14 +23,14 @@ Public Class editor
 
         If Session.Contents.Count = 0 Then
 
-            sQuery = "?pageid=" & Request.QueryString("pageid")
-            sQuery = sQuery & "&skin=" & Request.QueryString("skin")
-            sQuery = sQuery & "&skinregion=" & Request.QueryString("skinregion")
-            sQuery = sQuery & "&template=" & Request.QueryString("template")
-            sQuery = sQuery & "&variable=" & Request.QueryString("variable")
+            sQuery = "?pageid=" & HttpUtility.UrlEncode(Request.QueryString("pageid"))
+            sQuery = sQuery & "&skin=" & HttpUtility.UrlEncode(Request.QueryString("skin"))
+            sQuery = sQuery & "&skinregion=" & HttpUtility.UrlEncode(Request.QueryString("skinregion"))
+            sQuery = sQuery & "&template=" & HttpUtility.UrlEncode(Request.QueryString("template"))
+            sQuery = sQuery & "&variable=" & HttpUtility.UrlEncode(Request.QueryString("variable"))
 
             sScript = "<SCRIPT type='text/javascript'>"
-            sScript = sScript & "ReloadSessionandPage(""" & sProjectName & """, ""editor.aspx" & sQuery & """);"
+            sScript = sScript & "ReloadSessionandPage(""" & HttpUtility.JavaScriptStringEncode(sProjectName) & """, ""editor.aspx" & sQuery & """);"
             sScript = sScript & "</Script>"
             ClientScript.RegisterStartupScript(GetType(System.String), "ServerGenCode", sScript)
 

@@ -240,10 +240,11 @@ Partial Public Class tools_skins
         
         'create a link for each skin in the list
         For i = 1 To ubound(files)
+            Dim sSkinHtml As String = HttpUtility.HtmlEncode(Files(i)), sSkinUrl As String = HttpUtility.HtmlEncode(Uri.EscapeDataString(Files(i))), sSkinJs As String = HttpUtility.HtmlEncode(HttpUtility.JavaScriptStringEncode(Files(i)))
             if sProjectName="" then
-                sWebPageCode = sWebPageCode & "<div style=""float:left;padding-right:10px;padding-top:10px;"">" & Files(i) & "<br/><img src=""" & strSkinCollectionURL & "images_" & Files(i) & "/screenshot_preview.gif"" style=""cursor:pointer"" alt=""Click to view this skin fullscreen"" onclick=""window.open('" & strSkinCollectionURL & "default.aspx?skin=" & Files(i) & "','_blank')""/></div>"
+                sWebPageCode = sWebPageCode & "<div style=""float:left;padding-right:10px;padding-top:10px;"">" & sSkinHtml & "<br/><img src=""" & strSkinCollectionURL & "images_" & sSkinUrl & "/screenshot_preview.gif"" style=""cursor:pointer"" alt=""Click to view this skin fullscreen"" onclick=""window.open('" & strSkinCollectionURL & "default.aspx?skin=" & sSkinUrl & "','_blank')""/></div>"
             else
-                sWebPageCode = sWebPageCode & "<div style=""float:left;padding-right:10px;padding-top:10px;"">" & Files(i) & "<br/><img src=""" & strSkinCollectionURL & "images_" & Files(i) & "/screenshot_preview.gif"" style=""cursor:pointer"" alt=""Click to download this skin"" onclick=""downloadskin('" & sProjectName & "','" & Files(i) & "','" & s & "','" & strSkinCollectionURL & "')""/></div>"
+                sWebPageCode = sWebPageCode & "<div style=""float:left;padding-right:10px;padding-top:10px;"">" & sSkinHtml & "<br/><img src=""" & strSkinCollectionURL & "images_" & sSkinUrl & "/screenshot_preview.gif"" style=""cursor:pointer"" alt=""Click to download this skin"" onclick=""downloadskin('" & HttpUtility.HtmlEncode(HttpUtility.JavaScriptStringEncode(sProjectName)) & "','" & sSkinJs & "','" & s & "','" & strSkinCollectionURL & "')""/></div>"
             End if
         Next
         

@@ -37,6 +37,7 @@ Public Class DatasetTests
         Dim browser = Admin("i16design")
         Dim sdf = "i16design/data/project.sdf"
         Assert.Contains("<option selected=""selected"">pets</option>", browser.Ajax("action=GETDATASOURCELIST", "projectname=i16design", "datasource=pets"))
+        Assert.Contains("<option selected=""selected"">SELECT * FROM pets WHERE id &lt; 3</option>", browser.Ajax("action=GETDATASOURCELIST", "projectname=i16design", "datasource=SELECT * FROM pets WHERE id < 3"))
         Dim fields = browser.Ajax("action=GETFIELDLIST", "projectname=i16design", "datasource=pets", "type=DETAIL")
         Assert.Contains("InsertExistingField('name','NVARCHAR','DETAIL')", fields)
         Assert.Contains("InsertExistingField('notes','NTEXT','DETAIL')", fields)

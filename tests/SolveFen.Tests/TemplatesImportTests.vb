@@ -148,6 +148,7 @@ Public Class TemplatesImportTests
         File.WriteAllText(site.FilePath("I15Old/data/SolveFen2012.txt"), "")
         File.WriteAllText(site.FilePath("I15Old/data/project.dat"), "an Access database")
         Dim browser = site.EvaluatingBrowser()
+        Assert.Contains("Upgrade Project: R&amp;D", browser.Get("_engine/UpgradeProject.aspx?projectname=R%26D"))
         Assert.Contains("Upgrade Project: I15Old", browser.Get("_engine/UpgradeProject.aspx?projectname=I15Old"))
         Assert.Matches("<td id=""tdUpgradeDesc""><img src='images/error.png'/>btnUpgrade_Click:.+\(\d+\)<br/></td>", browser.Post("btnUpgrade=Upgrade"))
         Assert.Equal({"SolveFen2012.txt", "project.dat"}, Directory.GetFiles(site.FilePath("I15Old/data")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f, StringComparer.Ordinal))
