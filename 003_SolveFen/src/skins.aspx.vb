@@ -240,7 +240,7 @@ Partial Public Class tools_skins
         
         'create a link for each skin in the list
         For i = 1 To ubound(files)
-            Dim sSkinHtml As String = HttpUtility.HtmlEncode(Files(i)), sSkinUrl As String = HttpUtility.HtmlEncode(Uri.EscapeDataString(Files(i))), sSkinJs As String = HttpUtility.HtmlEncode(HttpUtility.JavaScriptStringEncode(Files(i)))
+            Dim sSkinHtml As String = HttpUtility.HtmlEncode(Files(i)), sSkinUrl As String = Uri.EscapeDataString(Files(i)), sSkinJs As String = HttpUtility.HtmlEncode(HttpUtility.JavaScriptStringEncode(Files(i)))
             if sProjectName="" then
                 sWebPageCode = sWebPageCode & "<div style=""float:left;padding-right:10px;padding-top:10px;"">" & sSkinHtml & "<br/><img src=""" & strSkinCollectionURL & "images_" & sSkinUrl & "/screenshot_preview.gif"" style=""cursor:pointer"" alt=""Click to view this skin fullscreen"" onclick=""window.open('" & strSkinCollectionURL & "default.aspx?skin=" & sSkinUrl & "','_blank')""/></div>"
             else
