@@ -768,13 +768,15 @@ errHandler:
                     sAction = "EDIT"
                 End If
             End If
-            If request.Form("username") <> "" And request.Form("txtdatasetid") = "" Then
-                sSQL = "Select * from [_Users] where username=@username"
+            'an edited record may not take the username of another account
+            If request.Form("username") <> "" Then
+                sSQL = "Select * from [_Users] where username=@username and username not in (Select [username] from [" & sDatasetTable & "] where id=@id)"
                 cmdCommand = New SqlCeCommand(sSQL, cn)
                 cmdCommand.Parameters.AddWithValue("@username", request.Form("username"))
+                cmdCommand.Parameters.AddWithValue("@id", "" & sActionID)
                 MyReader = cmdCommand.ExecuteReader()
                 If MyReader.Read = True Then
-                    sAction = "ADD"
+                    If sActionID = "" Then sAction = "ADD" Else sAction = "EDIT"
                     sWarning = sWarning & "<img src='../_engine/images/warning_icon.png'> The username '" & request.Form("username") & "' already exists. Please enter a different username.<br><br>"
                 End If
                 MyReader.Close()
