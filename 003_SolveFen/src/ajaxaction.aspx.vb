@@ -431,8 +431,8 @@ Public Function ContentsNeedsUpdate(sProjectName As String, sProjectsPath As Str
         ElseIf sMyContentsLoaded < sMasterContentsUpdated Then
             bNeedsUpdate = True
         End If
-        cn.Close()
     End If
+    cn.Close()
 
     Return bNeedsUpdate
 End Function
@@ -645,7 +645,7 @@ Public Sub GetFieldList()
     Dim sProjectName As String = Request.Form("projectname")
     Dim sProjectFolder As String = sProjectsPath & sProjectName & "\"
     Dim sDatasetTable As String = Request.Form("datasource")
-    Dim sType As String = Request.Form("type")
+    Dim sType As String = HttpUtility.HtmlEncode(HttpUtility.JavaScriptStringEncode(Request.Form("type")))
 
     Dim cn As New SqlCeConnection("Data Source = " & sProjectFolder & "data\project.sdf")
     cn.Open()

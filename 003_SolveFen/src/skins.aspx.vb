@@ -485,7 +485,7 @@ Partial Public Class tools_skins
     
     Protected Sub btnSkinPreview_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSkinPreview.Click
         Dim sProjectName As String, sSkinName As String
-        sProjectName = request.querystring("projectname")
+        sProjectName = Uri.EscapeDataString(If(request.querystring("projectname"), ""))
         If grid_skins.SelectedItems.Count = 0 Then
         Else
             sSkinName = CType(CType(grid_skins.SelectedItems(0), Telerik.Web.UI.GridDataItem).Cells(2), TableCell).Text
