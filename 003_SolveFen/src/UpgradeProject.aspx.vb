@@ -148,7 +148,8 @@ Partial Public Class UpgradeProject
 
         Exit Sub
 ErrorHandler:
-        tdUpgradeDesc.InnerHtml = "<img src='images/error.png'/>btnUpgrade_Click:" + Err.Description + "(" & Err.Number & ")<br/>"
+        sUpgradeDesc &= "<img src='images/error.png'/>btnUpgrade_Click:" + Err.Description + "(" & Err.Number & ")<br/>"
+        tdUpgradeDesc.InnerHtml = sUpgradeDesc
         ' Without an open Access connection nothing is upgraded: UpgradeTables' reader loops would never end.
         If cn_Access Is Nothing OrElse cn_Access.State <> ConnectionState.Open Then Exit Sub
         Resume Next
@@ -345,7 +346,7 @@ ErrorHandler:
             sValue = "" & MyReader_Access.Item(sFieldName)
             sValue = Replace(sValue, "'", "''")
             sFields = sFields & "[" & sFieldName & "],"
-            sValues = sValues & " '" & sValue & "',"
+            sValues = sValues & If(IsDBNull(MyReader_Access.Item(sFieldName)), " NULL,", " '" & sValue & "',")
         Next
 
         'print results

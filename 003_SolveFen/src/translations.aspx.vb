@@ -109,6 +109,8 @@ Public Class tools_translations
         Dim sqlCon As SqlServerCe.SqlCeConnection
         sqlCon = New SqlServerCe.SqlCeConnection("Data Source = " & sProjectPath & "data\project.sdf")
         sqlCon.Open()
+        Dim oTrans As SqlServerCe.SqlCeTransaction = sqlCon.BeginTransaction()
+        Try
 
         'Delete all translations
         Dim sSQL As String
@@ -116,7 +118,7 @@ Public Class tools_translations
         ' Clearing a field therefore removes that translation instead of storing an empty value.
         sSQL = "Delete from [_variables] where [variable name] Like 'translation:%'"
         Dim sqlCom As SqlServerCe.SqlCeCommand
-        sqlCom = New SqlServerCe.SqlCeCommand(sSQL, sqlCon)
+        sqlCom = New SqlServerCe.SqlCeCommand(sSQL, sqlCon, oTrans)
         sqlCom.ExecuteNonQuery()
 
         Dim n As Integer
@@ -128,7 +130,7 @@ Public Class tools_translations
                 sValue = Request.Form(sVariable)
                 If sValue <> "" Then
                     sSQL = "INSERT INTO [_variables] ([variable name],[variable value]) VALUES (@name, @value)"
-                    sqlCom = New SqlServerCe.SqlCeCommand(sSQL, sqlCon)
+                    sqlCom = New SqlServerCe.SqlCeCommand(sSQL, sqlCon, oTrans)
                     sqlCom.Parameters.AddWithValue("@name", "translation:" & sVariable)
                     sqlCom.Parameters.AddWithValue("@value", sValue)
                     sqlCom.ExecuteNonQuery()
@@ -137,6 +139,12 @@ Public Class tools_translations
         Next
 
         sqlCom.Dispose()
+        oTrans.Commit()
+        Catch
+            oTrans.Rollback()
+            sqlCon.Close()
+            Throw
+        End Try
 
         _Vars.RecordAction(sProjectName, sqlCon, "", "Edit Translations", "Edited Translations", Session, Request)
         sqlCon.Close()
