@@ -440,6 +440,8 @@ Err:
                         Directory.CreateDirectory(sProjectPath & directoryPart)
                     End If
                 End If
+                ' A folder entry ends with the separator: its folder is made above, and it has no file to write.
+                If Right(relativeName, 1) = "\" Then Continue For
 
                 ' The file is written to the path built from the original entry name.
                 ' FileMode.Create overwrites an existing file.
@@ -705,7 +707,7 @@ Err:
                     sKeyWords = "" & dr2("keywords")
                     ' The leading comma lets the first keyword be found by the same loop as the
                     ' rest. For example, "help, setup" becomes ",help, setup" and yields "help"
-                    ' and " setup".
+                    ' and "setup", trimmed so that the index sorts the words alone.
                     sKeyWords = "," & sKeyWords
 
                     pos1 = InStr(sKeyWords, ",")
@@ -719,7 +721,7 @@ Err:
 
                         sWord = Mid(sKeyWords, pos1 + 1, pos2 - pos1 - 1)
 
-                        sWord = Left(sWord, 100)
+                        sWord = Left(Trim(sWord), 100)
 
                         If Trim(sWord) <> "" Then
                             sWord = String.Format("{0,-100}", sWord)

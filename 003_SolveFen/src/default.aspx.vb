@@ -828,7 +828,7 @@ Partial Public Class _default
     End Sub
     Private Sub btnDeleteProject_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnDeleteProject.Click
 
-        DeleteProject()
+        If grid_projects.SelectedItems.Count > 0 Then DeleteProject()
 
     End Sub
     Public Sub DeleteProject()
@@ -1020,6 +1020,7 @@ Partial Public Class _default
 
         Dim sEnginePath As String = Request.PhysicalPath.Replace("/", "\").Substring(0, Request.PhysicalPath.Replace("/", "\").LastIndexOf("\") + 1)
         Dim strProjectsPath As String = GetProjectsPath(Request)
+        If grid_projects.SelectedItems.Count = 0 Then Exit Sub
 
         Dim sCopy_From As String = grid_projects.SelectedItems.Item(0).Cells(3).Text
 
@@ -1728,6 +1729,7 @@ L0:
     End Sub
 
     Private Sub btnBackup_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnBackup.Click
+        If grid_projects.SelectedItems.Count = 0 Then Exit Sub
         Dim sProjectName As String = grid_projects.SelectedItems.Item(0).Cells(3).Text
 
 

@@ -290,7 +290,7 @@ Public Class editor
         dr = MyCommand.ExecuteReader
 
         If dr.Read = True Then
-            editor1.Html = Server.HtmlDecode(dr("variable value"))
+            editor1.Html = dr("variable value")
         End If
 
         dr.Close()

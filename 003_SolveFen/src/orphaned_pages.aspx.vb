@@ -110,7 +110,7 @@ Public Class Orphaned_Pages
             If CheckBoxList1.Items(x).Selected Then
                 Dim sID As String = CheckBoxList1.Items(x).Value
                 Dim sPageName As String = CheckBoxList1.Items(x).Text
-                sPageName = Replace(sPageName, "&", "&amp;")
+                sPageName = System.Security.SecurityElement.Escape(sPageName)
 
                 sContentsXML = sContentsXML.Insert(iPos - 1, "<Node Text=""" & sPageName & """ Value=""" & sID & """ />")
 

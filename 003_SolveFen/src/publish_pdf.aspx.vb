@@ -303,7 +303,7 @@ Public Class publish_pdf
                         iEndPos = InStr(iStartPos + 1, sLabel, ",")
                         If iEndPos = 0 Then iEndPos = Len(sLabel) + 1
                         sKeyword = Mid(sLabel, iStartPos + 1, iEndPos - iStartPos - 1)
-                        sKeyword = Left(sKeyword, 100)
+                        sKeyword = Left(Trim(sKeyword), 100)
                         If Trim(sKeyword) <> "" Then
 
                             'Replace Variables in keywords
@@ -512,7 +512,7 @@ Public Class publish_pdf
             '''''''''''''''''''''''''''''''''''''''''''''''
             ' Load records from database
             '''''''''''''''''''''''''''''''''''''''''''''''
-            sSQL = "Select * from [_HelpPages] where [ID] = ""PDF_HEADERS_AND_FOOTERS"""
+            sSQL = "Select * from [_HelpPages] where [ID] = 'PDF_HEADERS_AND_FOOTERS'"
             HelpPagesCMD = New SqlCeCommand(sSQL, cntemplate)
             HelpPagesDR = HelpPagesCMD.ExecuteReader
             If HelpPagesDR.Read() Then
@@ -834,13 +834,14 @@ cmdButton_Error:
 
                 If UCase(sType) = "WORD" And sPageKeywords <> "" Then
                     sPageKeywords = "," & sPageKeywords
+                    sKeywords = ""
                     iStartPos = InStr(sPageKeywords, ",")
                     Do While iStartPos <> 0
                         iEndPos = InStr(iStartPos + 1, sPageKeywords, ",")
                         If iEndPos = 0 Then iEndPos = Len(sPageKeywords) + 1
                         sTempLetter = Mid(sPageKeywords, iStartPos + 1, iEndPos - iStartPos - 1)
                         sTempLetter = Left(sTempLetter, 100)
-                        sKeywords = "-" & sTempLetter & "-,"
+                        sKeywords = sKeywords & "-" & sTempLetter & "-,"
                         sPagesHTML = sPagesHTML & "<tr><td>-" & sTempLetter & "-</td><td>" & sTempLetter & "</td></tr>"
                         iStartPos = InStr(iStartPos + 1, sPageKeywords, ",")
                     Loop

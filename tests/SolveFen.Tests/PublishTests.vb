@@ -112,9 +112,11 @@ Public Class PublishTests
     <Fact>
     Public Sub P5_TheWordManualIsZippedWithItsDocFiles()
         Dim browser = ProjectWithPages("I18Word")
+        site.Sql("I18Word/data/project.sdf", "UPDATE _HelpPages SET keywords = 'okapi,settings' WHERE ID = 'configure'")
         Assert.Contains("Word Manual Created Successfully", browser.Post("btnPublishWord=Publish"))
         InOrder(Unzipped("I18Word/docs/WordManual.zip", "WordManual.doc"), "This is the start page", "Start with zebras.", "Install the giraffe kit.", "Configure the okapi settings.")
         Assert.Contains("okapi", Unzipped("I18Word/docs/WordManual.zip", "Index.doc"))
+        Assert.Contains("-okapi-,-settings-,", Unzipped("I18Word/docs/WordManual.zip", "WordManual.doc")) ' each keyword of the page
     End Sub
 
     <Fact>

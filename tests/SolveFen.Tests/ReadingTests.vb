@@ -90,11 +90,11 @@ Public Class ReadingTests
     <Fact>
     Public Sub V4_TheIndexListsEachKeywordWithItsPage()
         Project("I12aIndex")
-        site.Sql("I12aIndex/data/project.sdf", "UPDATE _HelpPages SET keywords = 'greeting, first steps' WHERE ID = 'welcome'")
+        site.Sql("I12aIndex/data/project.sdf", "UPDATE _HelpPages SET keywords = 'greeting, zeta' WHERE ID = 'welcome'")
         Dim index = Ajax(Reader("I12aIndex"), "I12aIndex", "action=INDEX")
         Assert.Contains("<div class=""keywordindex"">", index)
         Assert.Matches("<a href=""page.aspx\?pageid=welcome""[^>]*target=""frame_page"">\s*greeting\s*</a>", index)
-        Assert.Matches("<a href=""page.aspx\?pageid=welcome""[^>]*>\s*first steps\s*</a>", index)
+        Assert.Matches("greeting\s*</a><br><a href=""page.aspx\?pageid=welcome""[^>]*>zeta\s*</a>", index) ' sorted by the words alone
     End Sub
 
     <Fact>

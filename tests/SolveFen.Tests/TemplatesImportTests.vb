@@ -38,6 +38,10 @@ Public Class TemplatesImportTests
         SaveInEditor(browser, "I15Vars/editor.aspx?variable=product", "product", "<b>Widget 2</b>")
         site.Sql("I15Vars/data/project.sdf", "UPDATE _HelpPages SET html = '<p>Buy [product] now</p>' WHERE id = 'welcome'")
         Assert.Contains("Buy <b>Widget 2</b> now", browser.Get("I15Vars/page.aspx?pageid=welcome"))
+        SaveInEditor(browser, "I15Vars/editor.aspx?variable=product", "product", "1 &lt; 2")
+        browser.Get("I15Vars/editor.aspx?variable=product")
+        browser.Post("txtName=product", "btnSave=Save") ' saved again as it was loaded, the text stays text
+        Assert.Equal("1 &lt; 2", site.Sql("I15Vars/data/project.sdf", "SELECT [variable value] FROM _variables WHERE [variable name] = 'product'"))
         Assert.Contains("editor.aspx?variable=product", browser.Get("_engine/tools_variables.aspx?projectname=I15Vars"))
         Assert.DoesNotContain("editor.aspx?variable=product", browser.Get("_engine/tools_variables.aspx?projectname=I15Vars&deletevariable=product"))
     End Sub
@@ -131,12 +135,12 @@ Public Class TemplatesImportTests
     <Fact>
     Public Sub A13_AnOrphanedPageIsListedAndAddedToTheContents_APageInTheContentsIsNot()
         Dim browser = site.AdminBrowser("I15Orphan")
-        site.Sql("I15Orphan/data/project.sdf", "INSERT INTO _HelpPages (id, pagename, html) VALUES ('lost', 'Lost Page', '<p>lost</p>')")
+        site.Sql("I15Orphan/data/project.sdf", "INSERT INTO _HelpPages (id, pagename, html) VALUES ('lost', 'Lost ""Page""', '<p>lost</p>')")
         Dim report = browser.Get("_engine/reports_orphanedpages.aspx?projectname=I15Orphan")
         Assert.Contains("<a href='../I15Orphan/page.aspx?pageid=reports'>", report)
         Assert.Equal({"lost"}, Regex.Matches(report, "name=""CheckBoxList1\$\d+"" value=""([^""]*)""").Cast(Of Match)().Select(Function(m) m.Groups(1).Value))
         Assert.Contains("parent.window.location.href=""../I15Orphan/default.aspx""", browser.Post("CheckBoxList1$0=lost", "btnAddtoContents=Add to Contents"))
-        Assert.Contains("<Node Text=""Lost Page"" Value=""lost"" /><Node Text=""Admin""", site.Sql("I15Orphan/data/project.sdf", "SELECT [contents xml] FROM _Contents"))
+        Assert.Contains("<Node Text=""Lost &quot;Page&quot;"" Value=""lost"" /><Node Text=""Admin""", site.Sql("I15Orphan/data/project.sdf", "SELECT [contents xml] FROM _Contents"))
         Assert.Contains("No Orphaned Pages Found...", browser.Get("_engine/reports_orphanedpages.aspx?projectname=I15Orphan"))
         site.Sql("I15Orphan/data/project.sdf", "UPDATE _Contents SET [contents xml] = replace([contents xml], '</Tree>', '<Node Text=""Orphaned Pages"" Value=""admin_orphaned_pages"" externalURL=""../_engine/reports_orphanedpages.aspx?projectname=[project name]"" /></Tree>')")
         Assert.Contains("src=""../_engine/reports_orphanedpages.aspx?projectname=I15Orphan""", browser.Get("I15Orphan/default.aspx?pageid=admin_orphaned_pages&username=admin"))
